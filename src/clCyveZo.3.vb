@@ -16,8 +16,6 @@ Partial Public Class clCyveZo
     Public bSinComprobaciones As Boolean = False
     Public bMueveCursorDD As Boolean = False
 
-    Public Property ColumnasSinInicializacion As String
-
     Public Sub New(ByVal Formulario As Object,
                    ByVal NombreTabla As String,
                    ByVal ConexionBD As DbConnection,

@@ -1,0 +1,771 @@
+' Stand-in for ComponentOne's C1.Win.C1TrueDBGrid, which no registry serves here. A data grid
+' built on the WinForms DataGridView, with only the members that cyvezo and its host forms call.
+Imports System.ComponentModel
+
+Namespace C1.Win.C1TrueDBGrid
+
+    Public Enum AddNewModeEnum
+        NoAddNew
+        AddNewCurrent
+        AddNewPending
+    End Enum
+
+    Public Enum MarqueeEnum
+        DottedCellBorder
+        SolidCellBorder
+        HighlightCell
+        HighlightRow
+        HighlightRowRaiseCell
+        NoMarquee
+        FloatingEditor
+    End Enum
+
+    Public Enum BorderTypeEnum
+        None
+        Flat
+        Raised
+        Inset
+    End Enum
+
+    Public Class GridBorder
+        Public Property Color As Color = Color.Empty
+        Public Property BorderType As BorderTypeEnum = BorderTypeEnum.None
+        Public Property Left As Integer
+        Public Property Right As Integer
+        Public Property Top As Integer
+        Public Property Bottom As Integer
+    End Class
+
+    Public Class Style
+        Public Property BackColor As Color = Color.Empty
+        Public Property ForeColor As Color = Color.Empty
+        Public ReadOnly Property Borders As New GridBorder
+    End Class
+
+    ''' <summary>A field of the bound table shown by the grid, with the current row's value.</summary>
+    Public Class C1DataColumn
+        Friend Grid As C1TrueDBGrid
+        Friend ReadOnly Columna As New DataGridViewTextBoxColumn
+        Private sFilterText As String = ""
+        Private sFilterOperator As String = ""
+
+        Public Property DefaultValue As Object
+        Public Property Editor As Control
+
+        Public Property DataField As String
+            Get
+                Return Columna.DataPropertyName
+            End Get
+            Set(ByVal v As String)
+                Columna.DataPropertyName = v
+                Columna.Name = v
+            End Set
+        End Property
+
+        Public Property Caption As String
+            Get
+                Return Columna.HeaderText
+            End Get
+            Set(ByVal v As String)
+                Columna.HeaderText = v
+            End Set
+        End Property
+
+        Public Property DataWidth As Integer
+            Get
+                Return Columna.MaxInputLength
+            End Get
+            Set(ByVal v As Integer)
+                Columna.MaxInputLength = If(v > 0, v, 32767)
+            End Set
+        End Property
+
+        Private ReadOnly Property Editando As Boolean
+            Get
+                Return Grid IsNot Nothing AndAlso Grid.IsCurrentCellInEditMode AndAlso Grid.CurrentCell.ColumnIndex = Columna.Index AndAlso Grid.EditingControl IsNot Nothing
+            End Get
+        End Property
+
+        Public Property Value As Object
+            Get
+                If Editando Then Return Grid.EditingControl.Text
+                If Grid Is Nothing OrElse Grid.CurrentRow Is Nothing Then Return DBNull.Value
+                Dim v As Object = Grid.CurrentRow.Cells(Columna.Index).Value
+                Return If(v Is Nothing, DBNull.Value, v)
+            End Get
+            Set(ByVal v As Object)
+                If Editando Then
+                    Grid.EditingControl.Text = If(v Is Nothing OrElse IsDBNull(v), "", v.ToString)
+                    Grid.NotifyCurrentCellDirty(True)
+                ElseIf Grid IsNot Nothing AndAlso Grid.CurrentRow IsNot Nothing Then
+                    Grid.CurrentRow.Cells(Columna.Index).Value = If(v Is Nothing, DBNull.Value, v)
+                End If
+            End Set
+        End Property
+
+        Public Property Text As String
+            Get
+                Dim v As Object = Value
+                Return If(IsDBNull(v), "", v.ToString)
+            End Get
+            Set(ByVal v As String)
+                Value = v
+            End Set
+        End Property
+
+        Public Property FilterText As String
+            Get
+                Return sFilterText
+            End Get
+            Set(ByVal v As String)
+                sFilterText = If(v, "")
+                If Grid IsNot Nothing Then Grid.AplicaFiltro()
+            End Set
+        End Property
+
+        Public Property FilterOperator As String
+            Get
+                Return sFilterOperator
+            End Get
+            Set(ByVal v As String)
+                sFilterOperator = If(v, "")
+                If Grid IsNot Nothing Then Grid.AplicaFiltro()
+            End Set
+        End Property
+    End Class
+
+    Public Class C1DataColumnCollection
+        Implements IEnumerable
+
+        Private ReadOnly Grid As C1TrueDBGrid
+        Friend ReadOnly Lista As New List(Of C1DataColumn)
+
+        Friend Sub New(ByVal g As C1TrueDBGrid)
+            Grid = g
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Lista.Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As C1DataColumn
+            Get
+                Return Lista(Index)
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(ByVal DataField As String) As C1DataColumn
+            Get
+                For Each c As C1DataColumn In Lista
+                    If String.Equals(c.DataField, DataField, StringComparison.OrdinalIgnoreCase) Then Return c
+                Next
+                Throw New ArgumentException("Columna no encontrada: " & DataField)
+            End Get
+        End Property
+
+        Public Function Add(ByVal Columna As C1DataColumn) As Integer
+            Columna.Grid = Grid
+            Lista.Add(Columna)
+            Grid.BaseColumns.Add(Columna.Columna)
+            Return Lista.Count - 1
+        End Function
+
+        Friend Sub Clear()
+            Lista.Clear()
+            Grid.BaseColumns.Clear()
+        End Sub
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Lista.GetEnumerator()
+        End Function
+    End Class
+
+    Public Class C1DisplayColumn
+        Public ReadOnly Property DataColumn As C1DataColumn
+
+        Friend Sub New(ByVal c As C1DataColumn)
+            DataColumn = c
+        End Sub
+
+        Public Property Visible As Boolean
+            Get
+                Return DataColumn.Columna.Visible
+            End Get
+            Set(ByVal v As Boolean)
+                DataColumn.Columna.Visible = v
+            End Set
+        End Property
+
+        Public Property Locked As Boolean
+            Get
+                Return DataColumn.Columna.ReadOnly
+            End Get
+            Set(ByVal v As Boolean)
+                DataColumn.Columna.ReadOnly = v
+            End Set
+        End Property
+
+        Public Property AllowSizing As Boolean
+            Get
+                Return DataColumn.Columna.Resizable <> DataGridViewTriState.False
+            End Get
+            Set(ByVal v As Boolean)
+                DataColumn.Columna.Resizable = If(v, DataGridViewTriState.True, DataGridViewTriState.False)
+            End Set
+        End Property
+
+        Public Sub AutoSize()
+            If DataColumn.Grid IsNot Nothing AndAlso DataColumn.Columna.Index >= 0 Then
+                DataColumn.Grid.AutoResizeColumn(DataColumn.Columna.Index)
+            End If
+        End Sub
+    End Class
+
+    Public Class C1DisplayColumnCollection
+        Implements IEnumerable
+
+        Private ReadOnly Grid As C1TrueDBGrid
+
+        Friend Sub New(ByVal g As C1TrueDBGrid)
+            Grid = g
+        End Sub
+
+        Private Function Lista() As List(Of C1DisplayColumn)
+            Dim l As New List(Of C1DisplayColumn)
+            For Each c As C1DataColumn In Grid.Columns.Lista
+                l.Add(Grid.Mostrada(c))
+            Next
+            Return l
+        End Function
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Grid.Columns.Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As C1DisplayColumn
+            Get
+                Return Grid.Mostrada(Grid.Columns(Index))
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(ByVal Columna As C1DataColumn) As C1DisplayColumn
+            Get
+                Return Grid.Mostrada(Columna)
+            End Get
+        End Property
+
+        Public Function IndexOf(ByVal Columna As C1DisplayColumn) As Integer
+            Return Grid.Columns.Lista.IndexOf(Columna.DataColumn)
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Lista().GetEnumerator()
+        End Function
+    End Class
+
+    Public Class SplitRows
+        Private ReadOnly Grid As C1TrueDBGrid
+
+        Friend Sub New(ByVal g As C1TrueDBGrid)
+            Grid = g
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Grid.FilasDatos
+            End Get
+        End Property
+    End Class
+
+    Public Class Split
+        Private ReadOnly Grid As C1TrueDBGrid
+
+        Public ReadOnly Property DisplayColumns As C1DisplayColumnCollection
+        Public ReadOnly Property Rows As SplitRows
+        Public ReadOnly Property EditorStyle As New Style
+        Public ReadOnly Property HighLightRowStyle As New Style
+        Public Property AllowColSelect As Boolean = True
+
+        Friend Sub New(ByVal g As C1TrueDBGrid)
+            Grid = g
+            DisplayColumns = New C1DisplayColumnCollection(g)
+            Rows = New SplitRows(g)
+        End Sub
+
+        Public Property AllowColMove As Boolean
+            Get
+                Return Grid.AllowUserToOrderColumns
+            End Get
+            Set(ByVal v As Boolean)
+                Grid.AllowUserToOrderColumns = v
+            End Set
+        End Property
+
+        Public Property AllowHorizontalSizing As Boolean
+            Get
+                Return Grid.AllowUserToResizeColumns
+            End Get
+            Set(ByVal v As Boolean)
+                Grid.AllowUserToResizeColumns = v
+            End Set
+        End Property
+
+        Public Property AllowVerticalSizing As Boolean
+            Get
+                Return Grid.AllowUserToResizeRows
+            End Get
+            Set(ByVal v As Boolean)
+                Grid.AllowUserToResizeRows = v
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>A DataGridView that binds to a DataSet member and speaks in C1 columns and splits.</summary>
+    Public Class C1TrueDBGrid
+        Inherits DataGridView
+        Implements ISupportInitialize
+
+        Public Class ColEventArgs
+            Inherits EventArgs
+            Public ReadOnly Property Column As C1DisplayColumn
+            Public Sub New(ByVal c As C1DisplayColumn)
+                Column = c
+            End Sub
+        End Class
+
+        Public Class BeforeColEditEventArgs
+            Inherits EventArgs
+            Public ReadOnly Property Column As C1DisplayColumn
+            Public Property Cancel As Boolean
+            Public Sub New(ByVal c As C1DisplayColumn)
+                Column = c
+            End Sub
+        End Class
+
+        Public Class BeforeColUpdateEventArgs
+            Inherits EventArgs
+            Public ReadOnly Property Column As C1DisplayColumn
+            Public ReadOnly Property OldValue As Object
+            Public Property Cancel As Boolean
+            Public Sub New(ByVal c As C1DisplayColumn, ByVal Anterior As Object)
+                Column = c
+                OldValue = Anterior
+            End Sub
+        End Class
+
+        Public Class CancelEventArgs
+            Inherits EventArgs
+            Public Property Cancel As Boolean
+        End Class
+
+        Public Class ErrorEventArgs
+            Inherits EventArgs
+            Public ReadOnly Property Exception As Exception
+            Public Property Handled As Boolean
+            Public Sub New(ByVal ex As Exception)
+                Exception = ex
+            End Sub
+        End Class
+
+        Public Event BeforeColEdit(ByVal sender As Object, ByVal e As BeforeColEditEventArgs)
+        Public Event BeforeColUpdate(ByVal sender As Object, ByVal e As BeforeColUpdateEventArgs)
+        Public Event AfterColUpdate(ByVal sender As Object, ByVal e As ColEventArgs)
+        Public Event BeforeUpdate(ByVal sender As Object, ByVal e As CancelEventArgs)
+        Public Event BeforeDelete(ByVal sender As Object, ByVal e As CancelEventArgs)
+        Public Event AfterDelete(ByVal sender As Object, ByVal e As EventArgs)
+        Public Event ButtonClick(ByVal sender As Object, ByVal e As ColEventArgs)
+        Public Event [Error](ByVal sender As Object, ByVal e As ErrorEventArgs)
+        Public Event OnInit(ByVal sender As Object, ByVal e As EventArgs)
+
+        Private ReadOnly colColumnas As C1DataColumnCollection
+        Private ReadOnly dicMostradas As New Dictionary(Of C1DataColumn, C1DisplayColumn)
+        Private ReadOnly oSplit As Split
+        Private bFilterBar As Boolean
+        Private cColumnaActualizada As C1DataColumn
+        Public Property MarqueeStyle As MarqueeEnum = MarqueeEnum.DottedCellBorder
+
+        Public Sub New()
+            colColumnas = New C1DataColumnCollection(Me)
+            oSplit = New Split(Me)
+            AutoGenerateColumns = False
+            AllowUserToAddRows = False
+            AllowUserToDeleteRows = False
+        End Sub
+
+        Friend ReadOnly Property BaseColumns As DataGridViewColumnCollection
+            Get
+                Return MyBase.Columns
+            End Get
+        End Property
+
+        Friend Function Mostrada(ByVal c As C1DataColumn) As C1DisplayColumn
+            If Not dicMostradas.ContainsKey(c) Then dicMostradas(c) = New C1DisplayColumn(c)
+            Return dicMostradas(c)
+        End Function
+
+        Public Shadows ReadOnly Property Columns As C1DataColumnCollection
+            Get
+                Return colColumnas
+            End Get
+        End Property
+
+        Public ReadOnly Property Splits(ByVal Index As Integer) As Split
+            Get
+                Return oSplit
+            End Get
+        End Property
+
+        Public Sub SetDataBinding(ByVal dataSource As Object, ByVal dataMember As String, ByVal holdFields As Boolean)
+            If Not holdFields Then
+                colColumnas.Clear()
+                dicMostradas.Clear()
+                Dim ds As DataSet = TryCast(dataSource, DataSet)
+                If ds IsNot Nothing Then
+                    For Each dc As DataColumn In TablaDe(ds, dataMember).Columns
+                        Dim c As New C1DataColumn
+                        c.DataField = dc.ColumnName
+                        c.Caption = dc.ColumnName
+                        colColumnas.Add(c)
+                    Next
+                End If
+            End If
+            MyBase.DataMember = ""
+            MyBase.DataSource = dataSource
+            MyBase.DataMember = dataMember
+            AplicaFiltro()
+        End Sub
+
+        ' The table at the end of a member path such as "CAB" or "CAB.CAB_LIN".
+        Private Shared Function TablaDe(ByVal ds As DataSet, ByVal dataMember As String) As DataTable
+            Dim partes() As String = dataMember.Split("."c)
+            Dim t As DataTable = ds.Tables(partes(0))
+            For i As Integer = 1 To partes.Length - 1
+                t = ds.Relations(partes(i)).ChildTable
+            Next
+            Return t
+        End Function
+
+        Private ReadOnly Property Vista As DataView
+            Get
+                If MyBase.DataSource Is Nothing OrElse BindingContext Is Nothing Then Return Nothing
+                Return TryCast(CType(BindingContext(MyBase.DataSource, MyBase.DataMember), CurrencyManager).List, DataView)
+            End Get
+        End Property
+
+        Friend Sub AplicaFiltro()
+            Dim v As DataView = Vista
+            If v Is Nothing Then Exit Sub
+            Dim filtro As String = ""
+            If bFilterBar Then
+                For Each c As C1DataColumn In colColumnas.Lista
+                    If c.FilterText <> "" AndAlso c.DataField <> "" Then
+                        Dim campo As String = "Convert([" & c.DataField & "], 'System.String')"
+                        Dim texto As String = "'" & c.FilterText.Replace("'", "''") & "'"
+                        If filtro <> "" Then filtro &= " AND "
+                        If c.FilterOperator.ToLower = "like" Then
+                            filtro &= campo & " LIKE " & texto
+                        Else
+                            filtro &= campo & " = " & texto
+                        End If
+                    End If
+                Next
+            End If
+            If v.RowFilter <> filtro Then v.RowFilter = filtro
+        End Sub
+
+        Public Property FilterBar As Boolean
+            Get
+                Return bFilterBar
+            End Get
+            Set(ByVal v As Boolean)
+                bFilterBar = v
+                AplicaFiltro()
+            End Set
+        End Property
+
+        Friend ReadOnly Property FilasDatos As Integer
+            Get
+                Return MyBase.Rows.Count - If(AllowUserToAddRows AndAlso MyBase.Rows.Count > 0, 1, 0)
+            End Get
+        End Property
+
+        Public ReadOnly Property VisibleRows As Integer
+            Get
+                Return FilasDatos
+            End Get
+        End Property
+
+        Public Property AllowAddNew As Boolean
+            Get
+                Return AllowUserToAddRows
+            End Get
+            Set(ByVal v As Boolean)
+                AllowUserToAddRows = v
+            End Set
+        End Property
+
+        Public Property AllowDelete As Boolean
+            Get
+                Return AllowUserToDeleteRows
+            End Get
+            Set(ByVal v As Boolean)
+                AllowUserToDeleteRows = v
+            End Set
+        End Property
+
+        Public Property Row As Integer
+            Get
+                If CurrentCell Is Nothing Then Return -1
+                Return CurrentCell.RowIndex
+            End Get
+            Set(ByVal v As Integer)
+                If v < 0 OrElse v >= MyBase.Rows.Count Then Exit Property
+                Dim c As Integer = If(CurrentCell Is Nothing, PrimeraVisible(), CurrentCell.ColumnIndex)
+                If c >= 0 Then CurrentCell = MyBase.Rows(v).Cells(c)
+            End Set
+        End Property
+
+        Public Property Col As Integer
+            Get
+                If CurrentCell Is Nothing Then Return 0
+                Return CurrentCell.ColumnIndex
+            End Get
+            Set(ByVal v As Integer)
+                If v < 0 OrElse v >= MyBase.Columns.Count OrElse Not MyBase.Columns(v).Visible Then Exit Property
+                If CurrentCell Is Nothing Then
+                    If MyBase.Rows.Count > 0 Then CurrentCell = MyBase.Rows(0).Cells(v)
+                Else
+                    CurrentCell = MyBase.Rows(CurrentCell.RowIndex).Cells(v)
+                End If
+            End Set
+        End Property
+
+        Private Function PrimeraVisible() As Integer
+            For i As Integer = 0 To MyBase.Columns.Count - 1
+                If MyBase.Columns(i).Visible Then Return i
+            Next
+            Return -1
+        End Function
+
+        Public Property EditActive As Boolean
+            Get
+                Return IsCurrentCellInEditMode
+            End Get
+            Set(ByVal v As Boolean)
+                If v Then
+                    If CurrentCell IsNot Nothing AndAlso Not IsCurrentCellInEditMode Then BeginEdit(False)
+                ElseIf IsCurrentCellInEditMode Then
+                    EndEdit()
+                End If
+            End Set
+        End Property
+
+        Private ReadOnly Property CajaEdicion As TextBox
+            Get
+                Return TryCast(EditingControl, TextBox)
+            End Get
+        End Property
+
+        Public Property SelectedText As String
+            Get
+                Return If(CajaEdicion Is Nothing, "", CajaEdicion.SelectedText)
+            End Get
+            Set(ByVal v As String)
+                If CajaEdicion IsNot Nothing Then CajaEdicion.SelectedText = v
+            End Set
+        End Property
+
+        Public Property SelectionStart As Integer
+            Get
+                Return If(CajaEdicion Is Nothing, 0, CajaEdicion.SelectionStart)
+            End Get
+            Set(ByVal v As Integer)
+                If CajaEdicion IsNot Nothing Then CajaEdicion.SelectionStart = v
+            End Set
+        End Property
+
+        Public Property SelectionLength As Integer
+            Get
+                Return If(CajaEdicion Is Nothing, 0, CajaEdicion.SelectionLength)
+            End Get
+            Set(ByVal v As Integer)
+                If CajaEdicion IsNot Nothing Then CajaEdicion.SelectionLength = v
+            End Set
+        End Property
+
+        Public ReadOnly Property AddNewMode As AddNewModeEnum
+            Get
+                If CurrentRow Is Nothing Then Return AddNewModeEnum.NoAddNew
+                If CurrentRow.IsNewRow Then Return AddNewModeEnum.AddNewCurrent
+                Dim drv As DataRowView = TryCast(CurrentRow.DataBoundItem, DataRowView)
+                If drv IsNot Nothing AndAlso drv.IsNew Then Return AddNewModeEnum.AddNewPending
+                Return AddNewModeEnum.NoAddNew
+            End Get
+        End Property
+
+        ''' <summary>Removes the current row; a pending new row is dropped. BeforeDelete is not raised.</summary>
+        Public Sub Delete()
+            If CurrentRow Is Nothing OrElse CurrentRow.IsNewRow Then Exit Sub
+            Dim drv As DataRowView = TryCast(CurrentRow.DataBoundItem, DataRowView)
+            If drv Is Nothing Then Exit Sub
+            If IsCurrentCellInEditMode Then CancelEdit()
+            If drv.IsNew Then
+                BindingContext(MyBase.DataSource, MyBase.DataMember).CancelCurrentEdit()
+            Else
+                drv.Delete()
+            End If
+        End Sub
+
+        Public Function CellContaining(ByVal x As Integer, ByVal y As Integer, ByRef rowAt As Integer, ByRef colAt As Integer) As Boolean
+            Dim h As HitTestInfo = HitTest(x, y)
+            rowAt = h.RowIndex
+            colAt = h.ColumnIndex
+            Return h.RowIndex >= 0 AndAlso h.ColumnIndex >= 0
+        End Function
+
+        Private Function DisplayDe(ByVal IndiceColumna As Integer) As C1DisplayColumn
+            For Each c As C1DataColumn In colColumnas.Lista
+                If c.Columna.Index = IndiceColumna Then Return Mostrada(c)
+            Next
+            Return Nothing
+        End Function
+
+        ' --- Events raised from the DataGridView's own ---
+
+        Protected Overridable Sub OnBeforeColEdit(ByVal e As BeforeColEditEventArgs)
+            RaiseEvent BeforeColEdit(Me, e)
+        End Sub
+
+        Protected Overridable Sub OnBeforeColUpdate(ByVal e As BeforeColUpdateEventArgs)
+            RaiseEvent BeforeColUpdate(Me, e)
+        End Sub
+
+        Protected Overridable Sub OnAfterColUpdate(ByVal e As ColEventArgs)
+            RaiseEvent AfterColUpdate(Me, e)
+        End Sub
+
+        Protected Overridable Sub OnBeforeUpdate(ByVal e As CancelEventArgs)
+            RaiseEvent BeforeUpdate(Me, e)
+        End Sub
+
+        Protected Overridable Sub OnBeforeDelete(ByVal e As CancelEventArgs)
+            RaiseEvent BeforeDelete(Me, e)
+        End Sub
+
+        Protected Overridable Sub OnAfterDelete(ByVal e As EventArgs)
+            RaiseEvent AfterDelete(Me, e)
+        End Sub
+
+        Protected Overridable Sub OnButtonClick(ByVal e As ColEventArgs)
+            RaiseEvent ButtonClick(Me, e)
+        End Sub
+
+        Protected Overridable Sub OnError(ByVal e As ErrorEventArgs)
+            RaiseEvent [Error](Me, e)
+        End Sub
+
+        Protected Overrides Sub OnCellBeginEdit(ByVal e As DataGridViewCellCancelEventArgs)
+            Dim dc As C1DisplayColumn = DisplayDe(e.ColumnIndex)
+            If dc IsNot Nothing Then
+                Dim a As New BeforeColEditEventArgs(dc)
+                OnBeforeColEdit(a)
+                e.Cancel = a.Cancel
+            End If
+            MyBase.OnCellBeginEdit(e)
+        End Sub
+
+        Protected Overrides Sub OnCellValidating(ByVal e As DataGridViewCellValidatingEventArgs)
+            cColumnaActualizada = Nothing
+            Dim dc As C1DisplayColumn = DisplayDe(e.ColumnIndex)
+            If dc IsNot Nothing AndAlso IsCurrentCellInEditMode AndAlso IsCurrentCellDirty Then
+                Dim anterior As Object = MyBase.Rows(e.RowIndex).Cells(e.ColumnIndex).Value
+                Dim a As New BeforeColUpdateEventArgs(dc, If(anterior Is Nothing, DBNull.Value, anterior))
+                OnBeforeColUpdate(a)
+                If a.Cancel Then
+                    CancelEdit()
+                Else
+                    cColumnaActualizada = dc.DataColumn
+                End If
+            End If
+            MyBase.OnCellValidating(e)
+        End Sub
+
+        Protected Overrides Sub OnCellValidated(ByVal e As DataGridViewCellEventArgs)
+            MyBase.OnCellValidated(e)
+            If cColumnaActualizada IsNot Nothing Then
+                Dim c As C1DataColumn = cColumnaActualizada
+                cColumnaActualizada = Nothing
+                OnAfterColUpdate(New ColEventArgs(Mostrada(c)))
+            End If
+        End Sub
+
+        Protected Overrides Sub OnRowValidating(ByVal e As DataGridViewCellCancelEventArgs)
+            If e.RowIndex >= 0 AndAlso e.RowIndex < MyBase.Rows.Count AndAlso Not MyBase.Rows(e.RowIndex).IsNewRow Then
+                Dim drv As DataRowView = TryCast(MyBase.Rows(e.RowIndex).DataBoundItem, DataRowView)
+                If drv IsNot Nothing AndAlso (drv.IsNew OrElse drv.IsEdit) Then
+                    Dim a As New CancelEventArgs
+                    OnBeforeUpdate(a)
+                    e.Cancel = a.Cancel
+                End If
+            End If
+            MyBase.OnRowValidating(e)
+        End Sub
+
+        Protected Overrides Sub OnUserDeletingRow(ByVal e As DataGridViewRowCancelEventArgs)
+            Dim a As New CancelEventArgs
+            OnBeforeDelete(a)
+            e.Cancel = a.Cancel
+            MyBase.OnUserDeletingRow(e)
+        End Sub
+
+        Protected Overrides Sub OnUserDeletedRow(ByVal e As DataGridViewRowEventArgs)
+            MyBase.OnUserDeletedRow(e)
+            OnAfterDelete(EventArgs.Empty)
+        End Sub
+
+        Protected Overrides Sub OnCellClick(ByVal e As DataGridViewCellEventArgs)
+            MyBase.OnCellClick(e)
+            Dim dc As C1DisplayColumn = DisplayDe(e.ColumnIndex)
+            If e.RowIndex >= 0 AndAlso dc IsNot Nothing AndAlso dc.DataColumn.Editor IsNot Nothing Then
+                OnButtonClick(New ColEventArgs(dc))
+            End If
+        End Sub
+
+        Protected Overrides Sub OnDataError(ByVal displayErrorDialogIfNoHandler As Boolean, ByVal e As DataGridViewDataErrorEventArgs)
+            Dim a As New ErrorEventArgs(e.Exception)
+            OnError(a)
+            If Not a.Handled Then MsgBox(e.Exception.Message, MsgBoxStyle.Exclamation)
+            e.ThrowException = False
+        End Sub
+
+        Protected Overrides Sub OnDefaultValuesNeeded(ByVal e As DataGridViewRowEventArgs)
+            For Each c As C1DataColumn In colColumnas.Lista
+                If c.DefaultValue IsNot Nothing AndAlso c.Columna.Index >= 0 Then e.Row.Cells(c.Columna.Index).Value = c.DefaultValue
+            Next
+            MyBase.OnDefaultValuesNeeded(e)
+        End Sub
+
+        Protected Overrides Sub OnEditingControlShowing(ByVal e As DataGridViewEditingControlShowingEventArgs)
+            If Not oSplit.EditorStyle.BackColor.IsEmpty Then e.Control.BackColor = oSplit.EditorStyle.BackColor
+            If Not oSplit.EditorStyle.ForeColor.IsEmpty Then e.Control.ForeColor = oSplit.EditorStyle.ForeColor
+            MyBase.OnEditingControlShowing(e)
+        End Sub
+
+        Protected Overrides Sub OnRowPrePaint(ByVal e As DataGridViewRowPrePaintEventArgs)
+            If Not oSplit.HighLightRowStyle.BackColor.IsEmpty Then DefaultCellStyle.SelectionBackColor = oSplit.HighLightRowStyle.BackColor
+            MyBase.OnRowPrePaint(e)
+        End Sub
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+            RaiseEvent OnInit(Me, EventArgs.Empty)
+        End Sub
+    End Class
+
+End Namespace
