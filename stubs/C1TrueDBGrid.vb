@@ -419,11 +419,30 @@ Namespace C1.Win.C1TrueDBGrid
             End Get
         End Property
 
+        Private oOrigen As Object
+        Private sMiembro As String = ""
+        Private cmPadre As CurrencyManager
+        Private drvPadre As DataRowView
+
+        ''' <summary>What SetDataBinding was given (the DataSet), not the view the grid shows.</summary>
+        Public Shadows Property DataSource As Object
+            Get
+                Return If(oOrigen, MyBase.DataSource)
+            End Get
+            Set(ByVal v As Object)
+                SetDataBinding(v, "", True)
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Binds to a table of the DataSet ("CAB") or to the lines of the current row of a parent
+        ''' table through a relation ("CAB.CAB_LIN"); holdFields False rebuilds Columns from the table.
+        ''' </summary>
         Public Sub SetDataBinding(ByVal dataSource As Object, ByVal dataMember As String, ByVal holdFields As Boolean)
+            Dim ds As DataSet = TryCast(dataSource, DataSet)
             If Not holdFields Then
                 colColumnas.Clear()
                 dicMostradas.Clear()
-                Dim ds As DataSet = TryCast(dataSource, DataSet)
                 If ds IsNot Nothing Then
                     For Each dc As DataColumn In TablaDe(ds, dataMember).Columns
                         Dim c As New C1DataColumn
@@ -433,10 +452,9 @@ Namespace C1.Win.C1TrueDBGrid
                     Next
                 End If
             End If
-            MyBase.DataMember = ""
-            MyBase.DataSource = dataSource
-            MyBase.DataMember = dataMember
-            AplicaFiltro()
+            oOrigen = dataSource
+            sMiembro = If(dataMember, "")
+            Enlaza()
         End Sub
 
         ' The table at the end of a member path such as "CAB" or "CAB.CAB_LIN".
@@ -449,10 +467,50 @@ Namespace C1.Win.C1TrueDBGrid
             Return t
         End Function
 
+        Private Sub Enlaza()
+            If cmPadre IsNot Nothing Then
+                RemoveHandler cmPadre.CurrentChanged, AddressOf PadreCambiado
+                RemoveHandler cmPadre.PositionChanged, AddressOf PadreCambiado
+                cmPadre = Nothing
+            End If
+            drvPadre = Nothing
+            Dim ds As DataSet = TryCast(oOrigen, DataSet)
+            If ds Is Nothing OrElse sMiembro = "" Then
+                MyBase.DataSource = oOrigen
+            ElseIf Not sMiembro.Contains(".") Then
+                MyBase.DataSource = New DataView(ds.Tables(sMiembro))
+            ElseIf BindingContext IsNot Nothing Then
+                ' The lines follow the current row of the parent table.
+                cmPadre = CType(BindingContext(ds, sMiembro.Substring(0, sMiembro.LastIndexOf("."c))), CurrencyManager)
+                AddHandler cmPadre.CurrentChanged, AddressOf PadreCambiado
+                AddHandler cmPadre.PositionChanged, AddressOf PadreCambiado
+                PadreCambiado(Nothing, EventArgs.Empty)
+            End If
+            AplicaFiltro()
+        End Sub
+
+        Private Sub PadreCambiado(ByVal sender As Object, ByVal e As EventArgs)
+            Dim relacion As DataRelation = CType(oOrigen, DataSet).Relations(sMiembro.Substring(sMiembro.LastIndexOf("."c) + 1))
+            Dim drv As DataRowView = Nothing
+            If cmPadre.Count > 0 AndAlso cmPadre.Position >= 0 Then drv = TryCast(cmPadre.Current, DataRowView)
+            If drv IsNot Nothing AndAlso drvPadre IsNot Nothing AndAlso MyBase.DataSource IsNot Nothing AndAlso drv.Row Is drvPadre.Row Then Exit Sub
+            drvPadre = drv
+            If drv Is Nothing Then
+                MyBase.DataSource = New DataView(relacion.ChildTable) With {.RowFilter = "1=0"}
+            Else
+                MyBase.DataSource = drv.CreateChildView(relacion)
+            End If
+            AplicaFiltro()
+        End Sub
+
+        Protected Overrides Sub OnBindingContextChanged(ByVal e As EventArgs)
+            MyBase.OnBindingContextChanged(e)
+            If cmPadre Is Nothing AndAlso sMiembro.Contains(".") Then Enlaza()
+        End Sub
+
         Private ReadOnly Property Vista As DataView
             Get
-                If MyBase.DataSource Is Nothing OrElse BindingContext Is Nothing Then Return Nothing
-                Return TryCast(CType(BindingContext(MyBase.DataSource, MyBase.DataMember), CurrencyManager).List, DataView)
+                Return TryCast(MyBase.DataSource, DataView)
             End Get
         End Property
 
@@ -489,7 +547,7 @@ Namespace C1.Win.C1TrueDBGrid
 
         Friend ReadOnly Property FilasDatos As Integer
             Get
-                Return MyBase.Rows.Count - If(AllowUserToAddRows AndAlso MyBase.Rows.Count > 0, 1, 0)
+                Return MyBase.Rows.Count - If(NewRowIndex >= 0, 1, 0)
             End Get
         End Property
 

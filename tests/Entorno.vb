@@ -150,6 +150,7 @@ Public Class Dialogos
             If f.Modal AndAlso f.Visible AndAlso Not vistos.Contains(f) Then
                 vistos.Add(f)
                 Mensajes.Add(Texto(f))
+                If Environment.GetEnvironmentVariable("CYVEZO_VER_DIALOGOS") <> "" Then Console.Error.WriteLine("[dialogo] " & f.Text & ": " & Texto(f))
                 If respuestas.Count > 0 Then
                     respuestas.Dequeue()(f)
                 Else
