@@ -452,6 +452,12 @@ Namespace C1.Win.C1TrueDBGrid
                     Next
                 End If
             End If
+            If dataSource Is oOrigen AndAlso If(dataMember, "") = sMiembro AndAlso cmPadre IsNot Nothing Then
+                ' Bound again to the same lines: the view already follows the parent's row.
+                drvPadre = Nothing
+                PadreCambiado(Nothing, EventArgs.Empty)
+                Exit Sub
+            End If
             oOrigen = dataSource
             sMiembro = If(dataMember, "")
             Enlaza()
@@ -495,6 +501,7 @@ Namespace C1.Win.C1TrueDBGrid
             If cmPadre.Count > 0 AndAlso cmPadre.Position >= 0 Then drv = TryCast(cmPadre.Current, DataRowView)
             If drv IsNot Nothing AndAlso drvPadre IsNot Nothing AndAlso MyBase.DataSource IsNot Nothing AndAlso drv.Row Is drvPadre.Row Then Exit Sub
             drvPadre = drv
+            MyBase.DataSource = Nothing
             If drv Is Nothing Then
                 MyBase.DataSource = New DataView(relacion.ChildTable) With {.RowFilter = "1=0"}
             Else
