@@ -385,7 +385,6 @@ Namespace C1.Win.C1TrueDBGrid
         Private ReadOnly dicMostradas As New Dictionary(Of C1DataColumn, C1DisplayColumn)
         Private ReadOnly oSplit As Split
         Private bFilterBar As Boolean
-        Private cColumnaActualizada As C1DataColumn
         Public Property MarqueeStyle As MarqueeEnum = MarqueeEnum.DottedCellBorder
 
         Public Sub New()
@@ -423,6 +422,7 @@ Namespace C1.Win.C1TrueDBGrid
         Private sMiembro As String = ""
         Private cmPadre As CurrencyManager
         Private drvPadre As DataRowView
+        Private sClavePadre As String = ""
 
         ''' <summary>What SetDataBinding was given (the DataSet), not the view the grid shows.</summary>
         Public Shadows Property DataSource As Object
@@ -477,6 +477,7 @@ Namespace C1.Win.C1TrueDBGrid
             If cmPadre IsNot Nothing Then
                 RemoveHandler cmPadre.CurrentChanged, AddressOf PadreCambiado
                 RemoveHandler cmPadre.PositionChanged, AddressOf PadreCambiado
+                RemoveHandler cmPadre.ItemChanged, AddressOf PadreCambiado
                 cmPadre = Nothing
             End If
             drvPadre = Nothing
@@ -490,6 +491,10 @@ Namespace C1.Win.C1TrueDBGrid
                 cmPadre = CType(BindingContext(ds, sMiembro.Substring(0, sMiembro.LastIndexOf("."c))), CurrencyManager)
                 AddHandler cmPadre.CurrentChanged, AddressOf PadreCambiado
                 AddHandler cmPadre.PositionChanged, AddressOf PadreCambiado
+                AddHandler cmPadre.ItemChanged, AddressOf PadreCambiado
+                Dim padre As DataTable = TablaDe(ds, sMiembro.Substring(0, sMiembro.LastIndexOf("."c)))
+                RemoveHandler padre.RowChanged, AddressOf PadreCambiado
+                AddHandler padre.RowChanged, AddressOf PadreCambiado
                 PadreCambiado(Nothing, EventArgs.Empty)
             End If
             AplicaFiltro()
@@ -498,16 +503,39 @@ Namespace C1.Win.C1TrueDBGrid
         Private Sub PadreCambiado(ByVal sender As Object, ByVal e As EventArgs)
             Dim relacion As DataRelation = CType(oOrigen, DataSet).Relations(sMiembro.Substring(sMiembro.LastIndexOf("."c) + 1))
             Dim drv As DataRowView = Nothing
-            If cmPadre.Count > 0 AndAlso cmPadre.Position >= 0 Then drv = TryCast(cmPadre.Current, DataRowView)
-            If drv IsNot Nothing AndAlso drvPadre IsNot Nothing AndAlso MyBase.DataSource IsNot Nothing AndAlso drv.Row Is drvPadre.Row Then Exit Sub
+            If cmPadre.Count > 0 Then drv = TryCast(cmPadre.List(Math.Max(cmPadre.Position, 0)), DataRowView)
+            Dim clave As String = If(drv Is Nothing, "", String.Join(ChrW(1), relacion.ParentColumns.Select(Function(c) drv.Row(c).ToString)))
+            If drv IsNot Nothing AndAlso drvPadre IsNot Nothing AndAlso MyBase.DataSource IsNot Nothing AndAlso drv.Row Is drvPadre.Row AndAlso clave = sClavePadre Then Exit Sub
             drvPadre = drv
+            sClavePadre = clave
             MyBase.DataSource = Nothing
-            If drv Is Nothing Then
-                MyBase.DataSource = New DataView(relacion.ChildTable) With {.RowFilter = "1=0"}
-            Else
-                MyBase.DataSource = drv.CreateChildView(relacion)
+            RemoveHandler relacion.ChildTable.TableNewRow, AddressOf LineaNueva
+            AddHandler relacion.ChildTable.TableNewRow, AddressOf LineaNueva
+            ' A plain view filtered on the parent's key; new lines take the key in LineaNueva.
+            Dim filtro As String = "1=0"
+            If drv IsNot Nothing Then
+                filtro = String.Join(" AND ", Enumerable.Range(0, relacion.ChildColumns.Length).Select(
+                    Function(i) Condicion(relacion.ChildColumns(i).ColumnName, drv.Row(relacion.ParentColumns(i)))))
             End If
+            MyBase.DataSource = New DataView(relacion.ChildTable) With {.RowFilter = filtro}
             AplicaFiltro()
+        End Sub
+
+        Private Shared Function Condicion(ByVal Campo As String, ByVal v As Object) As String
+            If IsDBNull(v) Then Return "[" & Campo & "] IS NULL"
+            If TypeOf v Is String Then Return "[" & Campo & "] = '" & CStr(v).Replace("'", "''") & "'"
+            If TypeOf v Is Date Then Return "[" & Campo & "] = #" & CDate(v).ToString("MM/dd/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#"
+            Return "[" & Campo & "] = " & Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        ' A line added while bound to a parent row takes the parent's key, as a related view does.
+        Private Sub LineaNueva(ByVal sender As Object, ByVal e As DataTableNewRowEventArgs)
+            If drvPadre Is Nothing OrElse Not sMiembro.Contains(".") Then Exit Sub
+            Dim relacion As DataRelation = CType(oOrigen, DataSet).Relations(sMiembro.Substring(sMiembro.LastIndexOf("."c) + 1))
+            If relacion.ChildTable IsNot e.Row.Table Then Exit Sub
+            For i As Integer = 0 To relacion.ChildColumns.Length - 1
+                If IsDBNull(e.Row(relacion.ChildColumns(i))) Then e.Row(relacion.ChildColumns(i)) = drvPadre.Row(relacion.ParentColumns(i))
+            Next
         End Sub
 
         Protected Overrides Sub OnBindingContextChanged(ByVal e As EventArgs)
@@ -554,7 +582,7 @@ Namespace C1.Win.C1TrueDBGrid
 
         Friend ReadOnly Property FilasDatos As Integer
             Get
-                Return MyBase.Rows.Count - If(NewRowIndex >= 0, 1, 0)
+                Return MyBase.Rows.Count
             End Get
         End Property
 
@@ -564,14 +592,10 @@ Namespace C1.Win.C1TrueDBGrid
             End Get
         End Property
 
+        ' The new row is kept here, not by the DataGridView: going one past the last row adds a
+        ' pending row to the view, committed when the user leaves it and dropped if nothing was typed.
         Public Property AllowAddNew As Boolean
-            Get
-                Return AllowUserToAddRows
-            End Get
-            Set(ByVal v As Boolean)
-                AllowUserToAddRows = v
-            End Set
-        End Property
+        Private bFilaNuevaTocada As Boolean
 
         Public Property AllowDelete As Boolean
             Get
@@ -588,9 +612,23 @@ Namespace C1.Win.C1TrueDBGrid
                 Return CurrentCell.RowIndex
             End Get
             Set(ByVal v As Integer)
+                If Not TerminaEdicion() Then Exit Property
+                If v = MyBase.Rows.Count AndAlso AllowAddNew AndAlso Vista IsNot Nothing Then
+                    If AddNewMode = AddNewModeEnum.AddNewCurrent Then Exit Property
+                    If CurrentRow IsNot Nothing Then
+                        Dim a As New DataGridViewCellCancelEventArgs(CurrentCell.ColumnIndex, CurrentRow.Index)
+                        OnRowValidating(a)
+                        If a.Cancel Then Exit Property
+                    End If
+                    bFilaNuevaTocada = False
+                    Dim nueva As DataRowView = Vista.AddNew()
+                    For Each dc As C1DataColumn In colColumnas.Lista
+                        If dc.DefaultValue IsNot Nothing AndAlso dc.DataField <> "" Then nueva(dc.DataField) = dc.DefaultValue
+                    Next
+                End If
                 If v < 0 OrElse v >= MyBase.Rows.Count Then Exit Property
                 Dim c As Integer = If(CurrentCell Is Nothing, PrimeraVisible(), CurrentCell.ColumnIndex)
-                If c >= 0 Then CurrentCell = MyBase.Rows(v).Cells(c)
+                If c >= 0 AndAlso Not (CurrentCell IsNot Nothing AndAlso CurrentCell.RowIndex = v) Then CurrentCell = MyBase.Rows(v).Cells(c)
             End Set
         End Property
 
@@ -601,9 +639,10 @@ Namespace C1.Win.C1TrueDBGrid
             End Get
             Set(ByVal v As Integer)
                 If v < 0 OrElse v >= MyBase.Columns.Count OrElse Not MyBase.Columns(v).Visible Then Exit Property
+                If CurrentCell IsNot Nothing AndAlso CurrentCell.ColumnIndex <> v AndAlso Not TerminaEdicion() Then Exit Property
                 If CurrentCell Is Nothing Then
                     If MyBase.Rows.Count > 0 Then CurrentCell = MyBase.Rows(0).Cells(v)
-                Else
+                ElseIf CurrentCell.ColumnIndex <> v Then
                     CurrentCell = MyBase.Rows(CurrentCell.RowIndex).Cells(v)
                 End If
             End Set
@@ -623,8 +662,8 @@ Namespace C1.Win.C1TrueDBGrid
             Set(ByVal v As Boolean)
                 If v Then
                     If CurrentCell IsNot Nothing AndAlso Not IsCurrentCellInEditMode Then BeginEdit(False)
-                ElseIf IsCurrentCellInEditMode Then
-                    EndEdit()
+                Else
+                    TerminaEdicion()
                 End If
             End Set
         End Property
@@ -665,21 +704,20 @@ Namespace C1.Win.C1TrueDBGrid
         Public ReadOnly Property AddNewMode As AddNewModeEnum
             Get
                 If CurrentRow Is Nothing Then Return AddNewModeEnum.NoAddNew
-                If CurrentRow.IsNewRow Then Return AddNewModeEnum.AddNewCurrent
                 Dim drv As DataRowView = TryCast(CurrentRow.DataBoundItem, DataRowView)
-                If drv IsNot Nothing AndAlso drv.IsNew Then Return AddNewModeEnum.AddNewPending
+                If drv IsNot Nothing AndAlso drv.IsNew Then Return If(bFilaNuevaTocada OrElse IsCurrentCellDirty, AddNewModeEnum.AddNewPending, AddNewModeEnum.AddNewCurrent)
                 Return AddNewModeEnum.NoAddNew
             End Get
         End Property
 
         ''' <summary>Removes the current row; a pending new row is dropped. BeforeDelete is not raised.</summary>
         Public Sub Delete()
-            If CurrentRow Is Nothing OrElse CurrentRow.IsNewRow Then Exit Sub
+            If CurrentRow Is Nothing Then Exit Sub
             Dim drv As DataRowView = TryCast(CurrentRow.DataBoundItem, DataRowView)
             If drv Is Nothing Then Exit Sub
             If IsCurrentCellInEditMode Then CancelEdit()
             If drv.IsNew Then
-                BindingContext(MyBase.DataSource, MyBase.DataMember).CancelCurrentEdit()
+                drv.CancelEdit()
             Else
                 drv.Delete()
             End If
@@ -743,41 +781,87 @@ Namespace C1.Win.C1TrueDBGrid
             MyBase.OnCellBeginEdit(e)
         End Sub
 
-        Protected Overrides Sub OnCellValidating(ByVal e As DataGridViewCellValidatingEventArgs)
-            cColumnaActualizada = Nothing
-            Dim dc As C1DisplayColumn = DisplayDe(e.ColumnIndex)
-            If dc IsNot Nothing AndAlso IsCurrentCellInEditMode AndAlso IsCurrentCellDirty Then
-                Dim anterior As Object = MyBase.Rows(e.RowIndex).Cells(e.ColumnIndex).Value
+        ' Ends the current cell's edit as C1 does: BeforeColUpdate (Cancel keeps the old value),
+        ' the value goes into the row, then AfterColUpdate. Returns False when the edit cannot end.
+        Private bTerminandoEdicion As Boolean
+
+        Friend Function TerminaEdicion() As Boolean
+            If Not IsCurrentCellInEditMode OrElse bTerminandoEdicion Then Return True
+            bTerminandoEdicion = True
+            Try
+                Dim celda As DataGridViewCell = CurrentCell
+                Dim dc As C1DisplayColumn = DisplayDe(celda.ColumnIndex)
+                Dim cambiada As Boolean = EditingControl IsNot Nothing AndAlso
+                    (IsCurrentCellDirty OrElse EditingControl.Text <> Convert.ToString(celda.FormattedValue))
+                If dc Is Nothing OrElse Not cambiada Then Return EndEdit()
+                Dim anterior As Object = celda.Value
                 Dim a As New BeforeColUpdateEventArgs(dc, If(anterior Is Nothing, DBNull.Value, anterior))
                 OnBeforeColUpdate(a)
-                If a.Cancel Then
-                    CancelEdit()
-                Else
-                    cColumnaActualizada = dc.DataColumn
-                End If
-            End If
+                If a.Cancel Then Return CancelEdit()
+                If CType(celda.OwningRow.DataBoundItem, DataRowView).IsNew Then bFilaNuevaTocada = True
+                If Not EndEdit() Then Return False
+                OnAfterColUpdate(New ColEventArgs(dc))
+                Return True
+            Finally
+                bTerminandoEdicion = False
+            End Try
+        End Function
+
+        Protected Overrides Sub OnCellValidating(ByVal e As DataGridViewCellValidatingEventArgs)
+            If Not TerminaEdicion() Then e.Cancel = True
             MyBase.OnCellValidating(e)
         End Sub
 
-        Protected Overrides Sub OnCellValidated(ByVal e As DataGridViewCellEventArgs)
-            MyBase.OnCellValidated(e)
-            If cColumnaActualizada IsNot Nothing Then
-                Dim c As C1DataColumn = cColumnaActualizada
-                cColumnaActualizada = Nothing
-                OnAfterColUpdate(New ColEventArgs(Mostrada(c)))
-            End If
-        End Sub
-
         Protected Overrides Sub OnRowValidating(ByVal e As DataGridViewCellCancelEventArgs)
-            If e.RowIndex >= 0 AndAlso e.RowIndex < MyBase.Rows.Count AndAlso Not MyBase.Rows(e.RowIndex).IsNewRow Then
+            If e.RowIndex >= 0 AndAlso e.RowIndex < MyBase.Rows.Count Then
                 Dim drv As DataRowView = TryCast(MyBase.Rows(e.RowIndex).DataBoundItem, DataRowView)
-                If drv IsNot Nothing AndAlso (drv.IsNew OrElse drv.IsEdit) Then
+                If drv IsNot Nothing AndAlso drv.IsNew AndAlso Not bFilaNuevaTocada Then
+                    ' Nothing was typed in the new row: it goes away once the grid has left it.
+                    BeginInvoke(New MethodInvoker(Sub() If drv.IsNew AndAlso Not bFilaNuevaTocada Then drv.CancelEdit()))
+                ElseIf drv IsNot Nothing AndAlso (drv.IsNew OrElse drv.IsEdit) Then
                     Dim a As New CancelEventArgs
                     OnBeforeUpdate(a)
-                    e.Cancel = a.Cancel
+                    e.Cancel = a.Cancel OrElse Not CommitFila(drv)
                 End If
             End If
             MyBase.OnRowValidating(e)
+        End Sub
+
+        ' Leaving the grid ends the cell's edit and updates the current row, as moving to another row does.
+        Protected Overrides Sub OnValidating(ByVal e As System.ComponentModel.CancelEventArgs)
+            If Not TerminaEdicion() Then e.Cancel = True
+            If Not e.Cancel AndAlso CurrentRow IsNot Nothing Then
+                Dim a As New DataGridViewCellCancelEventArgs(If(CurrentCell Is Nothing, 0, CurrentCell.ColumnIndex), CurrentRow.Index)
+                OnRowValidating(a)
+                e.Cancel = a.Cancel
+            End If
+            MyBase.OnValidating(e)
+        End Sub
+
+        ' Commits the row's edit into the table; a data error (a constraint) keeps the user on it.
+        Private Function CommitFila(Optional ByVal drv As DataRowView = Nothing) As Boolean
+            If drv Is Nothing AndAlso CurrentRow IsNot Nothing Then drv = TryCast(CurrentRow.DataBoundItem, DataRowView)
+            If drv Is Nothing OrElse Not (drv.IsNew OrElse drv.IsEdit) Then Return True
+            Try
+                drv.EndEdit()
+                bFilaNuevaTocada = False
+                Return True
+            Catch ex As Exception
+                Dim a As New ErrorEventArgs(ex)
+                OnError(a)
+                If Not a.Handled Then MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+                Return False
+            End Try
+        End Function
+
+        Protected Overrides Sub OnCellValueChanged(ByVal e As DataGridViewCellEventArgs)
+            If e.RowIndex >= 0 AndAlso e.RowIndex < MyBase.Rows.Count AndAlso TypeOf MyBase.Rows(e.RowIndex).DataBoundItem Is DataRowView AndAlso CType(MyBase.Rows(e.RowIndex).DataBoundItem, DataRowView).IsNew Then bFilaNuevaTocada = True
+            MyBase.OnCellValueChanged(e)
+        End Sub
+
+        Protected Overrides Sub OnCurrentCellDirtyStateChanged(ByVal e As EventArgs)
+            If IsCurrentCellDirty AndAlso CurrentRow IsNot Nothing AndAlso TypeOf CurrentRow.DataBoundItem Is DataRowView AndAlso CType(CurrentRow.DataBoundItem, DataRowView).IsNew Then bFilaNuevaTocada = True
+            MyBase.OnCurrentCellDirtyStateChanged(e)
         End Sub
 
         Protected Overrides Sub OnUserDeletingRow(ByVal e As DataGridViewRowCancelEventArgs)
@@ -805,13 +889,6 @@ Namespace C1.Win.C1TrueDBGrid
             OnError(a)
             If Not a.Handled Then MsgBox(e.Exception.Message, MsgBoxStyle.Exclamation)
             e.ThrowException = False
-        End Sub
-
-        Protected Overrides Sub OnDefaultValuesNeeded(ByVal e As DataGridViewRowEventArgs)
-            For Each c As C1DataColumn In colColumnas.Lista
-                If c.DefaultValue IsNot Nothing AndAlso c.Columna.Index >= 0 Then e.Row.Cells(c.Columna.Index).Value = c.DefaultValue
-            Next
-            MyBase.OnDefaultValuesNeeded(e)
         End Sub
 
         Protected Overrides Sub OnEditingControlShowing(ByVal e As DataGridViewEditingControlShowingEventArgs)

@@ -19,13 +19,14 @@ Public Class FormularioPedido
 
     ''' <summary>TagNumero replaces the key field's tag (for SIG and the like); Permiso and Usuario go to clCyveZo.</summary>
     Public Sub New(Optional ByVal TagNumero As String = "NBD:Numero|IND:1|CIN:S",
-                   Optional ByVal Permiso As String = "", Optional ByVal Usuario As Long = 0)
+                   Optional ByVal Permiso As String = "", Optional ByVal Usuario As Long = 0,
+                   Optional ByVal SinInicializar As String = "")
         KeyPreview = True
         ClientSize = New Size(640, 400)
         txtNumero.Tag = TagNumero
         txtCliente.Tag = "NBD:Cliente|IND:2|BCO:SNO|SOB:Cliente"
         chkUrgente.Tag = "NBD:Urgente|IND:3"
-        txtNotas.Tag = "NBD:Notas|IND:4"
+        txtNotas.Tag = "NBD:Notas|IND:4|VIN:nota"
         txtClave.Tag = "NBD:Clave|IND:5|GE:S"
         Rejilla.Tag = "LIN:PedidoLineas|CREC:Numero|CREL:Numero|IND:6"
         CType(Rejilla, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -43,11 +44,11 @@ Public Class FormularioPedido
         CType(Rejilla, System.ComponentModel.ISupportInitialize).EndInit()
         Controls.AddRange(New Control() {Estado, txtNumero, txtCliente, chkUrgente, txtNotas, txtClave, Rejilla})
         For Each f As Integer In {1, 3, 4, 6, 7, 8}
-            Dim b As New TsBoton With {.Name = "F" & f, .Text = "F" & f, .Tag = "FUN:" & f, .Location = New Point(10 + (f - 1) * 70, 360), .Width = 65}
+            Dim b As New TsBoton With {.Name = "F" & f, .Text = "F" & f, .Tag = "FUN:" & f & If(f = 7, "|ACC:ELIMINA", ""), .Location = New Point(10 + (f - 1) * 70, 360), .Width = 65}
             Teclas(f) = b
             Controls.Add(b)
         Next
-        Cabecera = New clCyveZo(Me, "Pedidos", Conexion(), False, "", "", "", Permiso, Usuario)
+        Cabecera = New clCyveZo(Me, "Pedidos", Conexion(), False, "", "", SinInicializar, Permiso, Usuario)
         Cabecera.Estado = "S/I"
     End Sub
 
@@ -64,9 +65,65 @@ Public Class FormularioPedido
         Bombea()
     End Sub
 
-    ''' <summary>A function key pressed and released on the form.</summary>
-    Public Sub Pulsa(ByVal Tecla As Keys)
-        SendKeys.SendWait("{" & Tecla.ToString().ToUpper() & "}")
+End Class
+
+''' <summary>Keyboard and mouse as a user gives them to a shown form.</summary>
+Public Module Usuario
+
+    ''' <summary>
+    ''' A key pressed and released on the focused control, delivered as the message loop delivers
+    ''' it: PreProcessMessage first (the form sees it with KeyPreview), then the control itself.
+    ''' </summary>
+    Public Sub Tecla(ByVal Codigo As Keys, Optional ByVal Caracter As Char = Nothing)
+        Dim c As Control = Enfocado()
+        Entrega(c, &H100, CInt(Codigo))
+        If Caracter <> Nothing Then Entrega(Enfocado(), &H102, AscW(Caracter))
+        Entrega(Enfocado(), &H101, CInt(Codigo))
         Bombea()
     End Sub
-End Class
+
+    ''' <summary>The control that has the focus in the active form.</summary>
+    Public Function Enfocado() As Control
+        Dim c As Control = Form.ActiveForm
+        If c Is Nothing Then c = Application.OpenForms.Cast(Of Form).Last(Function(x) x.Visible)
+        Do While TypeOf c Is ContainerControl AndAlso CType(c, ContainerControl).ActiveControl IsNot Nothing
+            c = CType(c, ContainerControl).ActiveControl
+        Loop
+        Return c
+    End Function
+
+    Private Sub Entrega(ByVal c As Control, ByVal Msg As Integer, ByVal Parametro As Integer)
+        Dim m As Message = Message.Create(c.Handle, Msg, New IntPtr(Parametro), IntPtr.Zero)
+        If Not c.PreProcessMessage(m) Then Mensaje(c, m)
+    End Sub
+
+    ''' <summary>A press and release of the left button over a control, as the window system sends them.</summary>
+    Public Sub Clic(ByVal c As Control, Optional ByVal SaleAntesDeSoltar As Boolean = False)
+        Mensaje(c, &H201)
+        If SaleAntesDeSoltar Then Mensaje(c, &H2A3)
+        Mensaje(c, &H202)
+        Bombea()
+    End Sub
+
+    Private Sub Mensaje(ByVal c As Control, ByVal Msg As Integer)
+        Mensaje(c, Message.Create(c.Handle, Msg, IntPtr.Zero, IntPtr.Zero))
+    End Sub
+
+    Private Sub Mensaje(ByVal c As Control, ByVal m As Message)
+        Dim wp = GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim args() As Object = {m}
+        wp.Invoke(c, args)
+    End Sub
+
+    ''' <summary>Types a text into a grid cell: the cell becomes current, is edited and left dirty.</summary>
+    Public Sub EscribeCelda(ByVal g As TSRejilla, ByVal Fila As Integer, ByVal Columna As Integer, ByVal Texto As String)
+        If Not g.Focused Then g.Focus()
+        Bombea()
+        g.Row = Fila
+        g.Col = Columna
+        g.EditActive = True
+        g.EditingControl.Text = Texto
+        g.NotifyCurrentCellDirty(True)
+        Bombea()
+    End Sub
+End Module
