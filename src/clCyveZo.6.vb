@@ -61,9 +61,8 @@ Partial Public Class clCyveZo
                 Case "4", "SELECCIONA"
                     Try
                         Dim sTipoControl As String = cControlActivo.GetType.ToString
-                        ' This compares the type's full name as text, so the grid class must stay
-                        ' in the CyveZo namespace.
-                        If sTipoControl = "CyveZo.TSRejilla" Then
+                        ' The type's full name is compared in upper case, as the other files do.
+                        If sTipoControl.ToUpper = "CYVEZO.TSREJILLA" Then
                             tRejilla = cControlActivo
                             If Not tRejilla.Splits(0).DisplayColumns(tRejilla.Col).Locked Then
                                 ' sNombreVentanas is pipe-delimited. Wrapping the field in pipes
@@ -168,7 +167,7 @@ Partial Public Class clCyveZo
             ' move run only when FuerzaAntesActualizar returns False.
             If sAccionTecla = "4" Or sAccionTecla = "SELECCIONA" Then
 
-                If cControlActivo.GetType.ToString = "CyveZo.TSRejilla" Then
+                If cControlActivo.GetType.ToString.ToUpper = "CYVEZO.TSREJILLA" Then
                     If Not tRejilla.Splits(0).DisplayColumns(tRejilla.Col).Locked Then
                         If InStr(sNombreVentanas, "|" & tRejilla.Splits(0).DisplayColumns(tRejilla.Col).DataColumn.DataField & "|") Then
                             If Not tRejilla.FuerzaAntesActualizar(tRejilla.Splits(0).DisplayColumns(tRejilla.Col).DataColumn) Then

@@ -106,6 +106,13 @@ Namespace C1.Win.C1Input
             KeyPreview = True
         End Sub
 
+        ' Like a list, it opens without taking the focus from its owner.
+        Protected Overrides ReadOnly Property ShowWithoutActivation As Boolean
+            Get
+                Return True
+            End Get
+        End Property
+
         Friend Sub LanzaOpen()
             RaiseEvent Open(Me, EventArgs.Empty)
         End Sub

@@ -632,14 +632,23 @@ Namespace C1.Win.C1TrueDBGrid
             End Set
         End Property
 
+        ' The column stays current while no row is shown (a filter that leaves no rows).
+        Private iCol As Integer
+
+        Protected Overrides Sub OnCurrentCellChanged(ByVal e As EventArgs)
+            If CurrentCell IsNot Nothing Then iCol = CurrentCell.ColumnIndex
+            MyBase.OnCurrentCellChanged(e)
+        End Sub
+
         Public Property Col As Integer
             Get
-                If CurrentCell Is Nothing Then Return 0
+                If CurrentCell Is Nothing Then Return iCol
                 Return CurrentCell.ColumnIndex
             End Get
             Set(ByVal v As Integer)
                 If v < 0 OrElse v >= MyBase.Columns.Count OrElse Not MyBase.Columns(v).Visible Then Exit Property
                 If CurrentCell IsNot Nothing AndAlso CurrentCell.ColumnIndex <> v AndAlso Not TerminaEdicion() Then Exit Property
+                iCol = v
                 If CurrentCell Is Nothing Then
                     If MyBase.Rows.Count > 0 Then CurrentCell = MyBase.Rows(0).Cells(v)
                 ElseIf CurrentCell.ColumnIndex <> v Then

@@ -152,6 +152,15 @@ Public Class Dialogos
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If f.Modal AndAlso f.Visible AndAlso Not vistos.Contains(f) Then
                 vistos.Add(f)
+                Dim ventana As Form = f
+                Dim alOcultar As EventHandler = Nothing
+                alOcultar = Sub(s, e2)
+                                If Not ventana.Visible Then
+                                    vistos.Remove(ventana)
+                                    RemoveHandler ventana.VisibleChanged, alOcultar
+                                End If
+                            End Sub
+                AddHandler ventana.VisibleChanged, alOcultar
                 Mensajes.Add(Texto(f))
                 If Environment.GetEnvironmentVariable("CYVEZO_VER_DIALOGOS") <> "" Then Console.Error.WriteLine("[dialogo] " & f.Text & ": " & Texto(f))
                 If respuestas.Count > 0 Then

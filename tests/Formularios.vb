@@ -24,9 +24,9 @@ Public Class FormularioPedido
         KeyPreview = True
         ClientSize = New Size(640, 400)
         txtNumero.Tag = TagNumero
-        txtCliente.Tag = "NBD:Cliente|IND:2|BCO:SNO|SOB:Cliente"
+        txtCliente.Tag = "NBD:Cliente|IND:2|BCO:O|SOB:Cliente"
         chkUrgente.Tag = "NBD:Urgente|IND:3"
-        txtNotas.Tag = "NBD:Notas|IND:4|VIN:nota"
+        txtNotas.Tag = "NBD:Notas|IND:4|VIN:nota|BCO:N"
         txtClave.Tag = "NBD:Clave|IND:5|GE:S"
         Rejilla.Tag = "LIN:PedidoLineas|CREC:Numero|CREL:Numero|IND:6"
         CType(Rejilla, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -50,6 +50,11 @@ Public Class FormularioPedido
         Next
         Cabecera = New clCyveZo(Me, "Pedidos", Conexion(), False, "", "", SinInicializar, Permiso, Usuario)
         Cabecera.Estado = "S/I"
+    End Sub
+
+    ''' <summary>The activation a window manager sends when the form comes to the front (Xvfb runs none).</summary>
+    Public Sub Activa()
+        OnActivated(EventArgs.Empty)
     End Sub
 
     ''' <summary>Focus to a control as a click or Tab would, running the Validating of the one that leaves.</summary>
@@ -84,8 +89,9 @@ Public Module Usuario
 
     ''' <summary>The control that has the focus in the active form.</summary>
     Public Function Enfocado() As Control
-        Dim c As Control = Form.ActiveForm
-        If c Is Nothing Then c = Application.OpenForms.Cast(Of Form).Last(Function(x) x.Visible)
+        Dim c As Control = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
+        If c Is Nothing Then c = Form.ActiveForm
+        If c Is Nothing Then c = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible)
         Do While TypeOf c Is ContainerControl AndAlso CType(c, ContainerControl).ActiveControl IsNot Nothing
             c = CType(c, ContainerControl).ActiveControl
         Loop
@@ -93,6 +99,7 @@ Public Module Usuario
     End Function
 
     Private Sub Entrega(ByVal c As Control, ByVal Msg As Integer, ByVal Parametro As Integer)
+        If c Is Nothing Then Exit Sub
         Dim m As Message = Message.Create(c.Handle, Msg, New IntPtr(Parametro), IntPtr.Zero)
         If Not c.PreProcessMessage(m) Then Mensaje(c, m)
     End Sub
@@ -127,3 +134,28 @@ Public Module Usuario
         Bombea()
     End Sub
 End Module
+
+''' <summary>A lookup window as a host writes one: a TSRejilla named tdRejilla, a search box and Aceptar.</summary>
+Public Class VentanaBusqueda
+    Inherits Form
+
+    Public tdRejilla As New TSRejilla With {.Name = "tdRejilla", .Location = New Point(5, 30), .Size = New Size(300, 150)}
+    Public tbBusqueda As New TextBox With {.Name = "tbBusqueda", .Location = New Point(5, 5)}
+    Public Aceptar As New Button With {.Name = "Aceptar", .Text = "Aceptar", .Location = New Point(5, 185)}
+
+    Public Sub New()
+        KeyPreview = True
+        Controls.AddRange(New Control() {tbBusqueda, tdRejilla, Aceptar})
+    End Sub
+End Class
+
+''' <summary>The same window shown as the list of a dropdown.</summary>
+Public Class VentanaDesplegable
+    Inherits C1.Win.C1Input.DropDownForm
+
+    Public tdRejilla As New TSRejilla With {.Name = "tdRejilla", .Dock = DockStyle.Fill}
+
+    Public Sub New()
+        Controls.Add(tdRejilla)
+    End Sub
+End Class
