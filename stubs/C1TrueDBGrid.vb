@@ -98,7 +98,15 @@ Namespace C1.Win.C1TrueDBGrid
                     Grid.EditingControl.Text = If(v Is Nothing OrElse IsDBNull(v), "", v.ToString)
                     Grid.NotifyCurrentCellDirty(True)
                 ElseIf Grid IsNot Nothing AndAlso Grid.CurrentRow IsNot Nothing Then
-                    Grid.CurrentRow.Cells(Columna.Index).Value = If(v Is Nothing, DBNull.Value, v)
+                    ' Outside an edit the value waits in the row's edit until the row is updated.
+                    Dim drv As DataRowView = TryCast(Grid.CurrentRow.DataBoundItem, DataRowView)
+                    If drv Is Nothing Then
+                        Grid.CurrentRow.Cells(Columna.Index).Value = If(v Is Nothing, DBNull.Value, v)
+                    Else
+                        drv.BeginEdit()
+                        drv(DataField) = If(v Is Nothing, DBNull.Value, v)
+                        Grid.InvalidateRow(Grid.CurrentRow.Index)
+                    End If
                 End If
             End Set
         End Property
@@ -393,6 +401,7 @@ Namespace C1.Win.C1TrueDBGrid
             AutoGenerateColumns = False
             AllowUserToAddRows = False
             AllowUserToDeleteRows = False
+            EditMode = DataGridViewEditMode.EditProgrammatically
         End Sub
 
         Friend ReadOnly Property BaseColumns As DataGridViewColumnCollection
@@ -613,13 +622,15 @@ Namespace C1.Win.C1TrueDBGrid
             End Get
             Set(ByVal v As Integer)
                 If Not TerminaEdicion() Then Exit Property
-                If v = MyBase.Rows.Count AndAlso AllowAddNew AndAlso Vista IsNot Nothing Then
-                    If AddNewMode = AddNewModeEnum.AddNewCurrent Then Exit Property
-                    If CurrentRow IsNot Nothing Then
-                        Dim a As New DataGridViewCellCancelEventArgs(CurrentCell.ColumnIndex, CurrentRow.Index)
-                        OnRowValidating(a)
-                        If a.Cancel Then Exit Property
-                    End If
+                Dim alNuevo As Boolean = v = MyBase.Rows.Count AndAlso AllowAddNew AndAlso Vista IsNot Nothing
+                If alNuevo AndAlso AddNewMode = AddNewModeEnum.AddNewCurrent Then Exit Property
+                ' Leaving a row updates it first (BeforeUpdate, then the commit).
+                If CurrentRow IsNot Nothing AndAlso v <> CurrentRow.Index Then
+                    Dim a As New DataGridViewCellCancelEventArgs(CurrentCell.ColumnIndex, CurrentRow.Index)
+                    OnRowValidating(a)
+                    If a.Cancel Then Exit Property
+                End If
+                If alNuevo Then
                     bFilaNuevaTocada = False
                     Dim nueva As DataRowView = Vista.AddNew()
                     For Each dc As C1DataColumn In colColumnas.Lista
@@ -827,7 +838,7 @@ Namespace C1.Win.C1TrueDBGrid
                 If drv IsNot Nothing AndAlso drv.IsNew AndAlso Not bFilaNuevaTocada Then
                     ' Nothing was typed in the new row: it goes away once the grid has left it.
                     BeginInvoke(New MethodInvoker(Sub() If drv.IsNew AndAlso Not bFilaNuevaTocada Then drv.CancelEdit()))
-                ElseIf drv IsNot Nothing AndAlso (drv.IsNew OrElse drv.IsEdit) Then
+                ElseIf drv IsNot Nothing AndAlso Cambiada(drv) Then
                     Dim a As New CancelEventArgs
                     OnBeforeUpdate(a)
                     e.Cancel = a.Cancel OrElse Not CommitFila(drv)
@@ -845,6 +856,58 @@ Namespace C1.Win.C1TrueDBGrid
                 e.Cancel = a.Cancel
             End If
             MyBase.OnValidating(e)
+        End Sub
+
+        ' A new row, or one whose proposed values differ from its current ones.
+        Private Shared Function Cambiada(ByVal drv As DataRowView) As Boolean
+            If drv.IsNew Then Return True
+            If Not drv.IsEdit OrElse Not drv.Row.HasVersion(DataRowVersion.Proposed) Then Return False
+            If Not drv.Row.HasVersion(DataRowVersion.Current) Then Return True
+            For Each c As DataColumn In drv.Row.Table.Columns
+                If Not Object.Equals(drv.Row(c, DataRowVersion.Proposed), drv.Row(c, DataRowVersion.Current)) Then Return True
+            Next
+            Return False
+        End Function
+
+        ' Keys reach OnKeyDown, OnKeyPress and OnKeyUp (where a derived grid may take them) before the
+        ' grid acts on them: it does not start an edit by itself.
+        Protected Overrides Function ProcessKeyEventArgs(ByRef m As Message) As Boolean
+            Select Case m.Msg
+                Case &H100
+                    Dim e As New KeyEventArgs(CType(m.WParam.ToInt32(), Keys) Or ModifierKeys)
+                    OnKeyDown(e)
+                    Return e.Handled
+                Case &H102
+                    Dim e As New KeyPressEventArgs(ChrW(m.WParam.ToInt32()))
+                    OnKeyPress(e)
+                    Return e.Handled
+                Case &H101
+                    Dim e As New KeyEventArgs(CType(m.WParam.ToInt32(), Keys) Or ModifierKeys)
+                    OnKeyUp(e)
+                    Return e.Handled
+            End Select
+            Return MyBase.ProcessKeyEventArgs(m)
+        End Function
+
+        ' The grid moves with the arrows, Tab and paging keys; typing and Enter are left to OnKeyPress
+        ' and to the form.
+        Protected Overrides Function ProcessDataGridViewKey(ByVal e As KeyEventArgs) As Boolean
+            Select Case e.KeyCode
+                Case Keys.Up, Keys.Down, Keys.Left, Keys.Right, Keys.Tab, Keys.Home, Keys.End, Keys.PageUp, Keys.PageDown, Keys.F2, Keys.Escape
+                    Return MyBase.ProcessDataGridViewKey(e)
+            End Select
+            Return False
+        End Function
+
+        ' Typing on the current cell starts editing it with the key typed, unless a handler took the key.
+        Protected Overrides Sub OnKeyPress(ByVal e As KeyPressEventArgs)
+            MyBase.OnKeyPress(e)
+            If e.Handled OrElse Char.IsControl(e.KeyChar) OrElse CurrentCell Is Nothing OrElse IsCurrentCellInEditMode OrElse CurrentCell.ReadOnly Then Exit Sub
+            If BeginEdit(True) AndAlso CajaEdicion IsNot Nothing Then
+                CajaEdicion.Text = e.KeyChar.ToString
+                CajaEdicion.SelectionStart = 1
+                e.Handled = True
+            End If
         End Sub
 
         ' Commits the row's edit into the table; a data error (a constraint) keeps the user on it.
