@@ -11,7 +11,7 @@ Partial Public Class clCyveZo
     ''' </summary>
     Private Sub Formulario_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
         Try
-            bMayusculasPulsada = e.KeyCode = Keys.ShiftKey
+            If e.KeyCode = Keys.ShiftKey Then bMayusculasPulsada = True
 
             Select Case e.KeyCode
                 Case Keys.F1

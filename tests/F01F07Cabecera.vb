@@ -19,6 +19,8 @@ Public Class F01F07Cabecera
         Datos()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
+                 ' F17: the base form knows its clCyveZo.
+                 Assert.Same(f.Cabecera, f.clCabecera)
                  ' F1: S/I clears and locks all but the key, TabIndex follows IND, MaxLength the schema.
                  Assert.Equal("Estado: Sin Información", f.Estado.Text)
                  Assert.False(f.txtNumero.ReadOnly)

@@ -20,12 +20,12 @@ Public Class FormularioPedido
     ''' <summary>TagNumero replaces the key field's tag (for SIG and the like); Permiso and Usuario go to clCyveZo.</summary>
     Public Sub New(Optional ByVal TagNumero As String = "NBD:Numero|IND:1|CIN:S",
                    Optional ByVal Permiso As String = "", Optional ByVal Usuario As Long = 0,
-                   Optional ByVal SinInicializar As String = "")
+                   Optional ByVal SinInicializar As String = "", Optional ByVal Extra As Control = Nothing)
         KeyPreview = True
         ClientSize = New Size(640, 400)
         txtNumero.Tag = TagNumero
         txtCliente.Tag = "NBD:Cliente|IND:2|BCO:O|SOB:Cliente"
-        chkUrgente.Tag = "NBD:Urgente|IND:3"
+        chkUrgente.Tag = "NBD:Urgente|IND:3|USC:0"
         txtNotas.Tag = "NBD:Notas|IND:4|VIN:nota|BCO:N"
         txtClave.Tag = "NBD:Clave|IND:5|GE:S"
         Rejilla.Tag = "LIN:PedidoLineas|CREC:Numero|CREL:Numero|IND:6"
@@ -48,6 +48,7 @@ Public Class FormularioPedido
             Teclas(f) = b
             Controls.Add(b)
         Next
+        If Extra IsNot Nothing Then Controls.Add(Extra)
         Cabecera = New clCyveZo(Me, "Pedidos", Conexion(), False, "", "", SinInicializar, Permiso, Usuario)
         Cabecera.Estado = "S/I"
     End Sub
@@ -79,11 +80,13 @@ Public Module Usuario
     ''' A key pressed and released on the focused control, delivered as the message loop delivers
     ''' it: PreProcessMessage first (the form sees it with KeyPreview), then the control itself.
     ''' </summary>
-    Public Sub Tecla(ByVal Codigo As Keys, Optional ByVal Caracter As Char = Nothing)
+    Public Sub Tecla(ByVal Codigo As Keys, Optional ByVal Caracter As Char = Nothing, Optional ByVal ConMayusculas As Boolean = False)
+        If ConMayusculas Then Entrega(Enfocado(), &H100, CInt(Keys.ShiftKey))
         Dim c As Control = Enfocado()
         Entrega(c, &H100, CInt(Codigo))
         If Caracter <> Nothing Then Entrega(Enfocado(), &H102, AscW(Caracter))
         Entrega(Enfocado(), &H101, CInt(Codigo))
+        If ConMayusculas Then Entrega(Enfocado(), &H101, CInt(Keys.ShiftKey))
         Bombea()
     End Sub
 
