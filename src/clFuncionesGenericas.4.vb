@@ -374,7 +374,8 @@ Partial Public Class clFuncionesGenericas
                         odbcComandoUpdate.Parameters.Add("@" & CampoConocido, GetOleDbType(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType))
                         odbcComandoUpdate.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
                         odbcComandoUpdate.Parameters("@" & CampoConocido).Value = GetOleDbTypeDefaultValue(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType)
-                    ElseIf Conexion.GetType Is GetType(MySql.Data.MySqlClient.MySqlConnection) Then
+                    ElseIf Conexion.GetType Is GetType(MySql.Data.MySqlClient.MySqlConnection) AndAlso Not comandoUpdate.Parameters.Contains("@" & CampoConocido) Then
+                        ' A key that is not auto-increment is already a parameter of the SET list.
                         comandoUpdate.Parameters.Add("@" & CampoConocido, GetMySQLType(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType))
                         comandoUpdate.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
                         comandoUpdate.Parameters("@" & CampoConocido).Value = GetMySQLTypeDefaultValue(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType)
