@@ -430,8 +430,9 @@ Namespace C1.Win.C1TrueDBGrid
         Private oOrigen As Object
         Private sMiembro As String = ""
         Private cmPadre As CurrencyManager
-        Private drvPadre As DataRowView
+        Private filaPadre As DataRow
         Private sClavePadre As String = ""
+        Private sFiltroRelacion As String = ""
 
         ''' <summary>What SetDataBinding was given (the DataSet), not the view the grid shows.</summary>
         Public Shadows Property DataSource As Object
@@ -462,8 +463,8 @@ Namespace C1.Win.C1TrueDBGrid
                 End If
             End If
             If dataSource Is oOrigen AndAlso If(dataMember, "") = sMiembro AndAlso cmPadre IsNot Nothing Then
-                ' Bound again to the same lines: the view already follows the parent's row.
-                drvPadre = Nothing
+                ' Bound again to the same lines: a fresh view of the parent's current row.
+                MyBase.DataSource = Nothing
                 PadreCambiado(Nothing, EventArgs.Empty)
                 Exit Sub
             End If
@@ -489,11 +490,12 @@ Namespace C1.Win.C1TrueDBGrid
                 RemoveHandler cmPadre.ItemChanged, AddressOf PadreCambiado
                 cmPadre = Nothing
             End If
-            drvPadre = Nothing
+            filaPadre = Nothing
             Dim ds As DataSet = TryCast(oOrigen, DataSet)
             If ds Is Nothing OrElse sMiembro = "" Then
                 MyBase.DataSource = oOrigen
             ElseIf Not sMiembro.Contains(".") Then
+                sFiltroRelacion = ""
                 MyBase.DataSource = New DataView(ds.Tables(sMiembro))
             ElseIf BindingContext IsNot Nothing Then
                 ' The lines follow the current row of the parent table.
@@ -511,22 +513,24 @@ Namespace C1.Win.C1TrueDBGrid
 
         Private Sub PadreCambiado(ByVal sender As Object, ByVal e As EventArgs)
             Dim relacion As DataRelation = CType(oOrigen, DataSet).Relations(sMiembro.Substring(sMiembro.LastIndexOf("."c) + 1))
-            Dim drv As DataRowView = Nothing
-            If cmPadre.Count > 0 Then drv = TryCast(cmPadre.List(Math.Max(cmPadre.Position, 0)), DataRowView)
-            Dim clave As String = If(drv Is Nothing, "", String.Join(ChrW(1), relacion.ParentColumns.Select(Function(c) drv.Row(c).ToString)))
-            If drv IsNot Nothing AndAlso drvPadre IsNot Nothing AndAlso MyBase.DataSource IsNot Nothing AndAlso drv.Row Is drvPadre.Row AndAlso clave = sClavePadre Then Exit Sub
-            drvPadre = drv
+            Dim fila As DataRow = Nothing
+            If cmPadre.Count > 0 Then fila = CType(cmPadre.List(Math.Max(cmPadre.Position, 0)), DataRowView).Row
+            Dim clave As String = If(fila Is Nothing, "", String.Join(ChrW(1), relacion.ParentColumns.Select(Function(c) fila(c).ToString)))
+            ' Only a new parent row, or a new key in it, changes the lines shown.
+            If MyBase.DataSource IsNot Nothing AndAlso fila Is filaPadre AndAlso clave = sClavePadre Then Exit Sub
+            filaPadre = fila
             sClavePadre = clave
             MyBase.DataSource = Nothing
             RemoveHandler relacion.ChildTable.TableNewRow, AddressOf LineaNueva
             AddHandler relacion.ChildTable.TableNewRow, AddressOf LineaNueva
             ' A plain view filtered on the parent's key; new lines take the key in LineaNueva.
             Dim filtro As String = "1=0"
-            If drv IsNot Nothing Then
+            If fila IsNot Nothing Then
                 filtro = String.Join(" AND ", Enumerable.Range(0, relacion.ChildColumns.Length).Select(
-                    Function(i) Condicion(relacion.ChildColumns(i).ColumnName, drv.Row(relacion.ParentColumns(i)))))
+                    Function(i) Condicion(relacion.ChildColumns(i).ColumnName, fila(relacion.ParentColumns(i)))))
             End If
-            MyBase.DataSource = New DataView(relacion.ChildTable) With {.RowFilter = filtro}
+            sFiltroRelacion = filtro
+            MyBase.DataSource = New DataView(relacion.ChildTable)
             AplicaFiltro()
         End Sub
 
@@ -539,11 +543,11 @@ Namespace C1.Win.C1TrueDBGrid
 
         ' A line added while bound to a parent row takes the parent's key, as a related view does.
         Private Sub LineaNueva(ByVal sender As Object, ByVal e As DataTableNewRowEventArgs)
-            If drvPadre Is Nothing OrElse Not sMiembro.Contains(".") Then Exit Sub
+            If filaPadre Is Nothing OrElse Not sMiembro.Contains(".") Then Exit Sub
             Dim relacion As DataRelation = CType(oOrigen, DataSet).Relations(sMiembro.Substring(sMiembro.LastIndexOf("."c) + 1))
             If relacion.ChildTable IsNot e.Row.Table Then Exit Sub
             For i As Integer = 0 To relacion.ChildColumns.Length - 1
-                If IsDBNull(e.Row(relacion.ChildColumns(i))) Then e.Row(relacion.ChildColumns(i)) = drvPadre.Row(relacion.ParentColumns(i))
+                If IsDBNull(e.Row(relacion.ChildColumns(i))) Then e.Row(relacion.ChildColumns(i)) = filaPadre(relacion.ParentColumns(i))
             Next
         End Sub
 
@@ -561,7 +565,8 @@ Namespace C1.Win.C1TrueDBGrid
         Friend Sub AplicaFiltro()
             Dim v As DataView = Vista
             If v Is Nothing Then Exit Sub
-            Dim filtro As String = ""
+            ' The filter bar narrows the rows of the relation (if any).
+            Dim filtro As String = sFiltroRelacion
             If bFilterBar Then
                 For Each c As C1DataColumn In colColumnas.Lista
                     If c.FilterText <> "" AndAlso c.DataField <> "" Then
