@@ -126,8 +126,14 @@ Public Class F01F07Cabecera
         Datos()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
+                 Dim vetar As Boolean = True
+                 AddHandler f.Cabecera.AntesDeEliminar, Sub(ByRef cancelar As Boolean) cancelar = vetar
                  f.Escribe(f.txtNumero, "P1")
                  f.Enfoca(f.txtNotas)
+                 ' The host's veto comes before the question.
+                 Tecla(Keys.F7)
+                 Assert.Empty(Dialogos.Mensajes)
+                 vetar = False
                  Dialogos.Pulsa(DialogResult.No)
                  Tecla(Keys.F7)
                  Assert.Equal("Estado: Existe", f.Estado.Text)
