@@ -894,11 +894,11 @@ Namespace C1.Win.C1TrueDBGrid
             Return MyBase.ProcessKeyEventArgs(m)
         End Function
 
-        ' The grid moves with the arrows, Tab and paging keys; typing and Enter are left to OnKeyPress
-        ' and to the form.
+        ' The grid moves with the arrows, Tab and paging keys and deletes selected rows with Delete;
+        ' typing and Enter are left to OnKeyPress and to the form.
         Protected Overrides Function ProcessDataGridViewKey(ByVal e As KeyEventArgs) As Boolean
             Select Case e.KeyCode
-                Case Keys.Up, Keys.Down, Keys.Left, Keys.Right, Keys.Tab, Keys.Home, Keys.End, Keys.PageUp, Keys.PageDown, Keys.F2, Keys.Escape
+                Case Keys.Up, Keys.Down, Keys.Left, Keys.Right, Keys.Tab, Keys.Home, Keys.End, Keys.PageUp, Keys.PageDown, Keys.F2, Keys.Escape, Keys.Delete
                     Return MyBase.ProcessDataGridViewKey(e)
             End Select
             Return False

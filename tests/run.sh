@@ -10,7 +10,8 @@ dotnet build tests/cyvezo.Tests.vbproj -c Release -nologo -v q || exit 1
 bash scripts/mariadb.sh start || exit 1
 trap 'bash scripts/mariadb.sh stop' EXIT
 bash scripts/mariadb.sh load src/schema.sql tests/data/pruebas.sql || exit 1
-runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
+paquetes=$(dotnet nuget locals global-packages -l | sed "s/^global-packages: *//")
+runner=${paquetes%/}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" tests/bin/Release/net48/cyvezo.Tests.dll -noshadow -parallel none "$@" | tee /tmp/cyvezo-xunit.log
 rc=${PIPESTATUS[0]}
 # The plain closing line: N passed, N failed.
