@@ -823,7 +823,7 @@ Namespace C1.Win.C1TrueDBGrid
                 Dim a As New BeforeColUpdateEventArgs(dc, If(anterior Is Nothing, DBNull.Value, anterior))
                 OnBeforeColUpdate(a)
                 If a.Cancel Then Return CancelEdit()
-                If CType(celda.OwningRow.DataBoundItem, DataRowView).IsNew Then bFilaNuevaTocada = True
+                If EsFilaNueva(celda.OwningRow) Then bFilaNuevaTocada = True
                 If Not EndEdit() Then Return False
                 OnAfterColUpdate(New ColEventArgs(dc))
                 Return True
@@ -916,28 +916,35 @@ Namespace C1.Win.C1TrueDBGrid
         End Sub
 
         ' Commits the row's edit into the table; a data error (a constraint) keeps the user on it.
-        Private Function CommitFila(Optional ByVal drv As DataRowView = Nothing) As Boolean
-            If drv Is Nothing AndAlso CurrentRow IsNot Nothing Then drv = TryCast(CurrentRow.DataBoundItem, DataRowView)
-            If drv Is Nothing OrElse Not (drv.IsNew OrElse drv.IsEdit) Then Return True
+        Private Function CommitFila(ByVal drv As DataRowView) As Boolean
             Try
                 drv.EndEdit()
                 bFilaNuevaTocada = False
                 Return True
             Catch ex As Exception
-                Dim a As New ErrorEventArgs(ex)
-                OnError(a)
-                If Not a.Handled Then MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+                InformaError(ex)
                 Return False
             End Try
         End Function
 
+        ' A data error goes to the Error event; unhandled, its message is shown.
+        Private Sub InformaError(ByVal ex As Exception)
+            Dim a As New ErrorEventArgs(ex)
+            OnError(a)
+            If Not a.Handled Then MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+        End Sub
+
+        Private Shared Function EsFilaNueva(ByVal fila As DataGridViewRow) As Boolean
+            Return fila IsNot Nothing AndAlso TypeOf fila.DataBoundItem Is DataRowView AndAlso CType(fila.DataBoundItem, DataRowView).IsNew
+        End Function
+
         Protected Overrides Sub OnCellValueChanged(ByVal e As DataGridViewCellEventArgs)
-            If e.RowIndex >= 0 AndAlso e.RowIndex < MyBase.Rows.Count AndAlso TypeOf MyBase.Rows(e.RowIndex).DataBoundItem Is DataRowView AndAlso CType(MyBase.Rows(e.RowIndex).DataBoundItem, DataRowView).IsNew Then bFilaNuevaTocada = True
+            If e.RowIndex >= 0 AndAlso e.RowIndex < MyBase.Rows.Count AndAlso EsFilaNueva(MyBase.Rows(e.RowIndex)) Then bFilaNuevaTocada = True
             MyBase.OnCellValueChanged(e)
         End Sub
 
         Protected Overrides Sub OnCurrentCellDirtyStateChanged(ByVal e As EventArgs)
-            If IsCurrentCellDirty AndAlso CurrentRow IsNot Nothing AndAlso TypeOf CurrentRow.DataBoundItem Is DataRowView AndAlso CType(CurrentRow.DataBoundItem, DataRowView).IsNew Then bFilaNuevaTocada = True
+            If IsCurrentCellDirty AndAlso EsFilaNueva(CurrentRow) Then bFilaNuevaTocada = True
             MyBase.OnCurrentCellDirtyStateChanged(e)
         End Sub
 
@@ -962,9 +969,7 @@ Namespace C1.Win.C1TrueDBGrid
         End Sub
 
         Protected Overrides Sub OnDataError(ByVal displayErrorDialogIfNoHandler As Boolean, ByVal e As DataGridViewDataErrorEventArgs)
-            Dim a As New ErrorEventArgs(e.Exception)
-            OnError(a)
-            If Not a.Handled Then MsgBox(e.Exception.Message, MsgBoxStyle.Exclamation)
+            InformaError(e.Exception)
             e.ThrowException = False
         End Sub
 
