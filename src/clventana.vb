@@ -265,7 +265,9 @@ Public Class clVentana
                     clcab.bMueveCursorDD = False
                     frmVentana.CLOSEDROPDOWN()
                 Else
-                    frmVentana.hide()
+                    ' Cancel ends the dialog like Hide does, and gives the other forms back their
+                    ' input (Mono leaves them disabled after a modal form is only hidden).
+                    frmVentana.DialogResult = DialogResult.Cancel
                 End If
 
             Case Else

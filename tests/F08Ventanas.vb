@@ -48,6 +48,11 @@ Public Class F08Ventanas
                  Tecla(Keys.F4)
                  Assert.Equal("", cv.sValorRetorno)
                  Assert.Equal("C3", f.txtCliente.Text)
+                 ' The form answers again afterwards.
+                 Assert.True(f.Teclas(4).Enabled)
+                 Dialogos.Responde(Sub(d) v.Aceptar.PerformClick())
+                 Tecla(Keys.F4)
+                 Assert.Equal("C1", f.txtCliente.Text)
                  Assert.Empty(Dialogos.Inesperados)
              End Sub)
     End Sub
