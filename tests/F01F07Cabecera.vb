@@ -26,6 +26,7 @@ Public Class F01F07Cabecera
                  Assert.False(f.txtNumero.ReadOnly)
                  Assert.True(f.txtCliente.ReadOnly)
                  Assert.Equal(20, f.txtCliente.MaxLength)
+                 Assert.Equal(10, f.txtNotas.MaxLength)
                  Assert.True(f.txtNumero.TabIndex < f.txtCliente.TabIndex AndAlso f.txtCliente.TabIndex < f.chkUrgente.TabIndex)
                  Assert.True(f.Teclas(4).Enabled AndAlso f.Teclas(8).Enabled)
                  Assert.False(f.Teclas(1).Enabled)

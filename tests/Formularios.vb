@@ -26,7 +26,7 @@ Public Class FormularioPedido
         txtNumero.Tag = TagNumero
         txtCliente.Tag = "NBD:Cliente|IND:2|BCO:O|SOB:Cliente"
         chkUrgente.Tag = "NBD:Urgente|IND:3|USC:0"
-        txtNotas.Tag = "NBD:Notas|IND:4|VIN:nota|BCO:N"
+        txtNotas.Tag = "NBD:Notas|IND:4|VIN:nota|BCO:N|MXL:10"
         txtClave.Tag = "NBD:Clave|IND:5|GE:S"
         Rejilla.Tag = "LIN:PedidoLineas|CREC:Numero|CREL:Numero|IND:6"
         CType(Rejilla, System.ComponentModel.ISupportInitialize).BeginInit()
