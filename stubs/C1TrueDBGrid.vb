@@ -730,7 +730,7 @@ Namespace C1.Win.C1TrueDBGrid
             Get
                 If CurrentRow Is Nothing Then Return AddNewModeEnum.NoAddNew
                 Dim drv As DataRowView = TryCast(CurrentRow.DataBoundItem, DataRowView)
-                If drv IsNot Nothing AndAlso drv.IsNew Then Return If(bFilaNuevaTocada OrElse IsCurrentCellDirty, AddNewModeEnum.AddNewPending, AddNewModeEnum.AddNewCurrent)
+                If drv IsNot Nothing AndAlso drv.IsNew Then Return If(bFilaNuevaTocada OrElse CeldaCambiada(), AddNewModeEnum.AddNewPending, AddNewModeEnum.AddNewCurrent)
                 Return AddNewModeEnum.NoAddNew
             End Get
         End Property
@@ -816,9 +816,7 @@ Namespace C1.Win.C1TrueDBGrid
             Try
                 Dim celda As DataGridViewCell = CurrentCell
                 Dim dc As C1DisplayColumn = DisplayDe(celda.ColumnIndex)
-                Dim cambiada As Boolean = EditingControl IsNot Nothing AndAlso
-                    (IsCurrentCellDirty OrElse EditingControl.Text <> Convert.ToString(celda.FormattedValue))
-                If dc Is Nothing OrElse Not cambiada Then Return EndEdit()
+                If dc Is Nothing OrElse Not CeldaCambiada() Then Return EndEdit()
                 Dim anterior As Object = celda.Value
                 Dim a As New BeforeColUpdateEventArgs(dc, If(anterior Is Nothing, DBNull.Value, anterior))
                 OnBeforeColUpdate(a)
@@ -830,6 +828,12 @@ Namespace C1.Win.C1TrueDBGrid
             Finally
                 bTerminandoEdicion = False
             End Try
+        End Function
+
+        ' The current cell's editor holds text that differs from the cell's value.
+        Private Function CeldaCambiada() As Boolean
+            Return IsCurrentCellInEditMode AndAlso EditingControl IsNot Nothing AndAlso
+                (IsCurrentCellDirty OrElse EditingControl.Text <> Convert.ToString(CurrentCell.FormattedValue))
         End Function
 
         Protected Overrides Sub OnCellValidating(ByVal e As DataGridViewCellValidatingEventArgs)
@@ -904,6 +908,17 @@ Namespace C1.Win.C1TrueDBGrid
             Return False
         End Function
 
+        ' Enter is the form's (cyvezo moves the cursor on it); Tab first ends the edit as C1 does.
+        Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+            Select Case keyData And Keys.KeyCode
+                Case Keys.Enter
+                    Return False
+                Case Keys.Tab
+                    If Not TerminaEdicion() Then Return True
+            End Select
+            Return MyBase.ProcessDialogKey(keyData)
+        End Function
+
         ' Typing on the current cell starts editing it with the key typed, unless a handler took the key.
         Protected Overrides Sub OnKeyPress(ByVal e As KeyPressEventArgs)
             MyBase.OnKeyPress(e)
@@ -918,7 +933,16 @@ Namespace C1.Win.C1TrueDBGrid
         ' Commits the row's edit into the table; a data error (a constraint) keeps the user on it.
         Private Function CommitFila(ByVal drv As DataRowView) As Boolean
             Try
-                drv.EndEdit()
+                If drv.IsNew Then
+                    ' A new row goes into the table as a copy and the pending one is dropped: the
+                    ' view then reports one row added, which the grid shows once.
+                    Dim fila As DataRow = drv.Row.Table.NewRow()
+                    fila.ItemArray = drv.Row.ItemArray
+                    drv.Row.Table.Rows.Add(fila)
+                    drv.CancelEdit()
+                Else
+                    drv.EndEdit()
+                End If
                 bFilaNuevaTocada = False
                 Return True
             Catch ex As Exception

@@ -81,6 +81,32 @@ Public Class F12F13Teclado
              End Sub)
     End Sub
 
+    <Fact>
+    Public Sub F12_LineasTecleadasConEnter()
+        EnUi(Sub()
+                 Dim f As FormularioPedido = Abre()
+                 f.Escribe(f.txtNumero, "P5")
+                 f.Enfoca(f.txtCliente)
+                 f.Escribe(f.txtCliente, "C1")
+                 ' Typed into the new row of the grid, Enter goes to the next column and then to a new row.
+                 f.Enfoca(f.Rejilla)
+                 For Each ch As Char In "perno"
+                     Tecla(Keys.A, ch)
+                 Next
+                 Tecla(Keys.Enter, ChrW(13))
+                 Assert.Equal(1, f.Rejilla.Col)
+                 Tecla(Keys.D5, "5"c)
+                 Tecla(Keys.Enter, ChrW(13))
+                 Assert.Equal({1, 0}, {f.Rejilla.Row, f.Rejilla.Col})
+                 Assert.Equal(C1.Win.C1TrueDBGrid.AddNewModeEnum.AddNewCurrent, f.Rejilla.AddNewMode)
+                 Dim lineas As DataTable = f.Cabecera.dsDatos.Tables("PedidoLineas")
+                 Assert.Equal(1, lineas.Rows.Count)
+                 Assert.Equal({"PERNO", "5"}, {CStr(lineas.Rows(0)("Articulo")), CStr(lineas.Rows(0)("Cantidad"))})
+                 Assert.Equal(2, f.Rejilla.Splits(0).Rows.Count)
+                 Assert.Empty(Dialogos.Mensajes)
+             End Sub)
+    End Sub
+
     Private Sub Permisos(ByVal ParamArray Filas() As String)
         Sql("DELETE FROM Autorizaciones", "DELETE FROM Usuarios", "INSERT INTO Usuarios VALUES (5, 2)")
         For Each fila As String In Filas

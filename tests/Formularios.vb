@@ -95,8 +95,13 @@ Public Module Usuario
         Dim c As Control = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
         If c Is Nothing Then c = Form.ActiveForm
         If c Is Nothing Then c = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible)
-        Do While TypeOf c Is ContainerControl AndAlso CType(c, ContainerControl).ActiveControl IsNot Nothing
-            c = CType(c, ContainerControl).ActiveControl
+        ' Down to the control that has the focus (a grid's editing box included).
+        Do While c IsNot Nothing
+            Dim hijo As Control = Nothing
+            If TypeOf c Is ContainerControl Then hijo = CType(c, ContainerControl).ActiveControl
+            If hijo Is Nothing Then hijo = c.Controls.Cast(Of Control).FirstOrDefault(Function(x) x.ContainsFocus)
+            If hijo Is Nothing Then Exit Do
+            c = hijo
         Loop
         Return c
     End Function
