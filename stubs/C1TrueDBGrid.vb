@@ -284,7 +284,7 @@ Namespace C1.Win.C1TrueDBGrid
 
         Public ReadOnly Property Count As Integer
             Get
-                Return Grid.FilasDatos
+                Return Grid.VisibleRows
             End Get
         End Property
     End Class
@@ -594,15 +594,9 @@ Namespace C1.Win.C1TrueDBGrid
             End Set
         End Property
 
-        Friend ReadOnly Property FilasDatos As Integer
-            Get
-                Return MyBase.Rows.Count
-            End Get
-        End Property
-
         Public ReadOnly Property VisibleRows As Integer
             Get
-                Return FilasDatos
+                Return MyBase.Rows.Count
             End Get
         End Property
 

@@ -120,9 +120,6 @@ Public Class Dialogos
     End Sub
 
     Public Shared Sub Prepara()
-        If reloj Is Nothing AndAlso Environment.GetEnvironmentVariable("CYVEZO_VER_EXCEPCIONES") <> "" Then
-            AddHandler AppDomain.CurrentDomain.FirstChanceException, Sub(s, e) Console.Error.WriteLine("[excepcion] " & e.Exception.Message & vbLf & Environment.StackTrace)
-        End If
         If reloj Is Nothing Then
             reloj = New System.Windows.Forms.Timer With {.Interval = 40}
         End If
