@@ -347,6 +347,7 @@ Partial Public Class clCyveZo
             ' the check.
             If Not CompruebaPermisos(Permisos, Usuario, TiposPermisosEnum.Consultar) Then
                 MsgBox("No tiene permisos para utilizar esta aplicación", MsgBoxStyle.Exclamation, "Atención")
+                bCerrando = True
                 frmFormulario.close()
             End If
         End If

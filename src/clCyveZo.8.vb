@@ -145,8 +145,8 @@ Partial Public Class clCyveZo
                                         sPrefijoCampoSiguienteEspecial = Trim(drCabeceraSiguiente.Item("VAN").ToString)
                                     End If
                                 End If
-                                drCabeceraActual.Item(sCampoSiguiente) = sPrefijoCampoSiguienteEspecial
                             End If
+                            drCabeceraActual.Item(sCampoSiguiente) = sPrefijoCampoSiguienteEspecial
 
                             drRegistroTmp = Lee_Registro(bdConexion, sNombreTablaCabecera, sCampoSiguiente & "='" & sPrefijoCampoSiguienteEspecial & "'", "", 0, False, True, Nothing)
 

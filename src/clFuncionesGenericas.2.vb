@@ -326,10 +326,10 @@ Partial Public Class clFuncionesGenericas
             Dim Salida As Integer = FreeFile()
             FileOpen(Salida, RutaFichero, OpenMode.Output, OpenAccess.Write, OpenShare.LockReadWrite)
             Dim LineaCabecera As String
-            Dim Posicion As Integer = 0
             ' Each table writes its own header line, followed by its rows, in the order of
             ' ds.Tables.
             For Each Tabla In ds.Tables
+                Dim Posicion As Integer = 0
                 If Version = "" Then
                     LineaCabecera = "TABLA:" & Tabla.TableName & "|CAMPOS:"
                 Else

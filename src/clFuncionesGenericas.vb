@@ -18,7 +18,7 @@ Partial Public Class clFuncionesGenericas
         Try
             sValortag = "|" & sValortag & "|"
             If InStr(1, "|" & sValortag & "|", "|" & sToken & ":", CompareMethod.Text) > 0 Then
-                sValor = Mid(sValortag, InStr(1, sValortag, "|" & sToken & ":") + Len(sToken) + 2, InStr(1, Mid(sValortag, InStr(1, sValortag, "|" & sToken & ":") + Len(sToken) + 2), "|") - 1)
+                sValor = Mid(sValortag, InStr(1, sValortag, "|" & sToken & ":", CompareMethod.Text) + Len(sToken) + 2, InStr(1, Mid(sValortag, InStr(1, sValortag, "|" & sToken & ":", CompareMethod.Text) + Len(sToken) + 2), "|") - 1)
             End If
         Catch ex As Exception
             If EsServicio Then
@@ -37,7 +37,7 @@ Partial Public Class clFuncionesGenericas
         Try
             sValortag = "|" & sValortag & "|"
             If InStr(1, "|" & sValortag & "|", "|" & sToken & SeparadorVariableValor, CompareMethod.Text) > 0 Then
-                sValor = Mid(sValortag, InStr(1, sValortag, "|" & sToken & SeparadorVariableValor) + Len(sToken) + 2, InStr(1, Mid(sValortag, InStr(1, sValortag, "|" & sToken & SeparadorVariableValor) + Len(sToken) + 2), "|") - 1)
+                sValor = Mid(sValortag, InStr(1, sValortag, "|" & sToken & SeparadorVariableValor, CompareMethod.Text) + Len(sToken) + 2, InStr(1, Mid(sValortag, InStr(1, sValortag, "|" & sToken & SeparadorVariableValor, CompareMethod.Text) + Len(sToken) + 2), "|") - 1)
             End If
         Catch ex As Exception
             If EsServicio Then

@@ -47,6 +47,22 @@ Namespace C1.Win.C1Input
         End Sub
     End Class
 
+    ''' <summary>A text box holding a date: Value is the date shown, DBNull when it is empty.</summary>
+    Public Class C1DateEdit
+        Inherits TextBox
+
+        Public Property Value As Object
+            Get
+                Dim d As Date
+                If Date.TryParse(Text, d) Then Return d
+                Return DBNull.Value
+            End Get
+            Set(ByVal v As Object)
+                Text = If(v Is Nothing OrElse IsDBNull(v) OrElse v.ToString = "", "", CDate(v).ToString())
+            End Set
+        End Property
+    End Class
+
     ''' <summary>A text box that opens its DropDownForm under itself.</summary>
     Public Class C1DropDownControl
         Inherits TextBox

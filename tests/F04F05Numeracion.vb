@@ -70,8 +70,15 @@ Public Class F04F05Numeracion
                  Sql("INSERT INTO Constantesl VALUES ('PED',4,'')")
                  Tecla(Keys.F1)
                  Assert.Equal("Z/5", f.txtNumero.Text)
+                 ' Another program takes Z/5 meanwhile: the store checks again and keeps the next.
+                 Sql("INSERT INTO Pedidos (Numero, Cliente) VALUES ('Z/5','OTRO')")
+                 f.Escribe(f.txtCliente, "C7")
+                 Dialogos.Pulsa(DialogResult.OK)
+                 Tecla(Keys.F1)
+                 Assert.Equal("El registro ha sido guardado con el valor: Z/6", Dialogos.Mensajes.Last)
                  Assert.Empty(Dialogos.Inesperados)
              End Sub)
+        Assert.Equal("C7", Valor("SELECT Cliente FROM Pedidos WHERE Numero='Z/6'"))
     End Sub
 
     <Fact>

@@ -145,8 +145,9 @@ Public Class F12F13Teclado
                  Dialogos.Limpia()
                  Dialogos.Pulsa(DialogResult.OK)
                  Dim f As FormularioPedido = Abre("PED", 5)
-                 Assert.Contains("No tiene permisos para utilizar esta aplicación", Dialogos.Mensajes)
                  Assert.False(f.Visible)
+                 ' The one message, and no box from the fields as the form goes.
+                 Assert.Equal({"No tiene permisos para utilizar esta aplicación"}, Dialogos.Mensajes.ToArray())
              End Sub)
     End Sub
 

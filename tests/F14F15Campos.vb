@@ -81,6 +81,32 @@ Public Class F14F15Campos
     End Sub
 
     <Fact>
+    Public Sub F14_EditorDeFechasCargaAsignaYAlmacena()
+        Sql("DELETE FROM Pedidos", "DELETE FROM PedidoLineas", "INSERT INTO Pedidos (Numero, Cliente, Fecha) VALUES ('P1','C1','2024-03-09 08:07:06')")
+        EnUi(Sub()
+                 Dialogos.Limpia()
+                 Dim fecha As New C1.Win.C1Input.C1DateEdit With {.Name = "fecha", .Tag = "NBD:Fecha|IND:7", .Location = New Point(300, 30)}
+                 Dim f As New FormularioPedido(Extra:=fecha)
+                 f.Show()
+                 Bombea()
+                 f.Escribe(f.txtNumero, "P1")
+                 f.Enfoca(f.txtCliente)
+                 Assert.Equal(New Date(2024, 3, 9, 8, 7, 6), fecha.Value)
+                 Dim c As clCyveZo = f.Cabecera
+                 c.AsignaValorAFila(c.drCabeceraActual, "Fecha", New Date(2025, 1, 2), False, True, False)
+                 Assert.Equal(New Date(2025, 1, 2), fecha.Value)
+                 c.AsignaValorAFila(c.drCabeceraActual, "Fecha", "HOY", False, True, False)
+                 Assert.Equal(Date.Today, CDate(fecha.Value).Date)
+                 f.Escribe(fecha, New Date(2025, 6, 7).ToString())
+                 f.Enfoca(f.txtCliente)
+                 Tecla(Keys.F1)
+                 Assert.Equal("Estado: Sin Información", f.Estado.Text)
+                 Assert.Empty(Dialogos.Inesperados)
+             End Sub)
+        Assert.Equal(New Date(2025, 6, 7), CDate(Valor("SELECT Fecha FROM Pedidos WHERE Numero='P1'")))
+    End Sub
+
+    <Fact>
     Public Sub F15_DesplegableDesdeElTeclado()
         EnUi(Sub()
                  Dialogos.Limpia()

@@ -12,6 +12,9 @@ Public Class U01U02Lectura
         ' Another separator between key and value.
         Assert.Equal("Codigo", clFuncionesGenericas.Ttag("NBD=Codigo|IND=3", "NBD", "="))
         Assert.Equal("3", clFuncionesGenericas.Ttag("NBD=Codigo|IND=3", "IND", "="))
+        ' The key is found and cut out whatever its case.
+        Assert.Equal("1", clFuncionesGenericas.Ttag("NBD:Nombre|IND:1", "ind"))
+        Assert.Equal("1", clFuncionesGenericas.Ttag("NBD=Nombre|IND=1", "ind", "="))
     End Sub
 
     Private Sub Articulos(ByVal ParamArray Filas() As String)

@@ -41,6 +41,12 @@ Public Class U08U15Textos
         Assert.DoesNotContain("ó", File.ReadAllText(f2, Text.Encoding.GetEncoding(28591)))
         Dim t2 As DataTable = TxtATablaNueva(f2, True)
         Assert.Equal("Camion año", t2.Rows(0)("Nombre"))
+        ' Each table's header starts its positions at 0.
+        Dim otra As DataTable = Tabla()
+        otra.TableName = "OTRA"
+        ds.Tables.Add(otra)
+        DataSetATxt(ds, f2)
+        Assert.StartsWith("TABLA:OTRA|CAMPOS:Codigo:SYSTEM.STRING(0;6),", File.ReadAllLines(f2)(3))
         ' A column type the layout does not take.
         Dim mala As New DataTable("M")
         mala.Columns.Add("G", GetType(Guid))
