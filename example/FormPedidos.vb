@@ -29,6 +29,7 @@ Public Class FormPedidos
         Rejilla.AllowDelete = True
         Rejilla.DescripcionLinea = "Línea"
         Rejilla.CampoOrden = "Orden"
+        Rejilla.CadenaOrder = "ORDER BY Orden"
         Rejilla.CamposUnicos = "Articulo"
         Rejilla.CamposObligatorios = "Articulo|Cantidad"
         Rejilla.CamposEnMayusculas = "Articulo"

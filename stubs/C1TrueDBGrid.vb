@@ -556,6 +556,30 @@ Namespace C1.Win.C1TrueDBGrid
             If cmPadre Is Nothing AndAlso sMiembro.Contains(".") Then Enlaza()
         End Sub
 
+        ' Rows deleted, moved (a new row is made first) or cleared under an open edit, or a new
+        ' binding: the edit ends first, so the typed text stays with its row and the grid goes on.
+        Private tTabla As DataTable
+
+        Protected Overrides Sub OnDataSourceChanged(ByVal e As EventArgs)
+            CierraEdicion()
+            If tTabla IsNot Nothing Then
+                RemoveHandler tTabla.RowDeleting, AddressOf CierraEdicion
+                RemoveHandler tTabla.TableClearing, AddressOf CierraEdicion
+                RemoveHandler tTabla.TableNewRow, AddressOf CierraEdicion
+            End If
+            tTabla = If(Vista Is Nothing, Nothing, Vista.Table)
+            If tTabla IsNot Nothing Then
+                AddHandler tTabla.RowDeleting, AddressOf CierraEdicion
+                AddHandler tTabla.TableClearing, AddressOf CierraEdicion
+                AddHandler tTabla.TableNewRow, AddressOf CierraEdicion
+            End If
+            MyBase.OnDataSourceChanged(e)
+        End Sub
+
+        Private Sub CierraEdicion()
+            If IsCurrentCellInEditMode AndAlso Not TerminaEdicion() Then CancelEdit()
+        End Sub
+
         Private ReadOnly Property Vista As DataView
             Get
                 Return TryCast(MyBase.DataSource, DataView)
@@ -797,6 +821,9 @@ Namespace C1.Win.C1TrueDBGrid
                 OnBeforeColEdit(a)
                 e.Cancel = a.Cancel
             End If
+            ' The row keeps what is typed as its proposed values until the user leaves it.
+            Dim drv As DataRowView = TryCast(MyBase.Rows(e.RowIndex).DataBoundItem, DataRowView)
+            If Not e.Cancel AndAlso drv IsNot Nothing AndAlso Not drv.IsEdit AndAlso Not drv.IsNew Then drv.BeginEdit()
             MyBase.OnCellBeginEdit(e)
         End Sub
 
@@ -834,6 +861,44 @@ Namespace C1.Win.C1TrueDBGrid
             If Not TerminaEdicion() Then e.Cancel = True
             MyBase.OnCellValidating(e)
         End Sub
+
+        ' A click elsewhere, or leaving the grid, ends the cell's edit as C1 does before Mono's grid
+        ' commits the editor's text itself. A click that could not leave the row leaves the
+        ' selection on the current cell.
+        Protected Overrides Sub OnLeave(ByVal e As EventArgs)
+            TerminaEdicion()
+            MyBase.OnLeave(e)
+        End Sub
+
+        Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+            If Not TerminaEdicion() Then Exit Sub
+            MyBase.OnMouseDown(e)
+            If CurrentCell IsNot Nothing AndAlso Not CurrentCell.Selected Then
+                ClearSelection()
+                CurrentCell.Selected = True
+            End If
+        End Sub
+
+        ' Every move of the current cell (a click, the keys, the code) comes here. Before it leaves
+        ' the cell its edit ends, and before it leaves a row the row is updated (BeforeUpdate, then
+        ' the commit); Mono's grid would otherwise commit both itself without either.
+        Private bMoviendoCelda As Boolean
+
+        Protected Overrides Function SetCurrentCellAddressCore(ByVal columnIndex As Integer, ByVal rowIndex As Integer, ByVal setAnchorCellAddress As Boolean, ByVal validateCurrentCell As Boolean, ByVal throughMouseClick As Boolean) As Boolean
+            If bMoviendoCelda Then Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
+            bMoviendoCelda = True
+            Try
+                If CurrentCell IsNot Nothing AndAlso (columnIndex <> CurrentCell.ColumnIndex OrElse rowIndex <> CurrentCell.RowIndex) AndAlso Not TerminaEdicion() Then Return False
+                If CurrentCell IsNot Nothing AndAlso rowIndex <> CurrentCell.RowIndex Then
+                    Dim a As New DataGridViewCellCancelEventArgs(CurrentCell.ColumnIndex, CurrentCell.RowIndex)
+                    OnRowValidating(a)
+                    If a.Cancel Then Return False
+                End If
+                Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
+            Finally
+                bMoviendoCelda = False
+            End Try
+        End Function
 
         Protected Overrides Sub OnRowValidating(ByVal e As DataGridViewCellCancelEventArgs)
             If e.RowIndex >= 0 AndAlso e.RowIndex < MyBase.Rows.Count Then
@@ -873,12 +938,25 @@ Namespace C1.Win.C1TrueDBGrid
         End Function
 
         ' Keys reach OnKeyDown, OnKeyPress and OnKeyUp (where a derived grid may take them) before the
-        ' grid acts on them: it does not start an edit by itself.
+        ' grid acts on them: it does not start an edit by itself. A derived grid that takes every key
+        ' without passing it on (read-only) still moves with the paging keys and Up and Down.
+        Private bTeclaEnLaBase As Boolean
+
+        Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
+            bTeclaEnLaBase = True
+            MyBase.OnKeyDown(e)
+        End Sub
+
         Protected Overrides Function ProcessKeyEventArgs(ByRef m As Message) As Boolean
             Select Case m.Msg
                 Case &H100
                     Dim e As New KeyEventArgs(CType(m.WParam.ToInt32(), Keys) Or ModifierKeys)
+                    bTeclaEnLaBase = False
                     OnKeyDown(e)
+                    Select Case e.KeyCode
+                        Case Keys.Up, Keys.Down, Keys.PageUp, Keys.PageDown, Keys.Home, Keys.End
+                            If Not bTeclaEnLaBase Then ProcessDataGridViewKey(e)
+                    End Select
                     Return e.Handled
                 Case &H102
                     Dim e As New KeyPressEventArgs(ChrW(m.WParam.ToInt32()))
