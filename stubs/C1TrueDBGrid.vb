@@ -450,6 +450,7 @@ Namespace C1.Win.C1TrueDBGrid
         ''' </summary>
         Public Sub SetDataBinding(ByVal dataSource As Object, ByVal dataMember As String, ByVal holdFields As Boolean)
             Dim ds As DataSet = TryCast(dataSource, DataSet)
+            CierraEdicion()
             If Not holdFields Then
                 colColumnas.Clear()
                 dicMostradas.Clear()
@@ -605,7 +606,12 @@ Namespace C1.Win.C1TrueDBGrid
                     End If
                 Next
             End If
-            If v.RowFilter <> filtro Then v.RowFilter = filtro
+            If v.RowFilter = filtro Then Exit Sub
+            ' The current column stays where the user put it while the rows change.
+            Dim columna As Integer = Col
+            v.RowFilter = filtro
+            iCol = columna
+            If CurrentCell IsNot Nothing AndAlso CurrentCell.ColumnIndex <> columna AndAlso columna < MyBase.Columns.Count AndAlso MyBase.Columns(columna).Visible Then CurrentCell = MyBase.Rows(CurrentCell.RowIndex).Cells(columna)
         End Sub
 
         Public Property FilterBar As Boolean
@@ -840,8 +846,15 @@ Namespace C1.Win.C1TrueDBGrid
                 If dc Is Nothing OrElse Not CeldaCambiada() Then Return EndEdit()
                 Dim anterior As Object = celda.Value
                 Dim a As New BeforeColUpdateEventArgs(dc, If(anterior Is Nothing, DBNull.Value, anterior))
+                Dim enfocada As Boolean = ContainsFocus
                 OnBeforeColUpdate(a)
-                If a.Cancel Then Return CancelEdit()
+                If a.Cancel Then
+                    ' Mono's grid drops the focus with the editor it hides (or a message box took
+                    ' it): it comes back to the grid, which takes typing again.
+                    Dim cancelada As Boolean = CancelEdit()
+                    If enfocada AndAlso Not ContainsFocus Then Focus()
+                    Return cancelada
+                End If
                 If EsFilaNueva(celda.OwningRow) Then bFilaNuevaTocada = True
                 If Not EndEdit() Then Return False
                 OnAfterColUpdate(New ColEventArgs(dc))
@@ -1070,8 +1083,9 @@ Namespace C1.Win.C1TrueDBGrid
         End Sub
 
         Protected Overrides Sub OnEditingControlShowing(ByVal e As DataGridViewEditingControlShowingEventArgs)
-            If Not oSplit.EditorStyle.BackColor.IsEmpty Then e.Control.BackColor = oSplit.EditorStyle.BackColor
-            If Not oSplit.EditorStyle.ForeColor.IsEmpty Then e.Control.ForeColor = oSplit.EditorStyle.ForeColor
+            ' Through the cell style, which the grid applies to the editor after this event.
+            If Not oSplit.EditorStyle.BackColor.IsEmpty Then e.CellStyle.BackColor = oSplit.EditorStyle.BackColor
+            If Not oSplit.EditorStyle.ForeColor.IsEmpty Then e.CellStyle.ForeColor = oSplit.EditorStyle.ForeColor
             MyBase.OnEditingControlShowing(e)
         End Sub
 

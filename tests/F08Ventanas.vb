@@ -24,20 +24,23 @@ Public Class F08Ventanas
                  Dim v As New VentanaBusqueda
                  Dim cv As clVentana = Nothing
                  Dim f As FormularioPedido = Abre(Function(x) x.Cabecera.AnadeVentanas("Cliente", v, x.Cabecera.bdConexion, "Codigo, Nombre", "Clientes", "Codigo", "", "Codigo"), cv)
+                 v.tdRejilla.SoloLectura = True
                  Dim filas As Integer
+                 ' A double click returns the row.
                  Dialogos.Responde(Sub(d)
                                        filas = v.tdRejilla.Splits(0).Rows.Count
-                                       v.tdRejilla.Row = 1
-                                       v.Aceptar.PerformClick()
+                                       ClicCelda(v.tdRejilla, 1, 0, Doble:=True)
                                    End Sub)
                  Tecla(Keys.F4)
                  Assert.Equal(3, filas)
                  Assert.Equal("C2", f.txtCliente.Text)
                  Assert.Equal("SELECT Codigo, Nombre FROM Clientes ORDER BY Codigo", cv.sSQL)
-                 ' Enter returns the current row.
+                 ' The window opens again; in its read-only grid Down moves, and Enter returns the current row.
                  f.Enfoca(f.txtCliente)
                  Dialogos.Responde(Sub(d)
-                                       v.tdRejilla.Row = 2
+                                       v.tdRejilla.Focus()
+                                       Tecla(Keys.Down)
+                                       Tecla(Keys.Down)
                                        Tecla(Keys.Enter, ChrW(13))
                                    End Sub)
                  Tecla(Keys.F4)
@@ -86,14 +89,15 @@ Public Class F08Ventanas
                  Dialogos.Responde(Sub(d)
                                        v.tdRejilla.Focus()
                                        v.tdRejilla.Col = 1
-                                       For Each ch As Char In "J*"
-                                           Tecla(Keys.None, ch)
+                                       ' The column stays the current one while the rows come and go.
+                                       For Each ch As Char In "J*" & ChrW(8) & ChrW(8) & "A*"
+                                           Tecla(If(ch = ChrW(8), Keys.Back, Keys.None), ch)
+                                           cuenta()
                                        Next
-                                       cuenta()
                                        d.Close()
                                    End Sub)
                  cv.Abre_Ventana("Nombre", "*")
-                 Assert.Equal({2, 2, 1, 1}, cuentas.ToArray())
+                 Assert.Equal({2, 2, 1, 0, 1, 0, 3, 0, 2}, cuentas.ToArray())
                  Assert.Empty(Dialogos.Inesperados)
              End Sub)
     End Sub
@@ -143,9 +147,7 @@ Public Class F08Ventanas
                  Bombea()
                  Assert.True(dd.DroppedDown)
                  Assert.Equal(2, v.tdRejilla.Splits(0).Rows.Count)
-                 v.tdRejilla.Row = 1
-                 CType(v.tdRejilla.clCab.colVentanas("Cliente"), clVentana).RetornaValor()
-                 Bombea()
+                 ClicCelda(v.tdRejilla, 1, 0, Doble:=True)
                  Assert.False(dd.DroppedDown)
                  Assert.Equal("C2", dd.Value)
                  Assert.True(cerrada)
@@ -158,8 +160,8 @@ Public Class F08Ventanas
                  dd.Focus()
                  dd.OpenDropDown()
                  Bombea()
-                 v.tdRejilla.Row = 0
-                 CType(cab.colVentanas("Cliente"), clVentana).RetornaValor()
+                 Assert.Equal(2, v.tdRejilla.Columns.Count)
+                 ClicCelda(v.tdRejilla, 0, 0, Doble:=True)
                  Assert.Equal("C1", dd.ValorRealOculto)
                  Assert.Equal("C1", especial)
                  Assert.Empty(Dialogos.Inesperados)

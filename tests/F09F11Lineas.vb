@@ -66,6 +66,47 @@ Public Class F09F11Lineas
     End Sub
 
     <Fact>
+    Public Sub F9_SalirDeUnaFilaConUnClicOUnaFlechaPasaPorSusReglas()
+        EnUi(Sub()
+                 Dim f As FormularioPedido = Abre()
+                 Dim g As TSRejilla = f.Rejilla
+                 f.Enfoca(g)
+                 ' B's Cantidad typed as 0, then a click on A's row: the row's checks keep the user on B.
+                 ClicCelda(g, 1, 1)
+                 Tecla(Keys.D0, "0"c)
+                 Dialogos.Pulsa(DialogResult.OK)
+                 ClicCelda(g, 0, 0)
+                 Assert.Equal("La columna Cantidad es obligatoria.", Dialogos.Mensajes.Last)
+                 Assert.Equal({1, 1}, {g.Row, g.Col})
+                 ' The same with an arrow key.
+                 Dialogos.Pulsa(DialogResult.OK)
+                 Tecla(Keys.Up)
+                 Assert.Equal(2, Dialogos.Mensajes.Count)
+                 Assert.Equal(1, g.Row)
+                 ' A column update the host cancels keeps the old value; the user can type again.
+                 Dim vetar As Boolean = True, ediciones As Integer
+                 AddHandler g.AntesActualizarColumna, Sub(s, c, ByRef anterior, ByRef cancelar) cancelar = vetar
+                 AddHandler g.AntesEditarColumna, Sub(s, c, ByRef cancelar) ediciones += 1
+                 ClicCelda(g, 1, 0)
+                 Tecla(Keys.X, "x"c)
+                 Tecla(Keys.Enter, ChrW(13))
+                 Assert.Equal("B", g(0, 1).Value)
+                 vetar = False
+                 Tecla(Keys.D7, "7"c)
+                 Assert.True(g.EditActive)
+                 Assert.Equal(2, ediciones)
+                 ' Corrected, the click leaves the row.
+                 ClicCelda(g, 0, 0)
+                 Assert.Equal(0, g.Row)
+                 f.Enfoca(f.txtCliente)
+                 Tecla(Keys.F1)
+                 Assert.Equal(2, Dialogos.Mensajes.Count)
+                 Assert.Empty(Dialogos.Inesperados)
+             End Sub)
+        Assert.Equal(7, CInt(Valor("SELECT Cantidad FROM PedidoLineas WHERE Articulo='B'")))
+    End Sub
+
+    <Fact>
     Public Sub F9_RejillaBloqueadaFiltroYAspecto()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
@@ -90,8 +131,19 @@ Public Class F09F11Lineas
                  CType(r, System.ComponentModel.ISupportInitialize).EndInit()
                  Assert.False(r.Splits(0).AllowColMove)
                  Assert.False(r.Splits(0).DisplayColumns(0).AllowSizing)
-                 Assert.Equal(Color.FromKnownColor(KnownColor.Info), r.Splits(0).EditorStyle.BackColor)
                  Assert.Equal(Color.SteelBlue, r.Splits(0).HighLightRowStyle.BackColor)
+                 ' The editor the user types in takes the editor style's colours.
+                 Dim ds As New DataSet
+                 ds.Tables.Add("T").Columns.Add("X")
+                 ds.Tables("T").Rows.Add("a")
+                 Dim h As New Form
+                 h.Controls.Add(r)
+                 h.Show()
+                 r.SetDataBinding(ds, "T", True)
+                 r.Focus()
+                 ClicCelda(r, 0, 0)
+                 Tecla(Keys.B, "b"c)
+                 Assert.Equal(Color.FromKnownColor(KnownColor.Info), r.EditingControl.BackColor)
              End Sub)
     End Sub
 
@@ -128,9 +180,14 @@ Public Class F09F11Lineas
                  Dim menu As Menu.MenuItemCollection = f.Rejilla.ContextMenu.MenuItems
                  Assert.Equal({"Elimina Línea", "Mover a ...", "Mover Arriba", "Mover Abajo"}, menu.Cast(Of MenuItem).Select(Function(m) m.Text).ToArray())
                  f.Enfoca(f.Rejilla)
-                 f.Rejilla.Row = 0
+                 ' With an edit open (under Mono the click that opens the menu starts one), what was
+                 ' typed moves with its row.
+                 ClicCelda(f.Rejilla, 0, 0)
+                 Tecla(Keys.D, "d"c)
+                 Assert.True(f.Rejilla.EditActive)
                  menu(3).PerformClick()
                  Assert.Equal(1, f.Rejilla.Row)
+                 Assert.Equal({"B", "D", "C"}, Enumerable.Range(0, 3).Select(Function(i) CStr(f.Rejilla(0, i).Value)).ToArray())
                  f.Rejilla.Row = 2
                  menu(2).PerformClick()
                  ' "Mover a ..." keeps the row number within 1..Maximo.
@@ -151,8 +208,17 @@ Public Class F09F11Lineas
                  Tecla(Keys.F1)
                  Assert.Empty(Dialogos.Inesperados)
              End Sub)
-        ' A B C -> B A C -> B C A -> C A B
-        Assert.Equal("CAB", Lineas())
+        ' A B C -> B D C -> B C D -> C D B
+        Assert.Equal("CDB", Lineas())
+        ' Loaded again, the lines come back in their order, whatever their ids.
+        Sql("UPDATE PedidoLineas SET Id = Id + 100 * (4 - Orden)")
+        EnUi(Sub()
+                 Dim f As New FormularioPedido
+                 f.Show()
+                 f.Escribe(f.txtNumero, "P1")
+                 f.Enfoca(f.txtCliente)
+                 Assert.Equal({"C", "D", "B"}, Enumerable.Range(0, 3).Select(Function(i) CStr(f.Rejilla(0, i).Value)).ToArray())
+             End Sub)
     End Sub
 
     <Fact>

@@ -36,6 +36,7 @@ Public Class FormularioPedido
         Rejilla.AllowAddNew = True
         Rejilla.AllowDelete = True
         Rejilla.CampoOrden = "Orden"
+        Rejilla.CadenaOrder = "ORDER BY Orden"
         Rejilla.DescripcionLinea = "Línea"
         Rejilla.CamposEnMayusculas = "Articulo"
         Rejilla.CamposUnicos = "Articulo"
@@ -117,6 +118,18 @@ Public Module Usuario
         Mensaje(c, &H201)
         If SaleAntesDeSoltar Then Mensaje(c, &H2A3)
         Mensaje(c, &H202)
+        Bombea()
+    End Sub
+
+    ''' <summary>A click on a grid's cell (the right button, or a double click), as the window system sends it.</summary>
+    Public Sub ClicCelda(ByVal g As DataGridView, ByVal Fila As Integer, ByVal Columna As Integer, Optional ByVal Derecho As Boolean = False, Optional ByVal Doble As Boolean = False)
+        Dim r As Rectangle = g.GetCellDisplayRectangle(Columna, Fila, False)
+        Dim punto As New IntPtr((r.Y + r.Height \ 2) << 16 Or (r.X + r.Width \ 2))
+        Dim abajo As Integer = If(Derecho, &H204, &H201)
+        For Each m As Integer In If(Doble, {abajo, abajo + 1, abajo + 2, abajo + 1}, {abajo, abajo + 1})
+            Mensaje(g, Message.Create(g.Handle, m, New IntPtr(If(m = abajo + 1, 0, If(Derecho, 2, 1))), punto))
+            Bombea(2)
+        Next
         Bombea()
     End Sub
 
