@@ -902,7 +902,7 @@ Namespace C1.Win.C1TrueDBGrid
             bMoviendoCelda = True
             Try
                 If CurrentCell IsNot Nothing AndAlso (columnIndex <> CurrentCell.ColumnIndex OrElse rowIndex <> CurrentCell.RowIndex) AndAlso Not TerminaEdicion() Then Return False
-                If CurrentCell IsNot Nothing AndAlso rowIndex <> CurrentCell.RowIndex Then
+                If CurrentCell IsNot Nothing AndAlso rowIndex >= 0 AndAlso rowIndex <> CurrentCell.RowIndex Then
                     Dim a As New DataGridViewCellCancelEventArgs(CurrentCell.ColumnIndex, CurrentCell.RowIndex)
                     OnRowValidating(a)
                     If a.Cancel Then Return False

@@ -54,11 +54,13 @@ Public Class F09F11Lineas
                  Tecla(Keys.Escape, ChrW(27))
                  Assert.Equal(3, g.Splits(0).Rows.Count)
                  Assert.Equal(3, f.Cabecera.dsDatos.Tables("PedidoLineas").Rows.Count)
-                 ' A value put through the column that breaks the unique field names CamposUnicos.
+                 ' A value put through the column that breaks the unique field names CamposUnicos
+                 ' when the row is left, with an arrow key too.
                  g.Row = 2
                  g.Columns("Articulo").Value = "A"
                  Dialogos.Pulsa(DialogResult.OK)
-                 g.Row = 0
+                 Tecla(Keys.Up)
+                 Assert.Equal(2, g.Row)
                  Assert.Equal("No se pueden repetir el (los) campo(s) Articulo", Dialogos.Mensajes.Last)
                  Assert.Contains("fila", sucesos)
                  Assert.Empty(Dialogos.Inesperados)
