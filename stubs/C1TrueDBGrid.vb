@@ -876,8 +876,8 @@ Namespace C1.Win.C1TrueDBGrid
         End Sub
 
         ' A click elsewhere, or leaving the grid, ends the cell's edit as C1 does before Mono's grid
-        ' commits the editor's text itself. A click that could not leave the row leaves the
-        ' selection on the current cell.
+        ' commits the editor's text itself. A right click (the context menu) starts no edit, and a
+        ' click that could not leave the row leaves the selection on the current cell.
         Protected Overrides Sub OnLeave(ByVal e As EventArgs)
             TerminaEdicion()
             MyBase.OnLeave(e)
@@ -886,6 +886,7 @@ Namespace C1.Win.C1TrueDBGrid
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
             If Not TerminaEdicion() Then Exit Sub
             MyBase.OnMouseDown(e)
+            If e.Button = MouseButtons.Right Then TerminaEdicion()
             If CurrentCell IsNot Nothing AndAlso Not CurrentCell.Selected Then
                 ClearSelection()
                 CurrentCell.Selected = True

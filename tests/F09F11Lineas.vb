@@ -164,7 +164,10 @@ Public Class F09F11Lineas
                  vetar = False
                  Tecla(Keys.F3)
                  Assert.Equal(2, f.Rejilla.Splits(0).Rows.Count)
-                 f.Rejilla.Row = 0
+                 ' A right click on the current cell, then the menu.
+                 ClicCelda(f.Rejilla, 0, 0)
+                 ClicCelda(f.Rejilla, 0, 0, Derecho:=True)
+                 Assert.False(f.Rejilla.EditActive)
                  f.Rejilla.ContextMenu.MenuItems(0).PerformClick()
                  Assert.Equal(1, f.Rejilla.Splits(0).Rows.Count)
                  Assert.Equal(3, despues)
@@ -182,11 +185,10 @@ Public Class F09F11Lineas
                  Dim menu As Menu.MenuItemCollection = f.Rejilla.ContextMenu.MenuItems
                  Assert.Equal({"Elimina Línea", "Mover a ...", "Mover Arriba", "Mover Abajo"}, menu.Cast(Of MenuItem).Select(Function(m) m.Text).ToArray())
                  f.Enfoca(f.Rejilla)
-                 ' With an edit open (under Mono the click that opens the menu starts one), what was
-                 ' typed moves with its row.
+                 ' What was typed in the row moves with it.
                  ClicCelda(f.Rejilla, 0, 0)
                  Tecla(Keys.D, "d"c)
-                 Assert.True(f.Rejilla.EditActive)
+                 ClicCelda(f.Rejilla, 0, 1, Derecho:=True)
                  menu(3).PerformClick()
                  Assert.Equal(1, f.Rejilla.Row)
                  Assert.Equal({"B", "D", "C"}, Enumerable.Range(0, 3).Select(Function(i) CStr(f.Rejilla(0, i).Value)).ToArray())

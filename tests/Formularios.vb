@@ -121,13 +121,15 @@ Public Module Usuario
         Bombea()
     End Sub
 
-    ''' <summary>A click on a grid's cell (the right button, or a double click), as the window system sends it.</summary>
+    ''' <summary>
+    ''' A click on a grid's cell, or a double click, as the window system sends it. With the right
+    ''' button only the press is sent: the test then chooses from the context menu.
+    ''' </summary>
     Public Sub ClicCelda(ByVal g As DataGridView, ByVal Fila As Integer, ByVal Columna As Integer, Optional ByVal Derecho As Boolean = False, Optional ByVal Doble As Boolean = False)
         Dim r As Rectangle = g.GetCellDisplayRectangle(Columna, Fila, False)
         Dim punto As New IntPtr((r.Y + r.Height \ 2) << 16 Or (r.X + r.Width \ 2))
-        Dim abajo As Integer = If(Derecho, &H204, &H201)
-        For Each m As Integer In If(Doble, {abajo, abajo + 1, abajo + 2, abajo + 1}, {abajo, abajo + 1})
-            Mensaje(g, Message.Create(g.Handle, m, New IntPtr(If(m = abajo + 1, 0, If(Derecho, 2, 1))), punto))
+        For Each m As Integer In If(Derecho, {&H204}, If(Doble, {&H201, &H202, &H203, &H202}, {&H201, &H202}))
+            Mensaje(g, Message.Create(g.Handle, m, New IntPtr(If(m = &H202, 0, If(Derecho, 2, 1))), punto))
             Bombea(2)
         Next
         Bombea()
