@@ -885,11 +885,34 @@ Namespace C1.Win.C1TrueDBGrid
 
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
             If Not TerminaEdicion() Then Exit Sub
+            If e.Button = MouseButtons.Left Then
+                dUltimaPulsacion = Date.Now
+                pUltimaPulsacion = PointToScreen(e.Location)
+            End If
             MyBase.OnMouseDown(e)
             If e.Button = MouseButtons.Right Then TerminaEdicion()
             If CurrentCell IsNot Nothing AndAlso Not CurrentCell.Selected Then
                 ClearSelection()
                 CurrentCell.Selected = True
+            End If
+        End Sub
+
+        ' A click on the current cell opens its editor, so the second click of a double-click lands
+        ' in the editor: it is still the grid's double-click.
+        Private dUltimaPulsacion As Date
+        Private pUltimaPulsacion As Point
+
+        Private Sub Editor_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+            Dim p As Point = CType(sender, Control).PointToScreen(e.Location)
+            Dim zona As Size = SystemInformation.DoubleClickSize
+            If e.Button = MouseButtons.Left AndAlso (Date.Now - dUltimaPulsacion).TotalMilliseconds <= SystemInformation.DoubleClickTime AndAlso
+                Math.Abs(p.X - pUltimaPulsacion.X) <= zona.Width AndAlso Math.Abs(p.Y - pUltimaPulsacion.Y) <= zona.Height Then
+                dUltimaPulsacion = Date.MinValue
+                Dim enRejilla As Point = PointToClient(p)
+                BeginInvoke(New MethodInvoker(Sub()
+                                                  OnDoubleClick(EventArgs.Empty)
+                                                  OnMouseDoubleClick(New MouseEventArgs(MouseButtons.Left, 2, enRejilla.X, enRejilla.Y, 0))
+                                              End Sub))
             End If
         End Sub
 
@@ -1087,6 +1110,8 @@ Namespace C1.Win.C1TrueDBGrid
             ' Through the cell style, which the grid applies to the editor after this event.
             If Not oSplit.EditorStyle.BackColor.IsEmpty Then e.CellStyle.BackColor = oSplit.EditorStyle.BackColor
             If Not oSplit.EditorStyle.ForeColor.IsEmpty Then e.CellStyle.ForeColor = oSplit.EditorStyle.ForeColor
+            RemoveHandler e.Control.MouseDown, AddressOf Editor_MouseDown
+            AddHandler e.Control.MouseDown, AddressOf Editor_MouseDown
             MyBase.OnEditingControlShowing(e)
         End Sub
 

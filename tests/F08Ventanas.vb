@@ -143,10 +143,17 @@ Public Class F08Ventanas
                  AddHandler dd.VentanaCerrada, Sub(s) cerrada = True
                  dd.Focus()
                  Bombea()
-                 dd.OpenDropDown()
-                 Bombea()
+                 Tecla(Keys.Down)
                  Assert.True(dd.DroppedDown)
                  Assert.Equal(2, v.tdRejilla.Splits(0).Rows.Count)
+                 ' A double-click on the row that is current when the list opens chooses it too.
+                 Dim actual As Integer = v.tdRejilla.Row
+                 ClicCelda(v.tdRejilla, actual, 0, Doble:=True)
+                 Assert.False(dd.DroppedDown)
+                 Assert.Equal({"C1", "C2"}(actual), dd.Value)
+                 dd.Focus()
+                 dd.OpenDropDown()
+                 Bombea()
                  ClicCelda(v.tdRejilla, 1, 0, Doble:=True)
                  Assert.False(dd.DroppedDown)
                  Assert.Equal("C2", dd.Value)

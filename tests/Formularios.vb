@@ -123,13 +123,20 @@ Public Module Usuario
 
     ''' <summary>
     ''' A click on a grid's cell, or a double click, as the window system sends it. With the right
-    ''' button only the press is sent: the test then chooses from the context menu.
+    ''' button only the press is sent: the test then chooses from the context menu. A press goes to
+    ''' the window under the pointer (the editor a first click opened), its release to the same one,
+    ''' and a second press is a double click only in the window that had the first.
     ''' </summary>
     Public Sub ClicCelda(ByVal g As DataGridView, ByVal Fila As Integer, ByVal Columna As Integer, Optional ByVal Derecho As Boolean = False, Optional ByVal Doble As Boolean = False)
         Dim r As Rectangle = g.GetCellDisplayRectangle(Columna, Fila, False)
-        Dim punto As New IntPtr((r.Y + r.Height \ 2) << 16 Or (r.X + r.Width \ 2))
+        Dim centro As New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2)
+        Dim anterior As Control = Nothing
         For Each m As Integer In If(Derecho, {&H204}, If(Doble, {&H201, &H202, &H203, &H202}, {&H201, &H202}))
-            Mensaje(g, Message.Create(g.Handle, m, New IntPtr(If(m = &H202, 0, If(Derecho, 2, 1))), punto))
+            Dim destino As Control = If(m = &H202, anterior, If(g.GetChildAtPoint(centro, GetChildAtPointSkip.Invisible), g))
+            Dim p As Point = destino.PointToClient(g.PointToScreen(centro))
+            Dim tipo As Integer = If(m = &H203 AndAlso destino IsNot anterior, &H201, m)
+            Mensaje(destino, Message.Create(destino.Handle, tipo, New IntPtr(If(m = &H202, 0, If(Derecho, 2, 1))), New IntPtr(p.Y << 16 Or p.X)))
+            anterior = destino
             Bombea(2)
         Next
         Bombea()
