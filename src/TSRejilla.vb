@@ -410,15 +410,16 @@ Public Class TSRejilla
                     If Datos.Tables(clFuncionesGenericas.Ttag(Tag, "LIN")).Columns(Columna.DataField).DataType.ToString.ToUpper = "SYSTEM.STRING" Then
                         ' String values are quoted and each single quote is doubled for the filter
                         ' expression, so O'Neil is searched as 'O''Neil'. Values of other types
-                        ' are appended without quotes.
+                        ' are read in the user's culture and written in the invariant form the
+                        ' filter reads, so "12,5" is searched as 12.5. A blank value repeats none.
                         dvDatos = clFuncionesGenericas.SeleccionaRegistros(Datos.Tables(clFuncionesGenericas.Ttag(Tag, "LIN")), Columna.DataField & " = '" & Columna.Text.Replace("'", "''") & "'")
-                    Else
-                        dvDatos = clFuncionesGenericas.SeleccionaRegistros(Datos.Tables(clFuncionesGenericas.Ttag(Tag, "LIN")), Columna.DataField & " = " & Columna.Text)
+                    ElseIf Trim(Columna.Text) <> "" Then
+                        dvDatos = clFuncionesGenericas.SeleccionaRegistros(Datos.Tables(clFuncionesGenericas.Ttag(Tag, "LIN")), Columna.DataField & " = " & Convert.ToString(Convert.ChangeType(Columna.Text, Datos.Tables(clFuncionesGenericas.Ttag(Tag, "LIN")).Columns(Columna.DataField).DataType), Globalization.CultureInfo.InvariantCulture))
                     End If
                     ' When a duplicate is found, the value is cleared, the update is cancelled and
                     ' bCancelarTeclaFuncion is set. AntesActualizarColumna is not raised in that
                     ' case.
-                    If dvDatos.Count > 0 Then
+                    If Not IsNothing(dvDatos) AndAlso dvDatos.Count > 0 Then
                         MsgBox("La columna " & Columna.Caption & " debe ser única.", MsgBoxStyle.OkOnly, "Error")
                         Columna.Value = Nothing
                         If IsNothing(e) Then
@@ -506,6 +507,7 @@ Public Class TSRejilla
                                         ' missing.
                                         If Trim(col.Value.ToString) = Nothing Then
                                             MsgBox("La columna " & col.Caption & " es obligatoria.", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Atención")
+                                            bCancelarTeclaFuncion = True
                                             e.Cancel = True
                                             Try
                                                 If Me.Parent.GetType Is GetType(TabPage) Then

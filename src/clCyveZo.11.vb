@@ -112,6 +112,8 @@ Partial Public Class clCyveZo
             End If
 
         Catch ex As Exception
+            ' A failed reset must not keep DespuesAsignarValor off for good.
+            bLimpiandoPantalla = False
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "EstadoSI")
         End Try
 

@@ -280,13 +280,13 @@ Partial Public Class clCyveZo
         j = 0
         If Descendiente Then
             k = Math.Min(FilaInicial, Tabla.Rows.Count - 1)
-            Do
+            Do While i <= k
                 If Tabla.Rows(i).RowState = DataRowState.Deleted Then
                     j += 1
                     k = Math.Min(k + 1, Tabla.Rows.Count - 1)
                 End If
                 i += 1
-            Loop While i <= k
+            Loop
         Else
             For i = FilaInicial To Tabla.Rows.Count - 1
                 If Tabla.Rows(i).RowState = DataRowState.Deleted Then j += 1

@@ -167,9 +167,9 @@ Partial Public Class clCyveZo
                                 Select Case colControles(i).GetType.ToString.ToUpper
                                     Case "System.Windows.Forms.CheckBox".ToUpper, _
                                     "CyveZo.TSRejilla".ToUpper
-                                        ' Here only an uppercase "N" disables a checkbox or grid.
-                                        ' In "EXISTE" a lowercase "n" also disables it.
-                                        If InStr(clFuncionesGenericas.Ttag(colControles(i).tag, "BCO"), "N") > 0 Then
+                                        ' An "N" in either case disables a checkbox or grid, as in
+                                        ' "EXISTE".
+                                        If InStr(clFuncionesGenericas.Ttag(colControles(i).tag, "BCO").ToUpper, "N") > 0 Then
                                             colControles(i).enabled = False
                                         Else
                                             colControles(i).enabled = True

@@ -55,10 +55,10 @@ Partial Public Class clCyveZo
             ' Nothing.
             bAplicacionSinBusqueda = (clFuncionesGenericas.Ttag(frmFormulario.tag, "APSB") = "S")
 
-            ' Anything whose direct base type is not UserControl is cast to Form. Activated,
-            ' Deactivate and Shown are hooked only for forms, so the permission check and focus
-            ' restore never run on a UserControl.
-            If Not Formulario.GetType.BaseType Is GetType(System.Windows.Forms.UserControl) Then
+            ' Anything that is not a UserControl is cast to Form. Activated, Deactivate and Shown
+            ' are hooked only for forms, so the permission check and focus restore never run on a
+            ' UserControl.
+            If Not TypeOf Formulario Is System.Windows.Forms.UserControl Then
                 Dim cFormPadre As New Form
                 cFormPadre = Formulario
                 AddHandler cFormPadre.KeyPress, AddressOf Formulario_KeyPress
@@ -127,8 +127,13 @@ Partial Public Class clCyveZo
                             End If
                             If clFuncionesGenericas.Ttag(colControles(iControles).tag, "MXL") <> "" Then
                                 ' MXL can only shrink the limit: with a schema length of 50, MXL
-                                ' 20 gives 20 and MXL 80 stays 50. A non-numeric MXL gives Val 0.
-                                colControles(iControles).maxLength = Math.Min(Val(clFuncionesGenericas.Ttag(colControles(iControles).tag, "MXL")), colControles(iControles).maxLength)
+                                ' 20 gives 20 and MXL 80 stays 50. A limit of 0 (none) takes MXL.
+                                ' A non-numeric MXL gives Val 0.
+                                If colControles(iControles).maxLength = 0 Then
+                                    colControles(iControles).maxLength = Val(clFuncionesGenericas.Ttag(colControles(iControles).tag, "MXL"))
+                                Else
+                                    colControles(iControles).maxLength = Math.Min(Val(clFuncionesGenericas.Ttag(colControles(iControles).tag, "MXL")), colControles(iControles).maxLength)
+                                End If
                             End If
                     End Select
 
@@ -197,6 +202,12 @@ Partial Public Class clCyveZo
                 ' deletion and is not locked.
                 If Not Linea.tdRejilla.bImpedirModificaciones And Linea.tdRejilla.AllowDelete Then
                     Linea.tdRejilla.ContextMenu = colLineasAux.cmMenuLineas
+                End If
+                ' A screen without search (APSB) has no DataSet, so its grids get no adapter,
+                ' schema or relation.
+                If bAplicacionSinBusqueda Then
+                    Linea.tdRejilla.clCab = Me
+                    Continue For
                 End If
                 If Linea.tdRejilla.CadenaSQL = "" Then
                     Linea.adLineas = clFuncionesGenericas.NuevoAdaptador("SELECT * FROM " & Linea.NombreTablaLineasBD & ";", Linea.bdConexionLinea)

@@ -29,7 +29,7 @@ Partial Public Class clCyveZo
             If bCerrando Then Exit Sub
             If bLimpiandoPantalla Then Exit Sub
 
-            If Not frmFormulario.GetType.BaseType Is GetType(UserControl) Then
+            If Not TypeOf frmFormulario Is UserControl Then
                 If clFuncionesGenericas.Ttag(frmFormulario.activecontrol.tag, "FUN") = "4" Or clFuncionesGenericas.Ttag(frmFormulario.activecontrol.tag, "FUN") = "8" Then Exit Sub
 			End If
 			
@@ -64,7 +64,7 @@ Partial Public Class clCyveZo
                             ' a new one is created below.
                             If dsDatos.Tables(sNombreTablaCabecera).Rows.Count > 0 Then drCabeceraActual = dsDatos.Tables(sNombreTablaCabecera).Rows(0)
                         Catch ex As Exception
-                            MsgBox("Para dar de alta registros nuevos pulse F1", MsgBoxStyle.Exclamation, "Error")
+                            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error")
                             EstadoSI()
                             Exit Sub
                         End Try
@@ -150,7 +150,11 @@ Partial Public Class clCyveZo
                                 sNombreCampoReal = clFuncionesGenericas.Ttag(ctlControles.Tag, "NBD")
                                 If sNombreCampoReal <> "" Then
                                     sValorSel = clFuncionesGenericas.Ttag(ctlControles.tag, "VIN")
-                                    If sValorSel <> "" Then
+                                    If sValorSel <> "" And InStr(sNombreCampoReal, "N-E:") = 1 Then
+                                        ' An N-E field has no column in the row: its default goes
+                                        ' to the control only.
+                                        AsignaValorAFila(drCabeceraActual, sNombreCampoReal, sValorSel, False, True, False)
+                                    ElseIf sValorSel <> "" Then
                                         ' Numeric defaults go through Val, so "3.5" gives 3.5 but
                                         ' "12,5" gives 12. Types not listed here, such as Int64,
                                         ' receive the text unchanged.

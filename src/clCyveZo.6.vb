@@ -70,7 +70,7 @@ Partial Public Class clCyveZo
                                 If InStr(sNombreVentanas, "|" & tRejilla.Splits(0).DisplayColumns(tRejilla.Col).DataColumn.DataField & "|") Then
                                     tRejilla.EditActive = True
                                     Dim oVen As clVentana = colVentanas.Item(tRejilla.Splits(0).DisplayColumns(tRejilla.Col).DataColumn.DataField)
-                                    oVen.Abre_Ventana(tRejilla.Columns(tRejilla.Col).DataField.ToString, "*")
+                                    oVen.Abre_Ventana(tRejilla.Splits(0).DisplayColumns(tRejilla.Col).DataColumn.DataField.ToString, "*")
                                     ' A blank return means the lookup was cancelled, and the cell
                                     ' keeps its value.
                                     If Trim(oVen.sValorRetorno) = "" Then bFPulsada = False : Exit Sub

@@ -59,7 +59,10 @@ Partial Public Class clCyveZo
             Next
 
             RaiseEvent AntesDeComprobarObligatorios(bCancelar, Simulacion)
-            If bCancelar Then GoTo Salir
+            If bCancelar Then
+                Almacena = False
+                GoTo Salir
+            End If
 
             For i = 1 To colControles.Count
                 If InStr(Ttag(colControles(i).tag, "BCO"), "O") > 0 And Not bSinComprobaciones Then
@@ -102,14 +105,14 @@ Partial Public Class clCyveZo
                         If sVal = "" Then sVal = "/"
 
                         Do
-                            drCabeceraSiguiente = Lee_Registro(bdConexion, "Constantesl", "COD=""" & Ttag(colControles(sCampoSiguienteSerie).TAG, "SIGS") & "." & colControles(sCampoSiguienteSerie).text.ToString.Split(sVal)(0) & """", "VAN", 1, True, True, Nothing)
+                            drCabeceraSiguiente = Lee_Registro(bdConexion, "Constantesl", "COD=@pCOD", "VAN", 1, True, True, Nothing, New Dictionary(Of String, Object) From {{"@pCOD", Ttag(colControles(sCampoSiguienteSerie).TAG, "SIGS") & "." & colControles(sCampoSiguienteSerie).text.ToString.Split(sVal)(0)}})
                             If Ttag(colControles(sCampoSiguienteSerie).TAG, "LSIG") <> "" Then 'lleva longitud
                                 sPrefijoCampoSiguienteEspecial = colControles(sCampoSiguienteSerie).text.ToString.Split(sVal)(0) & sVal & rellena("I", Trim(drCabeceraSiguiente.Item("VAN").ToString), Val(Ttag(colControles(sCampoSiguienteSerie).tag, "LSIG")), "0")
                             Else
                                 sPrefijoCampoSiguienteEspecial = colControles(sCampoSiguienteSerie).text.ToString.Split(sVal)(0) & sVal & Trim(drCabeceraSiguiente.Item("VAN").ToString)
                             End If
 
-                            drTemp1 = Lee_Registro(bdConexion, sNombreTablaCabecera, sCampoSiguienteSerie & "='" & sPrefijoCampoSiguienteEspecial & "'", "", 0, False, True, Nothing)
+                            drTemp1 = Lee_Registro(bdConexion, sNombreTablaCabecera, sCampoSiguienteSerie & "=@pValor", "", 0, False, True, Nothing, New Dictionary(Of String, Object) From {{"@pValor", sPrefijoCampoSiguienteEspecial}})
 
                         Loop Until (drTemp1 Is Nothing)
 
@@ -148,7 +151,7 @@ Partial Public Class clCyveZo
                             End If
                             drCabeceraActual.Item(sCampoSiguiente) = sPrefijoCampoSiguienteEspecial
 
-                            drRegistroTmp = Lee_Registro(bdConexion, sNombreTablaCabecera, sCampoSiguiente & "='" & sPrefijoCampoSiguienteEspecial & "'", "", 0, False, True, Nothing)
+                            drRegistroTmp = Lee_Registro(bdConexion, sNombreTablaCabecera, sCampoSiguiente & "=@pValor", "", 0, False, True, Nothing, New Dictionary(Of String, Object) From {{"@pValor", sPrefijoCampoSiguienteEspecial}})
 
                         Loop Until (drRegistroTmp Is Nothing)
                     End If
@@ -167,9 +170,9 @@ Partial Public Class clCyveZo
             End Try
 
             If Not Simulacion Then 'Asigno los fallback de datos
-                s = 0
                 For i = 1 To colLineas.Count
                     loLineas = colLineas.Item(i)
+                    s = 0
                     For j = 0 To dsDatos.Tables(loLineas.NombreTablaLineas).Rows.Count - 1
                         If Estado = "NUEVO" Then
                             If dsDatos.Tables(loLineas.NombreTablaLineas).Rows(j).RowState <> DataRowState.Deleted Then
@@ -234,14 +237,15 @@ Partial Public Class clCyveZo
                             loLineas = colLineas.Item(i)
                             dsDatos.Tables(loLineas.NombreTablaLineas).Clear()
                             If loLineas.tdRejilla.CadenaSQL = "" Then
-                                loLineas.adLineas.SelectCommand.CommandText = "SELECT * FROM " & loLineas.NombreTablaLineasBD & " WHERE " & Ttag(colControles(sVal).TAG, "NBD") & "=" & Chr(34) & colControles(sVal).TEXT & Chr(34) & ";"
+                                loLineas.adLineas.SelectCommand.CommandText = "SELECT * FROM " & loLineas.NombreTablaLineasBD & " WHERE " & Ttag(colControles(sVal).TAG, "NBD") & "=@pEnlaceCabecera;"
                             Else
-                                If InStr(loLineas.tdRejilla.CadenaSQL, "WHERE") = 0 Then
-                                    loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " WHERE " & Ttag(colControles(sVal).TAG, "NBD") & "=" & Chr(34) & colControles(sVal).TEXT & Chr(34) & ";"
+                                If InStr(loLineas.tdRejilla.CadenaSQL.ToUpper, "WHERE") = 0 Then
+                                    loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " WHERE " & Ttag(colControles(sVal).TAG, "NBD") & "=@pEnlaceCabecera;"
                                 Else
-                                    loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " AND " & Ttag(colControles(sVal).TAG, "NBD") & "=" & Chr(34) & colControles(sVal).TEXT & Chr(34) & ";"
+                                    loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " AND " & Ttag(colControles(sVal).TAG, "NBD") & "=@pEnlaceCabecera;"
                                 End If
                             End If
+                            EstableceParametro(loLineas.adLineas.SelectCommand, "@pEnlaceCabecera", colControles(sVal).TEXT)
 
                             TSFill(loLineas.adLineas, dsDatos, loLineas.NombreTablaLineas, 20000)
 
@@ -261,7 +265,8 @@ Partial Public Class clCyveZo
             RaiseEvent DespuesDeAlmacenar(bGuarda, Simulacion)
 
             If Not Simulacion And Not LimpiaPantalla Then
-                adCabecera.SelectCommand.CommandText = sSqlCabecera & " WHERE " & sCampoIndice & "=" & Chr(34) & drCabeceraActual.Item(sCampoIndice) & Chr(34) & ";"
+                adCabecera.SelectCommand.CommandText = sSqlCabecera & " WHERE " & sCampoIndice & "=@pValorClave;"
+                EstableceParametro(adCabecera.SelectCommand, "@pValorClave", drCabeceraActual.Item(sCampoIndice).ToString)
                 dsDatos.EnforceConstraints = False
                 dsDatos.Tables(sNombreTablaCabecera).Clear()
                 TSFill(adCabecera, dsDatos, sNombreTablaCabecera, 20000)
@@ -271,14 +276,15 @@ Partial Public Class clCyveZo
                     dsDatos.Tables(loLineas.NombreTablaLineas).Clear()
 
                     If loLineas.tdRejilla.CadenaSQL = "" Then
-                        loLineas.adLineas.SelectCommand.CommandText = "SELECT * FROM " & loLineas.NombreTablaLineasBD & " WHERE " & Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL") & "=" & Chr(34) & drCabeceraActual.Item(clFuncionesGenericas.Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREC")) & Chr(34) & " " & loLineas.tdRejilla.CadenaOrder & ";"
+                        loLineas.adLineas.SelectCommand.CommandText = "SELECT * FROM " & loLineas.NombreTablaLineasBD & " WHERE " & Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL") & "=@pEnlaceCabecera " & loLineas.tdRejilla.CadenaOrder & ";"
                     Else
                         If InStr(loLineas.tdRejilla.CadenaSQL.ToUpper, "WHERE") = 0 Then
-                            loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " WHERE " & Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL") & "=" & Chr(34) & drCabeceraActual.Item(clFuncionesGenericas.Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREC")) & Chr(34) & " " & loLineas.tdRejilla.CadenaOrder & ";"
+                            loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " WHERE " & Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL") & "=@pEnlaceCabecera " & loLineas.tdRejilla.CadenaOrder & ";"
                         Else
-                            loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " AND " & Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL") & "=" & Chr(34) & drCabeceraActual.Item(clFuncionesGenericas.Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREC")) & Chr(34) & " " & loLineas.tdRejilla.CadenaOrder & ";"
+                            loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " AND " & Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL") & "=@pEnlaceCabecera " & loLineas.tdRejilla.CadenaOrder & ";"
                         End If
                     End If
+                    EstableceParametro(loLineas.adLineas.SelectCommand, "@pEnlaceCabecera", drCabeceraActual.Item(clFuncionesGenericas.Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREC")).ToString)
                     loLineas.tdRejilla.LanzaAntesFill(loLineas.adLineas, dsDatos)
                     TSFill(loLineas.adLineas, dsDatos, loLineas.NombreTablaLineas, 20000)
 

@@ -36,11 +36,13 @@ Partial Public Class clCyveZo
                     ' Commits any edit still pending in the line grid before its rows are marked
                     ' deleted.
                     frmFormulario.BindingContext(dsDatos, Linea.NombreTablaLineas).EndCurrentEdit()
-                    For fila = 0 To dsDatos.Tables(Linea.NombreTablaLineas).Rows.Count - 1
+                    ' Walks backwards, because deleting a line that was added and never saved
+                    ' removes it from Rows and shifts the later indexes down.
+                    For fila = dsDatos.Tables(Linea.NombreTablaLineas).Rows.Count - 1 To 0 Step -1
                         dsDatos.Tables(Linea.NombreTablaLineas).Rows(fila).Delete()
-                        ' TSUpdate runs once, at the last row index, so all lines are written in
-                        ' one call. A table with no lines skips it.
-                        If fila = dsDatos.Tables(Linea.NombreTablaLineas).Rows.Count - 1 Then
+                        ' TSUpdate runs once, after the last row (index 0) is deleted, so all lines
+                        ' are written in one call. A table with no lines skips it.
+                        If fila = 0 Then
                             'Grabo solo al final
                             TSUpdate(Linea.adLineas, dsDatos, Linea.NombreTablaLineas, 20000)
                         End If
@@ -174,7 +176,7 @@ Partial Public Class clCyveZo
                 ' reads as 0. Example: IND "5" moving forward gives 6.
                 Dim iIndex As Integer = Val(0 & clFuncionesGenericas.Ttag(cControlActivo.TAG, "IND"))
                 iIndex = iIndex + iAvanzar
-                If iIndex = 0 Then iIndex = iNumeroControles - 1
+                If iIndex = 0 Then iIndex = iNumeroControles
                 'comprobar si está en la colección ¿del frame donde está cabcliform.píso.pisocontroles? no en teoría
                 'Si es mantenimiento es frmcliemaster.cliente.colcontroles (mejor comprobar, así que leemos visible)
                 Dim bNoVisible As Boolean

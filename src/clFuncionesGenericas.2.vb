@@ -89,9 +89,8 @@ Partial Public Class clFuncionesGenericas
     Public Shared Function rellena(ByRef I_D As String, ByRef Valor As String, ByRef NUMERO As Integer, ByRef Caracter_Relleno As String) As String
         Dim Retorno As String = ""
         Try
-            ' The length test uses the trimmed text, but the cut is taken from the untrimmed
-            ' Valor, so leading spaces are kept and can push real characters past NUMERO.
-            If Len(Trim(Valor)) >= NUMERO Then Return (Mid(Valor, 1, NUMERO))
+            ' The length test and the cut both use the trimmed text.
+            If Len(Trim(Valor)) >= NUMERO Then Return (Mid(Trim(Valor), 1, NUMERO))
             If I_D = "I" Then
                 ' Only the first character of Caracter_Relleno is used. "I" pads on the left; any
                 ' other I_D pads on the right.
@@ -206,8 +205,8 @@ Partial Public Class clFuncionesGenericas
                                 Optional ByVal Roman8 As Boolean = False, _
                                 Optional ByVal Version As String = "")
 
+        Dim Salida As Integer = FreeFile()
         Try
-            Dim Salida As Integer = FreeFile()
             ' LockReadWrite keeps other processes from opening the file while it is being written.
             FileOpen(Salida, RutaFichero, OpenMode.Output, OpenAccess.Write, OpenShare.LockReadWrite)
             Dim LineaCabecera As String
@@ -224,9 +223,10 @@ Partial Public Class clFuncionesGenericas
                 Dim Tipo As String = Columna.DataType.ToString.ToUpper
                 Select Case Tipo
                     Case "SYSTEM.STRING"
-                        ' Strings of 256 or more characters are left out of both the header and
-                        ' the rows, so the offsets of the columns after them stay right.
-                        If Columna.MaxLength < 256 Then
+                        ' Strings of 256 or more characters, or with no length limit (-1), are
+                        ' left out of both the header and the rows, so the offsets of the columns
+                        ' after them stay right.
+                        If Columna.MaxLength >= 0 And Columna.MaxLength < 256 Then
                             LineaCabecera &= Columna.ColumnName & ":" & Columna.DataType.ToString.ToUpper & _
                                               "(" & Posicion.ToString & ";" & Columna.MaxLength.ToString & "),"
                             Posicion += Columna.MaxLength
@@ -267,7 +267,7 @@ Partial Public Class clFuncionesGenericas
                     Dim Tipo As String = Columna.DataType.ToString.ToUpper
                     Select Case Tipo
                         Case "SYSTEM.STRING"
-                            If Columna.MaxLength < 256 Then
+                            If Columna.MaxLength >= 0 And Columna.MaxLength < 256 Then
                                 ' CR and LF are removed before padding so a record never splits
                                 ' across lines in the file.
                                 Linea &= Fila.Item(Columna).ToString.Replace(vbCr, "").Replace(vbLf, "").PadRight(Columna.MaxLength)
@@ -297,10 +297,9 @@ Partial Public Class clFuncionesGenericas
                             End If
                         Case "SYSTEM.BYTE[]"
                         Case Else
+                            ' The header pass has already reported the column once.
                             If EsServicio Then
                                 Throw New Exception("TIPO NO SOPORTADO " & Columna.ColumnName)
-                            Else
-                                MsgBox("TIPO NO SOPORTADO " & Columna.ColumnName)
                             End If
                     End Select
                 Next
@@ -312,6 +311,7 @@ Partial Public Class clFuncionesGenericas
             If Roman8 Then CharConverter("WINDOWS", "ROMAN8SA", RutaFichero, "")
         Catch ex As Exception
             ' The wrapped exception adds the file path and keeps the original as InnerException.
+            FileClose(Salida)
             Throw New Exception(ex.Message & " Fichero: " & RutaFichero, ex)
         End Try
 
@@ -322,8 +322,8 @@ Partial Public Class clFuncionesGenericas
                                   Optional ByVal Roman8 As Boolean = False, _
                                   Optional ByVal Version As String = "")
 
+        Dim Salida As Integer = FreeFile()
         Try
-            Dim Salida As Integer = FreeFile()
             FileOpen(Salida, RutaFichero, OpenMode.Output, OpenAccess.Write, OpenShare.LockReadWrite)
             Dim LineaCabecera As String
             ' Each table writes its own header line, followed by its rows, in the order of
@@ -340,7 +340,7 @@ Partial Public Class clFuncionesGenericas
                     Dim Tipo As String = Columna.DataType.ToString.ToUpper
                     Select Case Tipo
                         Case "SYSTEM.STRING"
-                            If Columna.MaxLength < 256 Then
+                            If Columna.MaxLength >= 0 And Columna.MaxLength < 256 Then
                                 LineaCabecera &= Columna.ColumnName & ":" & Columna.DataType.ToString.ToUpper & _
                                                   "(" & Posicion.ToString & ";" & Columna.MaxLength.ToString & "),"
                                 Posicion += Columna.MaxLength
@@ -377,7 +377,7 @@ Partial Public Class clFuncionesGenericas
                         Dim Tipo As String = Columna.DataType.ToString.ToUpper
                         Select Case Tipo
                             Case "SYSTEM.STRING"
-                                If Columna.MaxLength < 256 Then
+                                If Columna.MaxLength >= 0 And Columna.MaxLength < 256 Then
                                     Linea &= Fila.Item(Columna).ToString.Replace(vbCr, "").Replace(vbLf, "").PadRight(Columna.MaxLength)
                                 End If
                             Case "SYSTEM.DOUBLE", _
@@ -401,10 +401,9 @@ Partial Public Class clFuncionesGenericas
                                 End If
                             Case "SYSTEM.BYTE[]"
                             Case Else
+                                ' The header pass has already reported the column once.
                                 If EsServicio Then
                                     Throw New Exception("TIPO NO SOPORTADO " & Columna.ColumnName)
-                                Else
-                                    MsgBox("TIPO NO SOPORTADO " & Columna.ColumnName)
                                 End If
                         End Select
                     Next
@@ -416,6 +415,7 @@ Partial Public Class clFuncionesGenericas
             ' file.
             If Roman8 Then CharConverter("WINDOWS", "ROMAN8SA", RutaFichero, "")
         Catch ex As Exception
+            FileClose(Salida)
             Throw New Exception(ex.Message & " Fichero: " & RutaFichero, ex)
         End Try
 

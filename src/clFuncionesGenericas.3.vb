@@ -55,6 +55,9 @@ Partial Public Class clFuncionesGenericas
                     d = New DirectoryInfo(DirectorioDestino + di.Name)
                     If Not d.Exists Then d.Create()
                     CopiaDirectorio(di.FullName, d.FullName, Recursivo, SobreEscribir, EtiquetaProgreso, BarraProgreso, NumeroFicherosACopiar, OmitirBloqueados)
+                    ' A cancel seen in a nested level ends this level too, before anything more
+                    ' is created or copied.
+                    If Not BarraProgreso Is Nothing AndAlso BarraProgreso.Tag = "CANCELAR" Then Exit Sub
                     di = Nothing
                     d = Nothing
                 Next
@@ -211,6 +214,7 @@ Partial Public Class clFuncionesGenericas
 
         Catch ex As Exception
 
+            If AbrirConexion Then Conexion.Close()
             Resultado = False
             ' When the error is shown, the method returns False. Otherwise a new exception is
             ' thrown that carries only the message.
@@ -253,6 +257,7 @@ Partial Public Class clFuncionesGenericas
 
         Catch ex As Exception
 
+            If AbrirConexion Then Conexion.Close()
             Resultado = False
             If Mostrar_Error And Not EsServicio Then
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "EjecutaSql")
@@ -297,6 +302,7 @@ Partial Public Class clFuncionesGenericas
 
         Catch ex As Exception
 
+            If AbrirConexion Then Conexion.Close()
             Resultado = False
             If Mostrar_Error And Not EsServicio Then
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "EjecutaSql")
@@ -465,8 +471,6 @@ Partial Public Class clFuncionesGenericas
                     If Conexion.State = ConnectionState.Closed Then
                         AbrirConexion = True
                         TSOpen(Conexion, 20000)
-                    Else
-                        AbrirConexion = False
                     End If
 
                     Resultado = (Comando.ExecuteNonQuery)
@@ -487,6 +491,8 @@ Partial Public Class clFuncionesGenericas
                     Else
                         If Mostrar_Error And Not EsServicio Then
                             MsgBox(ee.Message, MsgBoxStyle.Exclamation, "EjecutaSql")
+                            Resultado = False
+                            Exit Do
                         Else
                             Throw New Exception(ee.Message & vbCrLf & "COMMANDTEXT: " & Comando.CommandText, ee)
                         End If
@@ -498,6 +504,7 @@ Partial Public Class clFuncionesGenericas
                     Resultado = False
                     If Mostrar_Error And Not EsServicio Then
                         MsgBox(ex.Message, MsgBoxStyle.Exclamation, "EjecutaSql")
+                        Exit Do
                     Else
                         Throw New Exception(ex.Message & vbCrLf & "COMMANDTEXT: " & Comando.CommandText)
                     End If
@@ -544,13 +551,16 @@ Partial Public Class clFuncionesGenericas
                     If Conexion.State = ConnectionState.Closed Then
                         AbrirConexion = True
                         TSOpenMySQL(Conexion)
-                    Else
-                        AbrirConexion = False
                     End If
 
                     Resultado = (Comando.ExecuteNonQuery)
                     Exit Do
 
+                Catch exBloqueo As MySqlClient.MySqlException When exBloqueo.Number = 1205 Or exBloqueo.Number = 1213
+                    ' A lock wait time-out (1205) or a deadlock (1213) is retried. Once
+                    ' MilisegundosReintentos have passed, it is rethrown as it is.
+                    If Reloj.ElapsedMilliseconds > MilisegundosReintentos Then Throw
+                    System.Windows.Forms.Application.DoEvents()
                 Catch ex As Exception
                     ' Once MilisegundosReintentos have passed, the original exception is rethrown
                     ' as it is, without the command text.
@@ -559,6 +569,8 @@ Partial Public Class clFuncionesGenericas
                     End If
                     If Mostrar_Error And Not EsServicio Then
                         MsgBox(ex.Message, MsgBoxStyle.Exclamation, "EjecutaSql")
+                        Resultado = False
+                        Exit Do
                     Else
                         Throw New Exception(ex.Message & vbCrLf & "COMMANDTEXT: " & Comando.CommandText, ex)
                     End If
@@ -610,8 +622,6 @@ Partial Public Class clFuncionesGenericas
                     If Conexion.State = ConnectionState.Closed Then
                         AbrirConexion = True
                         TSOpen(Conexion, 20000)
-                    Else
-                        AbrirConexion = False
                     End If
 
                     Comando.Transaction = Conexion.BeginTransaction()
@@ -640,6 +650,8 @@ Partial Public Class clFuncionesGenericas
                     Else
                         If Mostrar_Error And Not EsServicio Then
                             MsgBox(ee.Message, MsgBoxStyle.Exclamation, "EjecutaSql")
+                            Resultado = False
+                            Exit Do
                         Else
                             Throw New Exception(ee.Message & vbCrLf & Comando.CommandText)
                         End If
@@ -658,6 +670,7 @@ Partial Public Class clFuncionesGenericas
                     Resultado = False
                     If Mostrar_Error And Not EsServicio Then
                         MsgBox(ex2.Message, MsgBoxStyle.Exclamation, "EjecutaSql")
+                        Exit Do
                     Else
                         Throw New Exception(ex2.Message & vbCrLf & Comando.CommandText)
                     End If
@@ -707,8 +720,6 @@ Partial Public Class clFuncionesGenericas
                     If Conexion.State = ConnectionState.Closed Then
                         AbrirConexion = True
                         TSOpen(Conexion, 2500)
-                    Else
-                        AbrirConexion = False
                     End If
 
                     Comando.Transaction = Conexion.BeginTransaction()
@@ -717,7 +728,7 @@ Partial Public Class clFuncionesGenericas
                     Comando.Transaction.Commit()
                     Exit Do
 
-                Catch ee As OleDb.OleDbException
+                Catch ee As SqlClient.SqlException
 
                     If Hay_Transaccion Then
 
@@ -728,13 +739,17 @@ Partial Public Class clFuncionesGenericas
 
                     End If
 
-                    If clFuncionesGenericas.EsErrorTipoBloqueo(ee.Errors(0).NativeError) Then
+                    ' A SQL Server lock comes as error 1205 (deadlock victim) or 1222 (lock
+                    ' request time out).
+                    If ee.Number = 1205 Or ee.Number = 1222 Then
                         If Reloj.ElapsedMilliseconds > MiliSegundosReintentos Then
-                            Throw New Exception("TS:TiempoSobrepasado|NativeError:" & ee.Errors(0).NativeError.ToString() & "|" & ee.Message, ee)
+                            Throw New Exception("TS:TiempoSobrepasado|NativeError:" & ee.Number.ToString() & "|" & ee.Message, ee)
                         End If
                     Else
                         If Mostrar_Error And Not EsServicio Then
                             MsgBox(ee.Message, MsgBoxStyle.Exclamation, "EjecutaSql")
+                            Resultado = False
+                            Exit Do
                         Else
                             Throw New Exception(ee.Message & vbCrLf & Comando.CommandText)
                         End If
@@ -753,6 +768,7 @@ Partial Public Class clFuncionesGenericas
                     Resultado = False
                     If Mostrar_Error And Not EsServicio Then
                         MsgBox(ex2.Message, MsgBoxStyle.Exclamation, "EjecutaSql")
+                        Exit Do
                     Else
                         Throw New Exception(ex2.Message & vbCrLf & Comando.CommandText)
                     End If

@@ -156,12 +156,12 @@ Partial Public Class clFuncionesGenericas
                                      ByVal Usuario As String, ByVal grupo As String, Optional ByVal Objeto As Object = Nothing)
         Dim Registro As DataRow
         Try
-            Registro = Lee_Registro(conexion, "ExcUsu", "Codigo_Usuario=""" & Usuario & """ AND Nombre=""" & Nombre & """", "", 0, False, True, Nothing)
+            Registro = Lee_Registro(conexion, "ExcUsu", "Codigo_Usuario=@pUsuario AND Nombre=@pNombre", "", 0, False, True, Nothing, New Dictionary(Of String, Object) From {{"@pUsuario", Usuario}, {"@pNombre", Nombre}})
             If Not IsNothing(Registro) Then
                 LimitarAccesoObjeto(Registro, Tipo, Objeto)
             End If
 
-            Registro = Lee_Registro(conexion, "ExcGru", "Codigo_Grupo=""" & grupo & """ AND Nombre=""" & Nombre & """", "", 0, False, True, Nothing)
+            Registro = Lee_Registro(conexion, "ExcGru", "Codigo_Grupo=@pGrupo AND Nombre=@pNombre", "", 0, False, True, Nothing, New Dictionary(Of String, Object) From {{"@pGrupo", grupo}, {"@pNombre", Nombre}})
             If Not IsNothing(Registro) Then
                 LimitarAccesoObjeto(Registro, Tipo, Objeto)
             End If
@@ -179,13 +179,13 @@ Partial Public Class clFuncionesGenericas
                                           ByVal Usuario As String, ByVal grupo As String, Optional ByVal Objeto As Object = Nothing)
         Dim Registro As DataRow
         Try
-            Registro = LeeRegistroMySQL(conexion, "ExcUsu", "Codigo_Usuario=""" & Usuario & """ AND Nombre=""" & Nombre & """", "", 0, False, True, Nothing)
+            Registro = LeeRegistroMySQL(conexion, "ExcUsu", "Codigo_Usuario=@pUsuario AND Nombre=@pNombre", "", 0, False, True, Nothing, New Dictionary(Of String, Object) From {{"@pUsuario", Usuario}, {"@pNombre", Nombre}})
 
             If Not IsNothing(Registro) Then
                 LimitarAccesoObjeto(Registro, Tipo, Objeto)
             End If
 
-            Registro = LeeRegistroMySQL(conexion, "ExcGru", "Codigo_Grupo=""" & grupo & """ AND Nombre=""" & Nombre & """", "", 0, False, True, Nothing)
+            Registro = LeeRegistroMySQL(conexion, "ExcGru", "Codigo_Grupo=@pGrupo AND Nombre=@pNombre", "", 0, False, True, Nothing, New Dictionary(Of String, Object) From {{"@pGrupo", grupo}, {"@pNombre", Nombre}})
             If Not IsNothing(Registro) Then
                 LimitarAccesoObjeto(Registro, Tipo, Objeto)
             End If
@@ -424,7 +424,7 @@ Partial Public Class clFuncionesGenericas
         If sysType Is GetType(Integer) Then Return OleDb.OleDbType.Integer
         If sysType Is GetType(Short) Then Return OleDb.OleDbType.Integer
         If sysType Is GetType(Int32) Then Return OleDb.OleDbType.Integer
-        If sysType Is GetType(Int64) Then Return OleDb.OleDbType.Integer
+        If sysType Is GetType(Int64) Then Return OleDb.OleDbType.BigInt
         If sysType Is GetType(Boolean) Then Return OleDb.OleDbType.Boolean
         If sysType Is GetType(Date) Then Return OleDb.OleDbType.Date
         If sysType Is GetType([Char]) Then Return OleDb.OleDbType.Char

@@ -209,6 +209,7 @@ Partial Public Class clFuncionesGenericas
             Throw New Exception(err.Message, err)
         Finally
             ' desconectamos de la base de datos para liberar recursos
+            If Not IsNothing(objDR) AndAlso Not objDR.IsClosed Then objDR.Close()
             If bDesconectar Then Conexion.Close()
         End Try
 
@@ -298,9 +299,9 @@ Partial Public Class clFuncionesGenericas
                                 For h = 0 To CamposIndice.Length - 1
                                     If Campo.ToUpper() = CamposIndice(h).ToUpper() Then
                                         Num_Indice += 1
-                                        TiposIndice(Num_Indice - 1) = TipoCampo
-                                        PosicionCampos(Num_Indice - 1) = TotalLongitud
-                                        LongitudesIndices(Num_Indice - 1) = l
+                                        TiposIndice(h) = TipoCampo
+                                        PosicionCampos(h) = TotalLongitud
+                                        LongitudesIndices(h) = l
                                         Exit For
                                     End If
                                 Next
@@ -314,9 +315,9 @@ Partial Public Class clFuncionesGenericas
                                 For h = 0 To CamposIndice.Length - 1
                                     If Campo.ToUpper() = CamposIndice(h).ToUpper() Then
                                         Num_Indice += 1
-                                        TiposIndice(Num_Indice - 1) = TipoCampo
-                                        PosicionCampos(Num_Indice - 1) = TotalLongitud
-                                        LongitudesIndices(Num_Indice - 1) = 25
+                                        TiposIndice(h) = TipoCampo
+                                        PosicionCampos(h) = TotalLongitud
+                                        LongitudesIndices(h) = 25
                                         Exit For
                                     End If
                                 Next
@@ -456,6 +457,7 @@ Partial Public Class clFuncionesGenericas
 
         Catch err As Exception
             ' Error no controlado
+            If FicheroDatos > 0 Then FileClose(FicheroDatos)
             Throw New Exception(err.Message, err)
         End Try
 

@@ -214,7 +214,8 @@ Partial Public Class clFuncionesGenericas
 			Return fichero
 		Catch ex As Exception
 			' The original exception survives only as InnerException; callers see a plain
-			' Exception with the same message.
+			' Exception with the same message. The file is closed first.
+			If numFichero > 0 Then FileClose(numFichero)
 			Throw New Exception(ex.Message, ex)
 		End Try
 	End Function
@@ -471,6 +472,7 @@ Partial Public Class clFuncionesGenericas
 			FileClose(fichero)
 
 		Catch ex As Exception
+			If fichero > 0 Then FileClose(fichero)
 			Throw New Exception(ex.Message, ex)
 		End Try
 	End Sub

@@ -376,14 +376,19 @@ Partial Public Class clFuncionesGenericas
                     ' Until this is set the catch does not call Rollback. It is set only after
                     ' BeginTransaction has returned and the commands are enlisted.
                     Rollback = True
+                    ' Rows are accepted only after the commit, so a retry after a rollback sends
+                    ' every change again.
+                    Adaptador.AcceptChangesDuringUpdate = False
                     Adaptador.Update(Datos, NombreTabla)
                     Transaction.Commit()
+                    Datos.Tables(NombreTabla).AcceptChanges()
                     Exit Do
                 Catch e As OleDb.OleDbException
                     ' A failed attempt is rolled back before the retry. The next attempt begins a
                     ' new transaction and runs the whole Update again.
                     If Rollback Then
                         Transaction.Rollback()
+                        Rollback = False
                     End If
 
                     If EsErrorTipoBloqueo(e.Errors(0).NativeError) Then
@@ -398,10 +403,15 @@ Partial Public Class clFuncionesGenericas
                     Threading.Thread.Sleep(100)
                     Application.DoEvents()
 
+                Catch eOtra As Exception
+                    ' Any other error is rolled back as well before it reaches the caller.
+                    If Rollback Then Transaction.Rollback()
+                    Throw
                 End Try
             Loop
 
         Finally
+            Adaptador.AcceptChangesDuringUpdate = True
             ' A connection that arrived open is left open for the caller.
             If Estado Then
                 Try
@@ -470,12 +480,17 @@ Partial Public Class clFuncionesGenericas
 
 
                     Rollback = True
+                    ' Rows are accepted only after the commit, so a retry after a rollback sends
+                    ' every change again.
+                    Adaptador.AcceptChangesDuringUpdate = False
                     Adaptador.Update(Datos, NombreTabla)
                     Transaction.Commit()
+                    Datos.Tables(NombreTabla).AcceptChanges()
                     Exit Do
                 Catch ex As Exception
                     If Rollback Then
                         Transaction.Rollback()
+                        Rollback = False
                     End If
                     If Cronometro.ElapsedMilliseconds > MiliSegundosReintentos Then
                         Throw ex
@@ -488,6 +503,7 @@ Partial Public Class clFuncionesGenericas
             Loop
 
         Finally
+            Adaptador.AcceptChangesDuringUpdate = True
             If Estado Then
                 Try
                     Conexion.Close()
@@ -555,12 +571,17 @@ Partial Public Class clFuncionesGenericas
 
 
                     Rollback = True
+                    ' Rows are accepted only after the commit, so a retry after a rollback sends
+                    ' every change again.
+                    Adaptador.AcceptChangesDuringUpdate = False
                     Adaptador.Update(Datos, NombreTabla)
                     Transaction.Commit()
+                    Datos.Tables(NombreTabla).AcceptChanges()
                     Exit Do
                 Catch ex As Exception
                     If Rollback Then
                         Transaction.Rollback()
+                        Rollback = False
                     End If
                     If Cronometro.ElapsedMilliseconds > MiliSegundosReintentos Then
                         Throw ex
@@ -573,6 +594,7 @@ Partial Public Class clFuncionesGenericas
             Loop
 
         Finally
+            Adaptador.AcceptChangesDuringUpdate = True
             If Estado Then
                 Try
                     Conexion.Close()

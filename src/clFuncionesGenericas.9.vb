@@ -74,12 +74,17 @@ Partial Public Class clFuncionesGenericas
                     ' Update sends the added, modified and deleted rows of Tabla. The commit
                     ' makes them visible only if all of them succeed, and the rollback in the
                     ' Catch undoes a partial batch.
+                    ' Rows are accepted only after the commit, so a retry after a rollback sends
+                    ' every change again.
+                    Adaptador.AcceptChangesDuringUpdate = False
                     Adaptador.Update(Tabla)
                     Trx.Commit()
+                    Tabla.AcceptChanges()
                     Exit While
                 Catch Ex
                     If TransaccionActivada Then
                         Trx.Rollback()
+                        TransaccionActivada = False
                     End If
                     ' Any exception is retried, not only lock errors. The limit is checked
                     ' only after a failure, so the total time can exceed
@@ -96,6 +101,7 @@ Partial Public Class clFuncionesGenericas
                 End Try
             End While
         Finally
+            Adaptador.AcceptChangesDuringUpdate = True
 
             ' Close errors are swallowed so they cannot replace the exception coming out of
             ' the retry loop.
@@ -487,8 +493,8 @@ Partial Public Class clFuncionesGenericas
                             Return "Desconocido"
                     End Select
                 Case PlatformID.Win32NT
-                    ' Major version 5 with a non-zero minor is reported as Windows XP. Every
-                    ' 6.x is reported as Windows Vista, and anything newer as "Superior".
+                    ' Major version 5 with a non-zero minor is reported as Windows XP. 6.0 is
+                    ' reported as Windows Vista, and anything newer as "Superior".
                     Select Case .Version.Major
                         Case 3
                             Return "Windows NT 3.51"
@@ -501,7 +507,11 @@ Partial Public Class clFuncionesGenericas
                                 Return "Windows XP"
                             End If
                         Case 6
-                            Return "Windows Vista"
+                            If .Version.Minor = 0 Then
+                                Return "Windows Vista"
+                            Else
+                                Return "Superior"
+                            End If
                         Case Else
                             Return "Superior"
                     End Select
@@ -520,9 +530,9 @@ Partial Public Class clFuncionesGenericas
         'convert to hexa string
         Dim hex As String = ""
         For i As Integer = 0 To text.Length - 1
-            ' Each character gives its ANSI code in uppercase hex without padding: code 65
-            ' gives "41", code 9 gives just "9".
-            hex += Asc(text.Substring(i, 1)).ToString("x").ToUpper
+            ' Each character gives its ANSI code as two uppercase hex digits: code 65 gives
+            ' "41", code 9 gives "09", so HexToString can read it back in pairs.
+            hex += Asc(text.Substring(i, 1)).ToString("x2").ToUpper
         Next
 
         Return hex
@@ -541,8 +551,9 @@ Partial Public Class clFuncionesGenericas
     End Function
 
     Public Shared Function EnumToArrayString(ByVal tipo As Type) As String()
-        ' GetFields lists every public field the type exposes, not only enum members.
-        Dim fields() As System.Reflection.FieldInfo = tipo.GetFields()
+        ' Only the public static fields are the enum's members; the instance field value__
+        ' holds the value.
+        Dim fields() As System.Reflection.FieldInfo = tipo.GetFields(System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Static)
         Dim lista As New ArrayList
 
         For Each Field As System.Reflection.FieldInfo In fields
@@ -636,6 +647,7 @@ Partial Public Class clFuncionesGenericas
             IO.File.Delete(FicheroTemporal)
         Catch Ex
             ' Callers receive a plain Exception carrying only the message.
+            If FicheroEntrada > 0 Then FileClose(FicheroEntrada, FicheroSalida)
             Throw New Exception(Ex.Message)
         End Try
     End Sub

@@ -73,12 +73,15 @@ Partial Public Class clFuncionesGenericas
                                         Optional ByVal sCampoAIncrementar As String = "", Optional ByVal iIncremento As Integer = 0,
                                         Optional ByVal bGuardar As Boolean = False,
                                         Optional ByVal bSinMensajesError As Boolean = True,
-                                        Optional ByVal Transaccion As System.Data.Common.DbTransaction = Nothing) As DataRow
+                                        Optional ByVal Transaccion As System.Data.Common.DbTransaction = Nothing,
+                                        Optional ByVal Parametros As Dictionary(Of String, Object) = Nothing) As DataRow
 
         If conexion.GetType Is GetType(System.Data.OleDb.OleDbConnection) Then
-            Return Lee_Registro(CType(conexion, System.Data.OleDb.OleDbConnection), Clausula_FROM, Clausula_WHERE, sCampoAIncrementar, iIncremento, bGuardar, bSinMensajesError, CType(Transaccion, System.Data.OleDb.OleDbTransaction))
+            Return Lee_Registro(CType(conexion, System.Data.OleDb.OleDbConnection), Clausula_FROM, Clausula_WHERE, sCampoAIncrementar, iIncremento, bGuardar, bSinMensajesError, CType(Transaccion, System.Data.OleDb.OleDbTransaction), Parametros)
         ElseIf conexion.GetType Is GetType(MySql.Data.MySqlClient.MySqlConnection) Then
-            Return LeeRegistroMySQL(CType(conexion, MySql.Data.MySqlClient.MySqlConnection), Clausula_FROM, Clausula_WHERE, sCampoAIncrementar, iIncremento, bGuardar, bSinMensajesError, CType(Transaccion, MySql.Data.MySqlClient.MySqlTransaction))
+            Return LeeRegistroMySQL(CType(conexion, MySql.Data.MySqlClient.MySqlConnection), Clausula_FROM, Clausula_WHERE, sCampoAIncrementar, iIncremento, bGuardar, bSinMensajesError, CType(Transaccion, MySql.Data.MySqlClient.MySqlTransaction), Parametros)
+        ElseIf conexion.GetType Is GetType(System.Data.SqlClient.SqlConnection) Then
+            Return Lee_Registro(CType(conexion, System.Data.SqlClient.SqlConnection), Clausula_FROM, Clausula_WHERE, sCampoAIncrementar, iIncremento, bGuardar, bSinMensajesError, CType(Transaccion, System.Data.SqlClient.SqlTransaction), Parametros)
         Else
             Throw New Exception("Tipo no soportado")
         End If
@@ -89,7 +92,8 @@ Partial Public Class clFuncionesGenericas
                                         Optional ByVal sCampoAIncrementar As String = "", Optional ByVal iIncremento As Integer = 0,
                                         Optional ByVal bGuardar As Boolean = False,
                                         Optional ByVal bSinMensajesError As Boolean = True,
-                                        Optional ByVal Transaccion As System.Data.OleDb.OleDbTransaction = Nothing) As DataRow
+                                        Optional ByVal Transaccion As System.Data.OleDb.OleDbTransaction = Nothing,
+                                        Optional ByVal Parametros As Dictionary(Of String, Object) = Nothing) As DataRow
         Dim ad As OleDb.OleDbDataAdapter
         Dim Ds As DataSet
         Dim Sql As String
@@ -107,6 +111,7 @@ Partial Public Class clFuncionesGenericas
                 Sql = Sql.Replace(Chr(34), Chr(39))
             End If
             ad = New OleDb.OleDbDataAdapter(Sql, Conexion)
+            AnadeParametros(ad.SelectCommand, Parametros)
             If Not Transaccion Is Nothing Then
                 ad.SelectCommand.Transaction = Transaccion
             End If
@@ -145,7 +150,8 @@ Partial Public Class clFuncionesGenericas
                                         Optional ByVal sCampoAIncrementar As String = "", Optional ByVal iIncremento As Integer = 0,
                                         Optional ByVal bGuardar As Boolean = False,
                                         Optional ByVal bSinMensajesError As Boolean = True,
-                                        Optional ByVal Transaccion As System.Data.SqlClient.SqlTransaction = Nothing) As DataRow
+                                        Optional ByVal Transaccion As System.Data.SqlClient.SqlTransaction = Nothing,
+                                        Optional ByVal Parametros As Dictionary(Of String, Object) = Nothing) As DataRow
         Dim ad As SqlDataAdapter
         Dim Ds As DataSet
         Dim Reg As DataRow
@@ -158,6 +164,7 @@ Partial Public Class clFuncionesGenericas
             Else
                 ad = New SqlDataAdapter("SELECT * FROM " & Clausula_FROM & ";", Conexion)
             End If
+            AnadeParametros(ad.SelectCommand, Parametros)
             If Not IsNothing(Transaccion) Then
                 ad.SelectCommand.Transaction = Transaccion
             End If
@@ -198,7 +205,8 @@ Partial Public Class clFuncionesGenericas
                                          Optional ByVal sCampoAIncrementar As String = "", Optional ByVal iIncremento As Integer = 0,
                                          Optional ByVal bGuardar As Boolean = False,
                                          Optional ByVal bSinMensajesError As Boolean = True,
-                                         Optional ByVal Transaccion As MySql.Data.MySqlClient.MySqlTransaction = Nothing) As DataRow
+                                         Optional ByVal Transaccion As MySql.Data.MySqlClient.MySqlTransaction = Nothing,
+                                        Optional ByVal Parametros As Dictionary(Of String, Object) = Nothing) As DataRow
         Dim ad As MySql.Data.MySqlClient.MySqlDataAdapter
         Dim Ds As DataSet
         Dim Reg As DataRow
@@ -213,6 +221,7 @@ Partial Public Class clFuncionesGenericas
             Else
                 ad = New MySqlDataAdapter("SELECT * FROM " & Clausula_FROM & ";", Conexion)
             End If
+            AnadeParametros(ad.SelectCommand, Parametros)
             If Not IsNothing(Transaccion) Then
                 ad.SelectCommand.Transaction = Transaccion
             End If
@@ -245,6 +254,20 @@ Partial Public Class clFuncionesGenericas
             End If
         End Try
     End Function
+
+    ''' <summary>
+    ''' Gives the command one parameter for each name and value of Parametros (none when it is
+    ''' Nothing), so a WHERE clause can take its values as @names.
+    ''' </summary>
+    Private Shared Sub AnadeParametros(ByVal Comando As System.Data.Common.DbCommand, ByVal Parametros As Dictionary(Of String, Object))
+        If IsNothing(Parametros) Then Exit Sub
+        For Each Parametro As KeyValuePair(Of String, Object) In Parametros
+            Dim p As System.Data.Common.DbParameter = Comando.CreateParameter()
+            p.ParameterName = Parametro.Key
+            p.Value = Parametro.Value
+            Comando.Parameters.Add(p)
+        Next
+    End Sub
 
     '''''''''''''MySQL
 

@@ -149,7 +149,8 @@ Public Class clVentana
                 Else
                     If Numero_Caracteres(ValorABuscar, "*") = 1 And Mid(ValorABuscar, Len(Trim(ValorABuscar)), 1) = "*" Then
                         sSQL = "SELECT " & sSQLSelect & " FROM " & sSQLFrom & " WHERE " & _
-                            CampoABuscar & " > " & MarcaParametro(lValores, Mid(ValorABuscar, 1, Len(Trim(ValorABuscar)) - 1))
+                            "Mid(" & CampoABuscar & ",1," & Str(Len(ValorABuscar) - 1) & ") = " & _
+                        MarcaParametro(lValores, Mid(ValorABuscar, 1, Len(Trim(ValorABuscar)) - 1))
                     Else
                         sSQL = "SELECT " & sSQLSelect & " FROM " & sSQLFrom & " WHERE " & _
                             CampoABuscar & " like " & MarcaParametro(lValores, ValorABuscar)
@@ -226,7 +227,7 @@ Public Class clVentana
 
                 Case Keys.Up ' El cursor arriba
                     If frmVentana.activecontrol.name.ToString.ToUpper = "TDREJILLA" Then
-                        If tdRejilla.Row = 1 Then
+                        If tdRejilla.Row = 0 Then
                             frmVentana.tbbusqueda.focus()
                         End If
                     End If
@@ -301,7 +302,7 @@ Public Class clVentana
             ' Si la columna de retorno de valor es una cadena vacia, el valor lo da el evento
             If sCampoRetorno = "" Then
                 frmVentana.tdrejilla.LanzaRetornaValorManual(adVentana, tdRejilla.Columns, sValorRetorno)
-                If frmVentana.ownercontrol.GetType() Is GetType(tsDropDown) Then
+                If bEstiloVentanaDropDown AndAlso frmVentana.ownercontrol.GetType() Is GetType(tsDropDown) Then
                     frmVentana.OwnerControl.Value = sValorRetorno
                     clcab.bMueveCursorDD = True ' para mover el cursor en el dropdown
                     frmVentana.CloseDropDown()

@@ -6,9 +6,9 @@ Public Class F01F07Cabecera
             "INSERT INTO PedidoLineas (Numero, Orden, Articulo, Cantidad) VALUES ('P1',1,'A',2),('P1',2,'B',3),('P2',1,'X',9)")
     End Sub
 
-    Private Function Abre(Optional ByVal TagNumero As String = "NBD:Numero|IND:1|CIN:S", Optional ByVal SinInicializar As String = "") As FormularioPedido
+    Private Function Abre(Optional ByVal TagNumero As String = "NBD:Numero|IND:1|CIN:S", Optional ByVal SinInicializar As String = "", Optional ByVal Extra As Control = Nothing) As FormularioPedido
         Dialogos.Limpia()
-        Dim f As New FormularioPedido(TagNumero, SinInicializar:=SinInicializar)
+        Dim f As New FormularioPedido(TagNumero, SinInicializar:=SinInicializar, Extra:=Extra)
         f.Show()
         Bombea()
         Return f
@@ -49,15 +49,63 @@ Public Class F01F07Cabecera
     End Sub
 
     <Fact>
+    Public Sub F1_PantallasSinBusquedaDeUsuarioYConUnaLimpiezaFallida()
+        Datos()
+        EnUi(Sub()
+                 Dialogos.Limpia()
+                 ' APSB: no search and no DataSet, and a line grid all the same.
+                 Dim sinBusqueda As New Form With {.Tag = "APSB:S"}
+                 Dim g As New TSRejilla With {.Name = "Rejilla", .Tag = "LIN:PedidoLineas|CREC:Numero|CREL:Numero|IND:2"}
+                 sinBusqueda.Controls.AddRange(New Control() {New Label With {.Name = "Estado"}, New TextBox With {.Name = "txtNumero", .Tag = "NBD:Numero|IND:1|CIN:S"}, g})
+                 Dim cab As New clCyveZo(sinBusqueda, "Pedidos", Conexion())
+                 Assert.Same(cab, g.clCab)
+                 ' A user control made from another user control of the host's.
+                 Dim uc As New ControlDerivado
+                 Dim cabUc As New clCyveZo(uc, "Pedidos", Conexion())
+                 cabUc.Estado = "S/I"
+                 Assert.Equal("Estado: Sin Información", uc.Estado.Text)
+                 Assert.Empty(Dialogos.Inesperados)
+             End Sub)
+        ' A reset that fails (here on a plain C1DropDownControl) still lets the field events run.
+        EnUi(Sub()
+                 Dialogos.Limpia()
+                 Dialogos.Pulsa(DialogResult.OK)
+                 Dim f As FormularioPedido = Abre(Extra:=New C1.Win.C1Input.C1DropDownControl With {.Name = "ddRef", .Tag = "NBD:Referencia|IND:7"})
+                 Dim asignados As New List(Of Object)
+                 AddHandler f.Cabecera.DespuesAsignarValor, Sub(c) asignados.Add(c)
+                 f.Escribe(f.txtNumero, "P1")
+                 f.Enfoca(f.txtNotas)
+                 Assert.Contains(f.txtNumero, asignados)
+             End Sub)
+    End Sub
+
+    ''' <summary>A host's user control, and one made from it.</summary>
+    Private Class ControlBase
+        Inherits UserControl
+    End Class
+
+    Private Class ControlDerivado
+        Inherits ControlBase
+        Public Estado As New Label With {.Name = "Estado"}
+
+        Public Sub New()
+            Controls.AddRange(New Control() {Estado, New TextBox With {.Name = "txtNumero", .Tag = "NBD:Numero|IND:1|CIN:S"}})
+        End Sub
+    End Class
+
+    <Fact>
     Public Sub F3_ClaveDesconocidaEmpiezaUnRegistroNuevo()
         Datos()
         EnUi(Sub()
-                 Dim f As FormularioPedido = Abre(SinInicializar:="Referencia")
+                 ' An N-E field (not in the row) takes its VIN default on the screen only.
+                 Dim aviso As New TextBox With {.Name = "txtAviso", .Tag = "NBD:N-E:Aviso|IND:7|VIN:hola"}
+                 Dim f As FormularioPedido = Abre(SinInicializar:="Referencia", Extra:=aviso)
                  f.Escribe(f.txtNumero, "P9")
                  f.Enfoca(f.txtNotas)
                  Assert.Empty(Dialogos.Inesperados)
                  Assert.Equal("Estado: Nuevo", f.Estado.Text)
                  Assert.Equal("nota", f.txtNotas.Text)
+                 Assert.Equal("hola", aviso.Text)
                  Dim fila As DataRow = f.Cabecera.drCabeceraActual
                  Assert.Equal("P9", fila("Numero"))
                  Assert.Equal(False, fila("Urgente"))
@@ -138,10 +186,16 @@ Public Class F01F07Cabecera
                  Dialogos.Pulsa(DialogResult.No)
                  Tecla(Keys.F7)
                  Assert.Equal("Estado: Existe", f.Estado.Text)
+                 ' A line added and not yet stored goes too.
+                 EscribeCelda(f.Rejilla, 2, 0, "c")
+                 EscribeCelda(f.Rejilla, 2, 1, "1")
+                 f.Enfoca(f.txtNotas)
+                 Assert.Equal(3, f.Rejilla.Splits(0).Rows.Count)
                  Dialogos.Pulsa(DialogResult.Yes)
                  Tecla(Keys.F7)
                  Assert.Equal("¿Está seguro de querer eliminar el registro?", Dialogos.Mensajes.Last)
                  Assert.Equal("Estado: Sin Información", f.Estado.Text)
+                 Assert.Empty(Dialogos.Inesperados)
              End Sub)
         Assert.Equal(0L, CLng(Valor("SELECT COUNT(*) FROM Pedidos WHERE Numero='P1'")))
         Assert.Equal(0L, CLng(Valor("SELECT COUNT(*) FROM PedidoLineas WHERE Numero='P1'")))

@@ -40,8 +40,20 @@ Public Class F04F05Numeracion
                  f.Escribe(f.txtCliente, "C5")
                  Tecla(Keys.F1)
                  Assert.Equal("Estado: Sin Información", f.Estado.Text)
+                 ' A series with a quote in its name numbers and stores the same way.
+                 Sql("INSERT INTO Series VALUES ('D''A','Serie D')", "INSERT INTO Constantesl VALUES ('SER.D''A',0,'')")
+                 Dialogos.Responde(Sub(d)
+                                       v.tdRejilla.Row = 2
+                                       v.Aceptar.PerformClick()
+                                   End Sub)
+                 Tecla(Keys.F1)
+                 Assert.Equal("D'A/001", f.txtNumero.Text)
+                 f.Escribe(f.txtCliente, "C9")
+                 Tecla(Keys.F1)
+                 Assert.Equal("Estado: Sin Información", f.Estado.Text)
                  Assert.Empty(Dialogos.Inesperados)
              End Sub)
+        Assert.Equal("C9", Valor("SELECT Cliente FROM Pedidos WHERE Numero='D''A/001'"))
         ' The number is taken from the counter when the record is stored.
         Assert.Equal("C5", Valor("SELECT Cliente FROM Pedidos WHERE Numero='B/021'"))
         Assert.Equal(21, CInt(Valor("SELECT VAN FROM Constantesl WHERE COD='SER.B'")))
@@ -103,6 +115,19 @@ Public Class F04F05Numeracion
                  Assert.Equal("C8", f.txtCliente.Text)
                  Assert.Equal(1, f.Rejilla.Splits(0).Rows.Count)
                  Assert.Equal({True, True, False, False}, simulaciones.ToArray())
+                 ' A key with a quote is read again after the store the same way.
+                 Sql("INSERT INTO Pedidos (Numero, Cliente) VALUES ('O''1','C1')", "INSERT INTO PedidoLineas (Numero, Orden, Articulo, Cantidad) VALUES ('O''1',1,'Q',1)")
+                 Tecla(Keys.F6)
+                 f.Escribe(f.txtNumero, "O'1")
+                 f.Enfoca(f.txtCliente)
+                 f.Escribe(f.txtCliente, "C2")
+                 f.Enfoca(f.txtNumero)
+                 Assert.True(f.Cabecera.Almacena(False))
+                 Assert.Equal("C2", Valor("SELECT Cliente FROM Pedidos WHERE Numero='O''1'"))
+                 Assert.Equal(1, f.Rejilla.Splits(0).Rows.Count)
+                 ' A check the host cancels before the required fields is no store.
+                 AddHandler f.Cabecera.AntesDeComprobarObligatorios, Sub(ByRef c As Boolean, s As Boolean) c = True
+                 Assert.False(f.Cabecera.Almacena(False))
                  Assert.Empty(Dialogos.Inesperados)
              End Sub)
     End Sub

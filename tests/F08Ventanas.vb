@@ -56,6 +56,20 @@ Public Class F08Ventanas
                  Dialogos.Responde(Sub(d) v.Aceptar.PerformClick())
                  Tecla(Keys.F4)
                  Assert.Equal("C1", f.txtCliente.Text)
+                 ' A plain window with no return field: the host gives the value, and the window closes.
+                 Dim v2 As New VentanaBusqueda
+                 Dim cv2 As clVentana = f.Cabecera.AnadeVentanas("Manual", v2, f.Cabecera.bdConexion, "Codigo, Nombre", "Clientes", "Codigo", "", "")
+                 AddHandler v2.tdRejilla.RetornaValorManual, Sub(ByRef a, ByRef c, ByRef valor) valor = "M-" & c("Nombre").Text
+                 Dim abierta As Boolean
+                 Dialogos.Responde(Sub(d)
+                                       v2.tdRejilla.Row = 1
+                                       v2.Aceptar.PerformClick()
+                                       abierta = d.Visible
+                                       If abierta Then d.Close()
+                                   End Sub)
+                 cv2.Abre_Ventana("Codigo", "*")
+                 Assert.False(abierta)
+                 Assert.Equal("M-Juan Perez", cv2.sValorRetorno)
                  Assert.Empty(Dialogos.Inesperados)
              End Sub)
     End Sub
@@ -78,6 +92,14 @@ Public Class F08Ventanas
                  Dialogos.Responde(Sub(d) d.Close())
                  cv.Abre_Ventana("Nombre", "*Perez")
                  Assert.Contains("Nombre like @pv0", cv.sSQL)
+                 ' The prefix is the same without a WHERE of the window's own.
+                 cv.sSQLWhere = ""
+                 Dialogos.Responde(Sub(d)
+                                       cuenta()
+                                       d.Close()
+                                   End Sub)
+                 cv.Abre_Ventana("Nombre", "Ana*")
+                 cv.sSQLWhere = "Codigo<>'C9'"
                  ' Filtrar by text and by words over the loaded window.
                  cv.Filtrar({"Codigo", "Nombre"}, "Perez", False)
                  cuenta()
@@ -97,7 +119,7 @@ Public Class F08Ventanas
                                        d.Close()
                                    End Sub)
                  cv.Abre_Ventana("Nombre", "*")
-                 Assert.Equal({2, 2, 1, 0, 1, 0, 3, 0, 2}, cuentas.ToArray())
+                 Assert.Equal({2, 2, 2, 1, 0, 1, 0, 3, 0, 2}, cuentas.ToArray())
                  Assert.Empty(Dialogos.Inesperados)
              End Sub)
     End Sub

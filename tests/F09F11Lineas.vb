@@ -43,6 +43,17 @@ Public Class F09F11Lineas
                  g.Col = 1
                  Assert.Equal("D", g.Rows(1).Cells(0).Value)
                  Assert.Equal({"editar Articulo", "editar Articulo", "antes Articulo B", "despues Articulo D"}, sucesos.ToArray())
+                 ' A unique numeric column cleared repeats nothing: the host hears about it (and cancels).
+                 g.CamposUnicos = "Articulo|Cantidad"
+                 Dim vetaCantidad As TSRejilla.AntesActualizarColumnaEventHandler = Sub(s, c, ByRef anterior, ByRef cancelar) cancelar = (c.DataField = "Cantidad")
+                 AddHandler g.AntesActualizarColumna, vetaCantidad
+                 EscribeCelda(g, 1, 1, "")
+                 g.Col = 0
+                 Assert.Equal("antes Cantidad 2", sucesos.Last)
+                 Assert.Equal(2, g.Rows(1).Cells(1).Value)
+                 Assert.Empty(Dialogos.Inesperados)
+                 RemoveHandler g.AntesActualizarColumna, vetaCantidad
+                 g.CamposUnicos = "Articulo"
                  ' A new row with a zero required column is refused; Escape drops it.
                  EscribeCelda(g, 3, 0, "e")
                  EscribeCelda(g, 3, 1, "0")

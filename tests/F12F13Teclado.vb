@@ -33,6 +33,10 @@ Public Class F12F13Teclado
                  f.Enfoca(f.txtNotas)
                  Tecla(Keys.Enter, ChrW(13))
                  Assert.Same(f.txtNumero, f.ActiveControl)
+                 ' And Shift on the first goes back to the last.
+                 f.Rejilla.Enabled = True
+                 Tecla(Keys.Enter, ChrW(13), ConMayusculas:=True)
+                 Assert.Same(f.Rejilla, f.ActiveControl)
              End Sub)
     End Sub
 

@@ -95,6 +95,22 @@ Public Class U03U07Datos
         ds2.Tables("T").Rows.Add("C", "Tres", 3)
         TSUpdateMySQL(am, ds2, "T")
         Assert.Equal("A,C", Valor("SELECT GROUP_CONCAT(Codigo ORDER BY Codigo) FROM Articulos"))
+        ' A lock fails the first attempt after A's row was written: the retry writes A again.
+        Using bloqueo As MySqlConnection = Conexion()
+            Using cmd As New MySqlCommand("SET SESSION innodb_lock_wait_timeout=1", c) : cmd.ExecuteNonQuery() : End Using
+            ds2.Tables("T").Rows.Find("A")("Nombre") = "A2"
+            ds2.Tables("T").Rows.Find("C")("Nombre") = "C2"
+            Dim tx As MySqlTransaction = bloqueo.BeginTransaction()
+            Using cmd As New MySqlCommand("SELECT * FROM Articulos WHERE Codigo='C' FOR UPDATE", bloqueo, tx) : cmd.ExecuteScalar() : End Using
+            Dim suelta As New Threading.Thread(Sub()
+                                                   Threading.Thread.Sleep(1500)
+                                                   tx.Rollback()
+                                               End Sub)
+            suelta.Start()
+            TSUpdateConTransaccionMySQL(c, am, ds2, "T", 10000)
+            suelta.Join()
+        End Using
+        Assert.Equal("A2,C2", Valor("SELECT GROUP_CONCAT(Nombre ORDER BY Codigo) FROM Articulos"))
         ' The auto-increment key comes back into the inserted row.
         Dim al As Common.DbDataAdapter = NuevoAdaptador("SELECT * FROM PedidoLineas", c)
         Dim ds3 As New DataSet
@@ -171,6 +187,12 @@ Public Class U03U07Datos
         Assert.Equal("False/True", estado(0))
         Assert.Equal("True/False", estado(1))
         Assert.Equal("True/True", estado(2))
+        ' A user code with a quote is a value like any other.
+        Sql("INSERT INTO ExcUsu VALUES ('o''neil','mnuOtro',1,0)")
+        Using c As MySqlConnection = Conexion()
+            InicializaMenus(menu, c, "o'neil", "ventas")
+        End Using
+        Assert.Equal("False/True", estado(2))
     End Sub
 
 End Class

@@ -52,6 +52,47 @@ Public Class U08U15Textos
         mala.Columns.Add("G", GetType(Guid))
         Dim ex = Assert.ThrowsAny(Of Exception)(Sub() TablaATxt(mala, Path.Combine(d, "m.txt")))
         Assert.Contains("TIPO NO SOPORTADO G", ex.Message)
+        ' A failed export or import leaves its file closed, free to be written again at once.
+        Dim libre = Sub(fichero As String) File.WriteAllText(fichero, "")
+        libre(Path.Combine(d, "m.txt"))
+        Dim dsMala As New DataSet
+        dsMala.Tables.Add(mala)
+        Assert.ThrowsAny(Of Exception)(Sub() DataSetATxt(dsMala, Path.Combine(d, "m.txt")))
+        libre(Path.Combine(d, "m.txt"))
+        Dim corta As String = Path.Combine(d, "corta.txt")
+        File.WriteAllText(corta, "TABLA:X|CAMPOS:N:SYSTEM.INT32(0;25)," & vbCrLf & "12" & vbCrLf)
+        Assert.ThrowsAny(Of Exception)(Function() TxtATablaNueva(corta))
+        libre(corta)
+        File.WriteAllText(corta, "TABLA:X|CAMPOS:N:SYSTEM.INT32(0;25)," & vbCrLf & "12" & vbCrLf)
+        Assert.ThrowsAny(Of Exception)(Sub() TxtATabla(New DataTable, Nothing, corta))
+        libre(corta)
+        ' TxtATablaConIndices (its adapter left out, so only the reading runs) finds the row of
+        ' index fields named in another order than the file's.
+        Dim destino As DataTable = Tabla()
+        Assert.ThrowsAny(Of Exception)(Sub() TxtATablaConIndices(destino, Nothing, f, {"Nombre", "Codigo"}, "Nombre = $Nombre AND Codigo = $Codigo"))
+        Assert.Equal(3, destino.Rows.Count)
+        libre(f)
+        ' A string with no length limit is left out, as a long one is.
+        Dim sinLimite As New DataTable("L")
+        sinLimite.Columns.Add("Texto", GetType(String))
+        sinLimite.Columns.Add("N", GetType(Integer))
+        sinLimite.Rows.Add("x", 1)
+        TablaATxt(sinLimite, Path.Combine(d, "l.txt"))
+        Assert.Equal("TABLA:L|CAMPOS:N:SYSTEM.INT32(0;25),", File.ReadAllLines(Path.Combine(d, "l.txt"))(0))
+        ' Shown to a user, an unsupported column is reported once, not once a row.
+        mala.Rows.Add(Guid.NewGuid())
+        mala.Rows.Add(Guid.NewGuid())
+        EnUi(Sub()
+                 Dialogos.Limpia()
+                 Dialogos.Pulsa(DialogResult.OK)
+                 EsServicio = False
+                 Try
+                     TablaATxt(mala, Path.Combine(d, "m.txt"))
+                 Finally
+                     EsServicio = True
+                 End Try
+                 Assert.Equal({"TIPO NO SOPORTADO G"}, Dialogos.Mensajes)
+             End Sub)
     End Sub
 
     <Fact>
@@ -82,9 +123,11 @@ Public Class U08U15Textos
         Assert.Equal("12345", rellena("I", "1234567", 5, "0"))
         Assert.Equal("414243", StringToHex("ABC"))
         Assert.Equal("ABC", HexToString("414243"))
+        ' A code below 16 keeps two digits, so the text comes back whole.
+        Assert.Equal("A" & vbTab & "B", HexToString(StringToHex("A" & vbTab & "B")))
         Dim r As New StreamReader(StringToStream("hola"))
         Assert.Equal("hola", r.ReadToEnd())
-        Assert.Equal({"value__", "Consultar", "Nuevos", "Eliminar", "Modificar", "Otros"}, EnumToArrayString(GetType(clCyveZo.TiposPermisosEnum)))
+        Assert.Equal({"Consultar", "Nuevos", "Eliminar", "Modificar", "Otros"}, EnumToArrayString(GetType(clCyveZo.TiposPermisosEnum)))
         Dim m() As String = Nothing
         AñadeStringACola(m, "a")
         AñadeStringACola(m, "b")
