@@ -64,9 +64,10 @@ Partial Public Class clCyveZo
                             colControles.Item(i).value = Nothing
                         Case "C1.WIN.C1INPUT.C1DROPDOWNCONTROL", "CYVEZO.TSDROPDOWN"
                             colControles.Item(i).value = ""
-                            ' When a dropdown shows a special value, its hidden real value is
-                            ' cleared as well, so no stale key remains behind the empty text.
-                            If colControles.Item(i).mostrarvalorespecial Then
+                            ' When a tsDropDown shows a special value, its hidden real value is
+                            ' cleared as well, so no stale key remains behind the empty text. A
+                            ' plain C1DropDownControl has neither.
+                            If cCtrlTipo = "CYVEZO.TSDROPDOWN" AndAlso colControles.Item(i).mostrarvalorespecial Then
                                 colControles.Item(i).valorrealoculto = ""
                             End If
                         Case "C1.WIN.C1INPUT.C1NUMERICEDIT"

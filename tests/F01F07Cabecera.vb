@@ -66,11 +66,16 @@ Public Class F01F07Cabecera
                  Assert.Equal("Estado: Sin Información", uc.Estado.Text)
                  Assert.Empty(Dialogos.Inesperados)
              End Sub)
-        ' A reset that fails (here on a plain C1DropDownControl) still lets the field events run.
+        ' A plain C1DropDownControl is cleared like the other fields; a reset that fails (here on a
+        ' tab control left with no pages) still lets the field events run.
         EnUi(Sub()
-                 Dialogos.Limpia()
+                 Dim dd As New C1.Win.C1Input.C1DropDownControl With {.Name = "ddRef", .Tag = "NBD:Referencia|IND:7"}
+                 Dim f As FormularioPedido = Abre(Extra:=dd)
+                 Assert.Empty(Dialogos.Inesperados)
+                 f.Cabecera.cPestana = New TabControl
                  Dialogos.Pulsa(DialogResult.OK)
-                 Dim f As FormularioPedido = Abre(Extra:=New C1.Win.C1Input.C1DropDownControl With {.Name = "ddRef", .Tag = "NBD:Referencia|IND:7"})
+                 f.Cabecera.Estado = "S/I"
+                 Assert.Equal(1, Dialogos.Mensajes.Count)
                  Dim asignados As New List(Of Object)
                  AddHandler f.Cabecera.DespuesAsignarValor, Sub(c) asignados.Add(c)
                  f.Escribe(f.txtNumero, "P1")
