@@ -199,6 +199,7 @@ Partial Public Class clCyveZo
                     Catch ex As System.Exception
                     End Try
                     If bNoVisible Then iIndex = iIndex + iAvanzar Else Exit Do
+                    If iIndex = 0 Then iIndex = iNumeroControles
                 Loop
                 'SI ES LAST - PASA POR EL PRIMERO
                 If iNumeroControles = iIndex - 1 Then iIndex = 1

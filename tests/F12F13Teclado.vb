@@ -37,6 +37,11 @@ Public Class F12F13Teclado
                  f.Rejilla.Enabled = True
                  Tecla(Keys.Enter, ChrW(13), ConMayusculas:=True)
                  Assert.Same(f.Rejilla, f.ActiveControl)
+                 ' Also when the first is skipped on the way back.
+                 f.txtNumero.Enabled = False
+                 f.Enfoca(f.txtCliente)
+                 Tecla(Keys.Enter, ChrW(13), ConMayusculas:=True)
+                 Assert.Same(f.Rejilla, f.ActiveControl)
              End Sub)
     End Sub
 
