@@ -388,19 +388,19 @@ Public Class TSRejilla
                 Columna = e.Column.DataColumn
                 ValorAnterior = e.OldValue
             End If
-            Dim bVa As Boolean = True
+            Dim bValorCambiado As Boolean = True
             If Not IsNothing(e) Then
                 ' An unchanged value skips the uniqueness check. The underlying row still holds
                 ' the old value at this point, so filtering for it would always find the row
                 ' itself and report a false duplicate.
-                If CType(e.OldValue, Object).Equals(CType(Columna.Value, Object)) Then bVa = False
+                If e.OldValue.Equals(Columna.Value) Then bValorCambiado = False
             Else
                 ' In the forced path the value the caller stored in oValorAnteriorColumnaForzada
                 ' must be set before the call, since Equals is invoked on it to decide whether the
                 ' uniqueness check runs.
-                If oValorAnteriorColumnaForzada.Equals(CType(Columna.Value, Object)) Then bVa = False
+                If oValorAnteriorColumnaForzada.Equals(Columna.Value) Then bValorCambiado = False
             End If
-            If bVa And Columna.DataField <> "" Then 'Compruebo si es una columna única
+            If bValorCambiado And Columna.DataField <> "" Then 'Compruebo si es una columna única
                 ' The list is pipe-delimited and both sides are wrapped in pipes so only whole
                 ' names match. For example, "COD|REF" becomes "|COD|REF|", which contains "|REF|"
                 ' but not "|RE|". This match is case-sensitive, unlike the numeric-column match in
@@ -482,11 +482,11 @@ Public Class TSRejilla
                                 ' be the TabControl, and any failure while moving focus is
                                 ' ignored.
                                 If Me.Parent.GetType Is GetType(TabPage) Then
-                                    Dim sol As TabControl
-                                    Dim vpro As TabPage
-                                    sol = CType(Me.Parent.Parent, TabControl)
-                                    vpro = CType(Me.Parent, TabPage)
-                                    sol.SelectedTab = vpro
+                                    Dim Pestanas As TabControl
+                                    Dim Pestana As TabPage
+                                    Pestanas = CType(Me.Parent.Parent, TabControl)
+                                    Pestana = CType(Me.Parent, TabPage)
+                                    Pestanas.SelectedTab = Pestana
                                 End If
                                 Me.Focus()
                                 ' Col takes the column's index among the display columns of the
@@ -511,11 +511,11 @@ Public Class TSRejilla
                                             e.Cancel = True
                                             Try
                                                 If Me.Parent.GetType Is GetType(TabPage) Then
-                                                    Dim sol As TabControl
-                                                    Dim vpro As TabPage
-                                                    sol = CType(Me.Parent.Parent, TabControl)
-                                                    vpro = CType(Me.Parent, TabPage)
-                                                    sol.SelectedTab = vpro
+                                                    Dim Pestanas As TabControl
+                                                    Dim Pestana As TabPage
+                                                    Pestanas = CType(Me.Parent.Parent, TabControl)
+                                                    Pestana = CType(Me.Parent, TabPage)
+                                                    Pestanas.SelectedTab = Pestana
                                                 End If
                                                 Me.Focus()
                                                 Me.Col = Splits(0).DisplayColumns.IndexOf(Splits(0).DisplayColumns(col))
@@ -534,11 +534,11 @@ Public Class TSRejilla
                                             e.Cancel = True
                                             Try
                                                 If Me.Parent.GetType Is GetType(TabPage) Then
-                                                    Dim sol As TabControl
-                                                    Dim vpro As TabPage
-                                                    sol = CType(Me.Parent.Parent, TabControl)
-                                                    vpro = CType(Me.Parent, TabPage)
-                                                    sol.SelectedTab = vpro
+                                                    Dim Pestanas As TabControl
+                                                    Dim Pestana As TabPage
+                                                    Pestanas = CType(Me.Parent.Parent, TabControl)
+                                                    Pestana = CType(Me.Parent, TabPage)
+                                                    Pestanas.SelectedTab = Pestana
                                                 End If
                                                 Me.Focus()
                                                 Me.Col = Splits(0).DisplayColumns.IndexOf(Splits(0).DisplayColumns(col))
@@ -606,10 +606,10 @@ Public Class TSRejilla
                 ' through AntesEditarColumna.
                 If e.Column.DataColumn.Editor.GetType.ToString.ToUpper = "CYVEZO.TSDROPDOWN" Then
                     If Not FuerzaAntesEditar(e.Column.DataColumn) Then
-                        Dim dll As tsDropDown
-                        dll = CType(e.Column.DataColumn.Editor, tsDropDown)
+                        Dim dd As tsDropDown
+                        dd = CType(e.Column.DataColumn.Editor, tsDropDown)
                         sender.editactive = True 'Esta instrucción tengo que colocarla porque al no estar en modo edición hay veces en las que no pinta el DropDown.
-                        dll.OpenDropDown()
+                        dd.OpenDropDown()
                     End If
                 End If
             End If
@@ -839,8 +839,8 @@ Public Class TSRejilla
     ''' </summary>
     Private Sub TSRejilla_Error(ByVal sender As Object, ByVal e As C1TrueDBGrid.ErrorEventArgs) Handles Me.Error
         If e.Exception.GetType Is GetType(ConstraintException) Then
-            If Not IsNothing(CamposUnicos) AndAlso CamposUnicos.ToString <> "" Then
-                MsgBox("No se pueden repetir el (los) campo(s) " & CamposUnicos.ToString.Replace("|", ", "), MsgBoxStyle.Exclamation, "Atención")
+            If Not IsNothing(CamposUnicos) AndAlso CamposUnicos <> "" Then
+                MsgBox("No se pueden repetir el (los) campo(s) " & CamposUnicos.Replace("|", ", "), MsgBoxStyle.Exclamation, "Atención")
                 e.Handled = True
             End If
 
@@ -851,7 +851,7 @@ Public Class TSRejilla
     ''' iFilaOrigen; the other output of CellContaining is discarded.
     ''' </summary>
     Private Sub TSRejilla_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
-        If sCampoOrden.ToString.Trim <> "" Then
+        If sCampoOrden.Trim <> "" Then
             Dim Fila As Integer
             bArrastrando = CellContaining(e.X, e.Y, iFilaOrigen, Fila)
         Else

@@ -17,12 +17,12 @@ Partial Public Class TsBoton
             Const WM_MOUSEMOVE As Int32 = 512
             Const WM_MOUSELEAVE As Int32 = 675
             Const WM_LBUTTONDOWN As Int32 = 513
-            Const WM_LBUTTONDBLCK As Int32 = 515
+            Const WM_LBUTTONDBLCLK As Int32 = 515
             Const WM_LBUTTONUP As Int32 = 514
 
             ' A press is not passed to the base button, so its own Click never fires. BotonClick
             ' takes its place.
-            If Me.Enabled And ((m.Msg = WM_LBUTTONDBLCK) Or (m.Msg = WM_LBUTTONDOWN)) Then
+            If Me.Enabled And ((m.Msg = WM_LBUTTONDBLCLK) Or (m.Msg = WM_LBUTTONDOWN)) Then
                 bClick = True
                 Me.FlatStyle = Windows.Forms.FlatStyle.Flat
                 Exit Sub

@@ -245,7 +245,7 @@ Public Class clVentana
 
             ' Backspace trims one character from the current column's filter. An empty filter is
             ' left alone, so Left is never asked for a negative length.
-            Case ChrW(8) ' Borrar
+            Case ControlChars.Back ' Borrar
                 If tdRejilla.FilterBar Then
                     With CType(frmVentana.tdrejilla, C1.Win.C1TrueDBGrid.C1TrueDBGrid)
                         If Len(.Splits(0).DisplayColumns(.Col).DataColumn.FilterText) > 0 Then
@@ -254,9 +254,9 @@ Public Class clVentana
                     End With
                 End If
 
-            Case ChrW(9) ' Tabulador
+            Case ControlChars.Tab ' Tabulador
 
-            Case ChrW(13) ' Intro
+            Case ControlChars.Cr ' Intro
                 RetornaValor()
 
             Case ChrW(27) ' Escape

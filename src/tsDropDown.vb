@@ -8,7 +8,7 @@ Public Class tsDropDown
     Inherits C1.Win.C1Input.C1DropDownControl
 
     Private bAbrirAlPresionarTecla As Boolean
-    Private tsrej As TSRejilla
+    Private tdRejilla As TSRejilla
     Private sColumnaRejillaEnlazada As String
     Private bMostrarValorEspecial As Boolean
     Private oValorRealOculto As Object
@@ -48,10 +48,10 @@ Public Class tsDropDown
 
     Public Property Rejilla() As TSRejilla
         Get
-            Return tsrej
+            Return tdRejilla
         End Get
         Set(ByVal value As TSRejilla)
-            tsrej = value
+            tdRejilla = value
         End Set
     End Property
 
@@ -70,7 +70,7 @@ Public Class tsDropDown
     Private Sub tsDropDown_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
         ' Enter is left alone so it does not open the list. Marking the key handled stops the
         ' typed character from reaching the text.
-        If sender.DroppedDown = False And bAbrirAlPresionarTecla And e.KeyChar <> Chr(13) Then
+        If sender.DroppedDown = False And bAbrirAlPresionarTecla And e.KeyChar <> ControlChars.Cr Then
             sender.OpenDropDown()
             e.Handled = True
         End If
