@@ -176,14 +176,14 @@ Partial Public Class clCyveZo
                     For j = 0 To dsDatos.Tables(loLineas.NombreTablaLineas).Rows.Count - 1
                         If Estado = "NUEVO" Then
                             If dsDatos.Tables(loLineas.NombreTablaLineas).Rows(j).RowState <> DataRowState.Deleted Then
-                                dsDatos.Tables(loLineas.NombreTablaLineas).Rows(j).Item(clFuncionesGenericas.Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL")) = dsDatos.Tables(sNombreTablaCabecera).Rows(0).Item(clFuncionesGenericas.Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREC"))
+                                dsDatos.Tables(loLineas.NombreTablaLineas).Rows(j).Item(clFuncionesGenericas.Ttag(loLineas.tdRejilla.Tag, "CREL")) = dsDatos.Tables(sNombreTablaCabecera).Rows(0).Item(clFuncionesGenericas.Ttag(loLineas.tdRejilla.Tag, "CREC"))
                             End If
                         End If
 
-                        If loLineas.tdRejilla.CampoOrden.ToString.Trim <> "" Then
+                        If loLineas.tdRejilla.CampoOrden.Trim <> "" Then
                             If dsDatos.Tables(loLineas.NombreTablaLineas).Rows(j).RowState <> DataRowState.Deleted Then
                                 s = s + 1
-                                dsDatos.Tables(loLineas.NombreTablaLineas).Rows(j).Item(loLineas.tdRejilla.CampoOrden.ToString.Trim) = s
+                                dsDatos.Tables(loLineas.NombreTablaLineas).Rows(j).Item(loLineas.tdRejilla.CampoOrden.Trim) = s
                             End If
                         End If
 
@@ -252,7 +252,7 @@ Partial Public Class clCyveZo
                             If IsNothing(loLineas.tdRejilla.ComandoActualizar) Then
                                 loLineas.coComandoLinea = NuevoCommandBuilder(loLineas.adLineas, "")
                             End If
-                            CType(loLineas.tdRejilla, TSRejilla).SetDataBinding(dsDatos, sNombreTablaCabecera & "." & sNombreTablaCabecera & "_" & loLineas.NombreTablaLineas, True)
+                            loLineas.tdRejilla.SetDataBinding(dsDatos, sNombreTablaCabecera & "." & sNombreTablaCabecera & "_" & loLineas.NombreTablaLineas, True)
                         Next
                     End If
                 End If
@@ -276,15 +276,15 @@ Partial Public Class clCyveZo
                     dsDatos.Tables(loLineas.NombreTablaLineas).Clear()
 
                     If loLineas.tdRejilla.CadenaSQL = "" Then
-                        loLineas.adLineas.SelectCommand.CommandText = "SELECT * FROM " & loLineas.NombreTablaLineasBD & " WHERE " & Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL") & "=@pEnlaceCabecera " & loLineas.tdRejilla.CadenaOrder & ";"
+                        loLineas.adLineas.SelectCommand.CommandText = "SELECT * FROM " & loLineas.NombreTablaLineasBD & " WHERE " & Ttag(loLineas.tdRejilla.Tag, "CREL") & "=@pEnlaceCabecera " & loLineas.tdRejilla.CadenaOrder & ";"
                     Else
                         If InStr(loLineas.tdRejilla.CadenaSQL.ToUpper, "WHERE") = 0 Then
-                            loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " WHERE " & Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL") & "=@pEnlaceCabecera " & loLineas.tdRejilla.CadenaOrder & ";"
+                            loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " WHERE " & Ttag(loLineas.tdRejilla.Tag, "CREL") & "=@pEnlaceCabecera " & loLineas.tdRejilla.CadenaOrder & ";"
                         Else
-                            loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " AND " & Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREL") & "=@pEnlaceCabecera " & loLineas.tdRejilla.CadenaOrder & ";"
+                            loLineas.adLineas.SelectCommand.CommandText = loLineas.tdRejilla.CadenaSQL & " AND " & Ttag(loLineas.tdRejilla.Tag, "CREL") & "=@pEnlaceCabecera " & loLineas.tdRejilla.CadenaOrder & ";"
                         End If
                     End If
-                    EstableceParametro(loLineas.adLineas.SelectCommand, "@pEnlaceCabecera", drCabeceraActual.Item(clFuncionesGenericas.Ttag(CType(loLineas.tdRejilla, Control).Tag, "CREC")).ToString)
+                    EstableceParametro(loLineas.adLineas.SelectCommand, "@pEnlaceCabecera", drCabeceraActual.Item(clFuncionesGenericas.Ttag(loLineas.tdRejilla.Tag, "CREC")).ToString)
                     loLineas.tdRejilla.LanzaAntesFill(loLineas.adLineas, dsDatos)
                     TSFill(loLineas.adLineas, dsDatos, loLineas.NombreTablaLineas, 20000)
 

@@ -19,12 +19,12 @@ Partial Public Class clCyveZo
             ' a user without the right sees the refusal even when nothing is loaded.
             If Estado <> "EXISTE" Then Exit Sub
             'Disparamos el evento antes de eliminar, si el usuario pone CANCEL = true, cancelamos
-            Dim gCancel As Boolean
+            Dim bCancelar As Boolean
             ' This is raised before the confirmation box, so a handler that cancels stops the
             ' delete without the user being asked.
-            RaiseEvent AntesDeEliminar(gCancel)
+            RaiseEvent AntesDeEliminar(bCancelar)
             'si el usuario ha puesto cancel a true cancelamos
-            If gCancel = True Then Exit Sub
+            If bCancelar = True Then Exit Sub
 
             If MsgBox("¿Está seguro de querer eliminar el registro?", MsgBoxStyle.YesNo, "¡Atención!") = vbNo Then
                 Exit Sub

@@ -126,7 +126,7 @@ Partial Public Class clCyveZo
 
         TeclaF1Pulsada = False
         Dim bCancelaTeclaF1ValidandoControl As Boolean
-        Dim bTemp As Boolean
+        Dim bAlmacenado As Boolean
 
         Try
             ' With an empty screen, F1 means "new". It returns False unless a next field, special
@@ -183,17 +183,17 @@ Partial Public Class clCyveZo
             End If
 
 
-            ' bTemp stays False when validation was cancelled or there is no search, so the
+            ' bAlmacenado stays False when validation was cancelled or there is no search, so the
             ' function then reports failure.
             If Not bCancelaTeclaF1ValidandoControl And Not bAplicacionSinBusqueda Then
-                bTemp = Almacena(LimpiaPantalla, False)
+                bAlmacenado = Almacena(LimpiaPantalla, False)
             End If
 
-            If Not bTemp And cControlActivo.GetType.ToString.ToUpper = "CYVEZO.TSREJILLA" Then
+            If Not bAlmacenado And cControlActivo.GetType.ToString.ToUpper = "CYVEZO.TSREJILLA" Then
                 cControlActivo.focus()
             End If
 
-            TeclaF1Pulsada = bTemp
+            TeclaF1Pulsada = bAlmacenado
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "TeclaF1Pulsada")

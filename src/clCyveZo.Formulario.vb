@@ -27,13 +27,11 @@ Partial Public Class clCyveZo
                    Optional ByVal idUsuario As Long = 0)
 
         sCampoAutonumericoTraspasado = CampoAutonumericoTraspasado
-        Dim File As String = ""
         Try
             Permisos = CodigoPermisos
             Usuario = idUsuario
             Me.ColumnasSinInicializacion = ColumnasSinInicializacion
-            File &= "1: " & Microsoft.VisualBasic.Now.Second & " " & Microsoft.VisualBasic.Now.Millisecond & vbNewLine
-            Dim iControles, Contador2, iContadorHijos, iTotalHijos As Integer
+            Dim iControles, Contador, iContadorHijos, iTotalHijos As Integer
             Dim aControl() As Double = Nothing
             Dim aIndice() As Object = Nothing
             Dim sTagAux As String
@@ -59,8 +57,7 @@ Partial Public Class clCyveZo
             ' are hooked only for forms, so the permission check and focus restore never run on a
             ' UserControl.
             If Not TypeOf Formulario Is System.Windows.Forms.UserControl Then
-                Dim cFormPadre As New Form
-                cFormPadre = Formulario
+                Dim cFormPadre As Form = Formulario
                 AddHandler cFormPadre.KeyPress, AddressOf Formulario_KeyPress
                 AddHandler cFormPadre.KeyUp, AddressOf Formulario_KeyUp
                 AddHandler cFormPadre.KeyDown, AddressOf Formulario_KeyDown
@@ -68,8 +65,7 @@ Partial Public Class clCyveZo
                 AddHandler cFormPadre.Deactivate, AddressOf Formulario_Deactivated
                 AddHandler cFormPadre.Shown, AddressOf Formulario_Shown
             Else
-                Dim cFormPadre As New UserControl
-                cFormPadre = Formulario
+                Dim cFormPadre As UserControl = Formulario
                 AddHandler cFormPadre.KeyPress, AddressOf Formulario_KeyPress
                 AddHandler cFormPadre.KeyUp, AddressOf Formulario_KeyUp
                 AddHandler cFormPadre.KeyDown, AddressOf Formulario_KeyDown
@@ -90,10 +86,8 @@ Partial Public Class clCyveZo
                 ' Loads only the schema, no rows.
                 clFuncionesGenericas.TSFillSchema(adCabecera, dsDatos, SchemaType.Mapped, sNombreTablaCabecera, 20000)
             End If
-            File &= "2: " & Microsoft.VisualBasic.Now.Second & " " & Microsoft.VisualBasic.Now.Millisecond & vbNewLine
 
             RecorreControlesHijos(Formulario, CType(Formulario, Control), aControl, aIndice, iContadorHijos, iTotalHijos, iControles)
-            File &= "3: " & Microsoft.VisualBasic.Now.Second & " " & Microsoft.VisualBasic.Now.Millisecond & vbNewLine
             ' The arrays are cut to the counted controls so Array.Sort reorders aIndice in step
             ' with the keys in aControl; both must have the same length.
             ReDim Preserve aControl(0 To iNumeroControles - 1)
@@ -101,16 +95,16 @@ Partial Public Class clCyveZo
 
             'Ordena los controles por el TabIndex(Comportamiento para bCambiaTabIndex = False)
             Array.Sort(aControl, aIndice)
-            For Contador2 = 0 To iNumeroControles - 1
+            For Contador = 0 To iNumeroControles - 1
 
                 'Recorre todos los controles
-                sTagAux = clFuncionesGenericas.Ttag(aIndice(Contador2).Tag, "NBD")
+                sTagAux = clFuncionesGenericas.Ttag(aIndice(Contador).Tag, "NBD")
                 If Not sTagAux = "" Then
                     iControles = iControles + 1
                     ' The key is the NBD tag, so two controls with the same tag throw here.
                     ' Controls without a database field are keyed "CTRL-" plus their Name, and
                     ' duplicate names throw the same way.
-                    colControles.Add(aIndice(Contador2), clFuncionesGenericas.Ttag(aIndice(Contador2).Tag, "NBD"))
+                    colControles.Add(aIndice(Contador), clFuncionesGenericas.Ttag(aIndice(Contador).Tag, "NBD"))
 
                     'Para los controles genericos (Texto) se ajusta la longitud maxima
                     Select Case colControles(iControles).GetType.ToString.ToUpper
@@ -138,22 +132,21 @@ Partial Public Class clCyveZo
                     End Select
 
                     'Calcula el campo siguiente
-                    If clFuncionesGenericas.Ttag(aIndice(Contador2).tag, "SIG") <> "" Then sCampoSiguiente = sTagAux
-                    If clFuncionesGenericas.Ttag(aIndice(Contador2).tag, "SIGE") <> "" Then sCampoSiguienteEspecial = sTagAux
-                    If clFuncionesGenericas.Ttag(aIndice(Contador2).tag, "SIGS") <> "" Then sCampoSiguienteSerie = sTagAux
-                    If clFuncionesGenericas.Ttag(aIndice(Contador2).tag, "SIGS") <> "" Then sVentanaSerie = "VentanaSeries"
+                    If clFuncionesGenericas.Ttag(aIndice(Contador).tag, "SIG") <> "" Then sCampoSiguiente = sTagAux
+                    If clFuncionesGenericas.Ttag(aIndice(Contador).tag, "SIGE") <> "" Then sCampoSiguienteEspecial = sTagAux
+                    If clFuncionesGenericas.Ttag(aIndice(Contador).tag, "SIGS") <> "" Then sCampoSiguienteSerie = sTagAux
+                    If clFuncionesGenericas.Ttag(aIndice(Contador).tag, "SIGS") <> "" Then sVentanaSerie = "VentanaSeries"
 
                 Else
                     'El control que no está Trabajando con BaseDatos también se recorre
                     iControles = iControles + 1
-                    colControles.Add(aIndice(Contador2), "CTRL-" & aIndice(Contador2).Name)
+                    colControles.Add(aIndice(Contador), "CTRL-" & aIndice(Contador).Name)
                 End If
                 ' Tab order becomes the sorted position. Every walked control gets a tab stop,
                 ' labels and unbound controls included.
-                aIndice(Contador2).TabIndex = Contador2
-                aIndice(Contador2).TabStop = True
+                aIndice(Contador).TabIndex = Contador
+                aIndice(Contador).TabStop = True
             Next
-            File &= "4: " & Microsoft.VisualBasic.Now.Second & " " & Microsoft.VisualBasic.Now.Millisecond & vbNewLine
             ' Collection is 1-based. With no controls on the screen this throws, and the outer
             ' Catch skips every detail grid.
             cControlActivo = colControles(1)
@@ -162,46 +155,42 @@ Partial Public Class clCyveZo
             'Ahora ya tienen los nombres de las tablas
             Dim Linea As clLineas
             ' Runs after the control walk, so each line entry already has its table names.
-            For Contador2 = 1 To colLineas.Count
-                Dim colLineasAux As clLineas
-                colLineasAux = colLineas(Contador2)
-                colLineasAux.cmMenuLineas = New System.Windows.Forms.ContextMenu
-                colLineasAux.miEliminaLinea = New System.Windows.Forms.MenuItem
-                colLineasAux.cmMenuLineas.Name = "cm-" & Contador2.ToString
-                If Not colLineasAux.tdRejilla.DescripcionLinea = "" Then
-                    colLineasAux.miEliminaLinea.Text = "Elimina " & colLineasAux.tdRejilla.DescripcionLinea
+            For Contador = 1 To colLineas.Count
+                Linea = colLineas(Contador)
+                Linea.cmMenuLineas = New System.Windows.Forms.ContextMenu
+                Linea.miEliminaLinea = New System.Windows.Forms.MenuItem
+                Linea.cmMenuLineas.Name = "cm-" & Contador.ToString
+                If Not Linea.tdRejilla.DescripcionLinea = "" Then
+                    Linea.miEliminaLinea.Text = "Elimina " & Linea.tdRejilla.DescripcionLinea
                 Else
-                    colLineasAux.miEliminaLinea.Text = "Elimina Linea"
+                    Linea.miEliminaLinea.Text = "Elimina Linea"
                 End If
 
-                colLineasAux.cmMenuLineas.MenuItems.Add(colLineasAux.miEliminaLinea)
-                AddHandler colLineasAux.miEliminaLinea.Click, AddressOf miEliminaLinea_Click
-                If Not colLineasAux.tdRejilla.CampoOrden.Trim = "" Then
+                Linea.cmMenuLineas.MenuItems.Add(Linea.miEliminaLinea)
+                AddHandler Linea.miEliminaLinea.Click, AddressOf miEliminaLinea_Click
+                If Not Linea.tdRejilla.CampoOrden.Trim = "" Then
                     'Para poder mover la línea, la rejilla ha de estar en NoBind,eso significa que la aplicacion sólo admite buscar
                     ' aunque se pulse el alta y edita
-                    colLineasAux.miMoverA = New System.Windows.Forms.MenuItem
-                    colLineasAux.miMoverA.Text = "Mover a ..."
-                    colLineasAux.cmMenuLineas.MenuItems.Add(colLineasAux.miMoverA)
-                    colLineasAux.miMoverArriba = New System.Windows.Forms.MenuItem
-                    colLineasAux.miMoverArriba.Text = "Mover Arriba"
-                    colLineasAux.cmMenuLineas.MenuItems.Add(colLineasAux.miMoverArriba)
-                    colLineasAux.miMoverAbajo = New System.Windows.Forms.MenuItem
-                    colLineasAux.miMoverAbajo.Text = "Mover Abajo"
-                    colLineasAux.cmMenuLineas.MenuItems.Add(colLineasAux.miMoverAbajo)
+                    Linea.miMoverA = New System.Windows.Forms.MenuItem
+                    Linea.miMoverA.Text = "Mover a ..."
+                    Linea.cmMenuLineas.MenuItems.Add(Linea.miMoverA)
+                    Linea.miMoverArriba = New System.Windows.Forms.MenuItem
+                    Linea.miMoverArriba.Text = "Mover Arriba"
+                    Linea.cmMenuLineas.MenuItems.Add(Linea.miMoverArriba)
+                    Linea.miMoverAbajo = New System.Windows.Forms.MenuItem
+                    Linea.miMoverAbajo.Text = "Mover Abajo"
+                    Linea.cmMenuLineas.MenuItems.Add(Linea.miMoverAbajo)
 
-                    AddHandler colLineasAux.miMoverArriba.Click, AddressOf miMoverArriba_Click
-                    AddHandler colLineasAux.miMoverAbajo.Click, AddressOf miMoverAbajo_Click
-                    AddHandler colLineasAux.miMoverA.Click, AddressOf miMoverA_Click
+                    AddHandler Linea.miMoverArriba.Click, AddressOf miMoverArriba_Click
+                    AddHandler Linea.miMoverAbajo.Click, AddressOf miMoverAbajo_Click
+                    AddHandler Linea.miMoverA.Click, AddressOf miMoverA_Click
 
                 End If
 
-                File &= "colLineas " & Microsoft.VisualBasic.Now & vbNewLine
-
-                Linea = colLineas(Contador2)
                 ' The menu, including the move items, is attached only when the grid allows
                 ' deletion and is not locked.
                 If Not Linea.tdRejilla.bImpedirModificaciones And Linea.tdRejilla.AllowDelete Then
-                    Linea.tdRejilla.ContextMenu = colLineasAux.cmMenuLineas
+                    Linea.tdRejilla.ContextMenu = Linea.cmMenuLineas
                 End If
                 ' A screen without search (APSB) has no DataSet, so its grids get no adapter,
                 ' schema or relation.
@@ -221,11 +210,11 @@ Partial Public Class clCyveZo
                 clFuncionesGenericas.TSFillSchema(Linea.adLineas, dsDatos, SchemaType.Mapped, Linea.NombreTablaLineas, 20000)
                 Linea.tdRejilla.LanzaDespuesFillSchema(Linea.adLineas, dsDatos)
                 If Not Linea.tdRejilla.RestriccionesAEliminar = "" Then
-                    Dim string1 As String
+                    Dim sRestricciones As String
                     Dim i As Integer
                     Dim cs As Constraint
                     Dim ucs As UniqueConstraint
-                    string1 = "|" & Linea.tdRejilla.RestriccionesAEliminar.ToUpper & "|"
+                    sRestricciones = "|" & Linea.tdRejilla.RestriccionesAEliminar.ToUpper & "|"
                     ' Walks the constraints backwards because removing one shifts the later
                     ' indexes down; a forward loop would skip the item after each removal.
                     For i = dsDatos.Tables(Linea.NombreTablaLineas).Constraints.Count - 1 To 0 Step -1
@@ -236,7 +225,7 @@ Partial Public Class clCyveZo
                             ' dropped. Wrapping in bars makes the match whole-name and case-blind:
                             ' "codigo|linea" becomes "|CODIGO|LINEA|", which matches column
                             ' "Linea" but never "Lin".
-                            If string1.Contains("|" & ucs.Columns(0).ColumnName.ToUpper & "|") Then
+                            If sRestricciones.Contains("|" & ucs.Columns(0).ColumnName.ToUpper & "|") Then
                                 dsDatos.Tables(Linea.NombreTablaLineas).Constraints.Remove(cs)
                             End If
                         End If
@@ -303,7 +292,6 @@ Partial Public Class clCyveZo
 
             Next
 
-            File &= "FIN: " & Microsoft.VisualBasic.Now.Second & " " & Microsoft.VisualBasic.Now.Millisecond & vbNewLine
         Catch Exception As Exception
             ' Errors are shown, not rethrown, so the object can be left half set up.
             MsgBox(Exception.Message, vbExclamation, "cyvezo new")

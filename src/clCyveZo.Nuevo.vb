@@ -31,31 +31,31 @@ Partial Public Class clCyveZo
 						' above has to run first. CSEP defaults to "/".
 						sCSEP = clFuncionesGenericas.Ttag(cControlActivo.tag, "CSEP")
 						If sCSEP = "" Then sCSEP = "/"
-						Dim iRow As DataRow
-						iRow = clFuncionesGenericas.Lee_Registro(bdConexion, "Constantesl", "COD=""" & clFuncionesGenericas.Ttag(cControlActivo.TAG, "SIGS") & "." & MySqlHelper.EscapeString(.sValorRetorno) & """", "VAN", 1, False, True, Nothing)
+						Dim drFila As DataRow
+						drFila = clFuncionesGenericas.Lee_Registro(bdConexion, "Constantesl", "COD=""" & clFuncionesGenericas.Ttag(cControlActivo.TAG, "SIGS") & "." & MySqlHelper.EscapeString(.sValorRetorno) & """", "VAN", 1, False, True, Nothing)
 						If clFuncionesGenericas.Ttag(cControlActivo.TAG, "LSIG") = "" Then
 							' COD is SIGS & "." & series, so element 1 is the series only
 							' while the SIGS tag holds no dot. For example, series A with VAN
 							' 42 and no LSIG gives "A/42".
-							cControlActivo.text = iRow("COD").ToString.Split(".")(1) & sCSEP & Trim(iRow("VAN").ToString)
+							cControlActivo.text = drFila("COD").ToString.Split(".")(1) & sCSEP & Trim(drFila("VAN").ToString)
 						Else
-							cControlActivo.text = iRow("COD").ToString.Split(".")(1) & sCSEP & clFuncionesGenericas.rellena("I", Trim(iRow("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
+							cControlActivo.text = drFila("COD").ToString.Split(".")(1) & sCSEP & clFuncionesGenericas.rellena("I", Trim(drFila("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
 						End If
 
 
-						iRow = clFuncionesGenericas.Lee_Registro(bdConexion, sNombreTablaCabecera, clFuncionesGenericas.Ttag(cControlActivo.TAG, "NBD") + "=""" & MySqlHelper.EscapeString(CStr(cControlActivo.TEXT)) & """", "", 0, False, True, Nothing)
+						drFila = clFuncionesGenericas.Lee_Registro(bdConexion, sNombreTablaCabecera, clFuncionesGenericas.Ttag(cControlActivo.TAG, "NBD") + "=""" & MySqlHelper.EscapeString(CStr(cControlActivo.TEXT)) & """", "", 0, False, True, Nothing)
 						' This repeats until no header row holds this number. The retries pass
 						' True where the first read passed False.
-						Do Until iRow Is Nothing
+						Do Until drFila Is Nothing
 
-							iRow = clFuncionesGenericas.Lee_Registro(bdConexion, "Constantesl", "COD=""" & clFuncionesGenericas.Ttag(cControlActivo.TAG, "SIGS") & "." & MySqlHelper.EscapeString(.sValorRetorno) & """", "VAN", 1, True, True, Nothing)
+							drFila = clFuncionesGenericas.Lee_Registro(bdConexion, "Constantesl", "COD=""" & clFuncionesGenericas.Ttag(cControlActivo.TAG, "SIGS") & "." & MySqlHelper.EscapeString(.sValorRetorno) & """", "VAN", 1, True, True, Nothing)
 							If clFuncionesGenericas.Ttag(cControlActivo.TAG, "LSIG") = "" Then
-								cControlActivo.text = iRow("COD").ToString.Split(".")(1) & sCSEP & Trim(iRow("VAN").ToString)
+								cControlActivo.text = drFila("COD").ToString.Split(".")(1) & sCSEP & Trim(drFila("VAN").ToString)
 							Else
-								cControlActivo.text = iRow("COD").ToString.Split(".")(1) & sCSEP & clFuncionesGenericas.rellena("I", Trim(iRow("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
+								cControlActivo.text = drFila("COD").ToString.Split(".")(1) & sCSEP & clFuncionesGenericas.rellena("I", Trim(drFila("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
 							End If
 
-							iRow = clFuncionesGenericas.Lee_Registro(bdConexion, sNombreTablaCabecera, clFuncionesGenericas.Ttag(cControlActivo.TAG, "NBD") + "=""" & MySqlHelper.EscapeString(CStr(cControlActivo.TEXT)) & """", "", 0, False, True, Nothing)
+							drFila = clFuncionesGenericas.Lee_Registro(bdConexion, sNombreTablaCabecera, clFuncionesGenericas.Ttag(cControlActivo.TAG, "NBD") + "=""" & MySqlHelper.EscapeString(CStr(cControlActivo.TEXT)) & """", "", 0, False, True, Nothing)
 						Loop
 
 					Else
@@ -68,51 +68,51 @@ Partial Public Class clCyveZo
 					colControles(sCampoSiguienteEspecial).focus()
 					RaiseEvent NuevoSiguienteEspecial()
 				Else
-					Dim sPRef As String
-					sPRef = ""
+					Dim sPrefijo As String
+					sPrefijo = ""
 					colControles(sCampoSiguiente).focus()
 					Dim sCSEP As String
 					sCSEP = clFuncionesGenericas.Ttag(cControlActivo.tag, "CSEP")
 					If sCSEP = "" Then sCSEP = "/"
-					Dim iRow As DataRow
-					iRow = Nothing
+					Dim drFila As DataRow
+					drFila = Nothing
 					Dim bSalir As Boolean
 					bSalir = False
 					Do
 						' This is False on the first pass and True on every retry, because the
 						' loop only goes round again after a header row was found.
-						bSalir = Not (iRow Is Nothing)
-						iRow = clFuncionesGenericas.Lee_Registro(bdConexion, "Constantesl", "COD=""" & clFuncionesGenericas.Ttag(cControlActivo.TAG, "SIG") & """", "VAN", 1, bSalir, True, Nothing)
+						bSalir = Not (drFila Is Nothing)
+						drFila = clFuncionesGenericas.Lee_Registro(bdConexion, "Constantesl", "COD=""" & clFuncionesGenericas.Ttag(cControlActivo.TAG, "SIG") & """", "VAN", 1, bSalir, True, Nothing)
 						If clFuncionesGenericas.Ttag(cControlActivo.tag, "PSIGE") <> "" Then
-							RaiseEvent PrefijoSiguienteEspecial(sPRef)
+							RaiseEvent PrefijoSiguienteEspecial(sPrefijo)
 							If clFuncionesGenericas.Ttag(cControlActivo.TAG, "LSIG") = "" Then
-								' If no handler changes sPRef, the number starts with the
+								' If no handler changes sPrefijo, the number starts with the
 								' separator.
-								cControlActivo.text = Trim(sPRef) & sCSEP & Trim(iRow("VAN").ToString)
+								cControlActivo.text = Trim(sPrefijo) & sCSEP & Trim(drFila("VAN").ToString)
 							Else
-								cControlActivo.text = Trim(sPRef) & sCSEP & clFuncionesGenericas.rellena("I", Trim(iRow("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
+								cControlActivo.text = Trim(sPrefijo) & sCSEP & clFuncionesGenericas.rellena("I", Trim(drFila("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
 							End If
 						ElseIf clFuncionesGenericas.Ttag(cControlActivo.tag, "PSIG") <> "" Then
-							Dim iRowPrefijo As DataRow
-							iRowPrefijo = clFuncionesGenericas.Lee_Registro(bdConexion, "Constantesl", "COD=""" & clFuncionesGenericas.Ttag(cControlActivo.tag, "PSIG") & """", "", 0, False, True, Nothing)
+							Dim drFilaPrefijo As DataRow
+							drFilaPrefijo = clFuncionesGenericas.Lee_Registro(bdConexion, "Constantesl", "COD=""" & clFuncionesGenericas.Ttag(cControlActivo.tag, "PSIG") & """", "", 0, False, True, Nothing)
 							If clFuncionesGenericas.Ttag(cControlActivo.TAG, "LSIG") = "" Then
-								cControlActivo.text = Trim(iRowPrefijo("VAA").ToString) & sCSEP & Trim(iRow("VAN").ToString)
+								cControlActivo.text = Trim(drFilaPrefijo("VAA").ToString) & sCSEP & Trim(drFila("VAN").ToString)
 							Else
-								cControlActivo.text = Trim(iRowPrefijo("VAA").ToString) & sCSEP & clFuncionesGenericas.rellena("I", Trim(iRow("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
+								cControlActivo.text = Trim(drFilaPrefijo("VAA").ToString) & sCSEP & clFuncionesGenericas.rellena("I", Trim(drFila("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
 							End If
 						Else
 							If clFuncionesGenericas.Ttag(cControlActivo.TAG, "LSIG") = "" Then
-								cControlActivo.text = Trim(iRow("VAN").ToString)
+								cControlActivo.text = Trim(drFila("VAN").ToString)
 							Else
-								cControlActivo.text = clFuncionesGenericas.rellena("I", Trim(iRow("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
+								cControlActivo.text = clFuncionesGenericas.rellena("I", Trim(drFila("VAN").ToString), Val(clFuncionesGenericas.Ttag(cControlActivo.tag, "LSIG")), "0")
 							End If
 						End If
 
 						' sSqlCabecera must not already contain a WHERE clause, since one is
 						' appended here.
-						iRow = clFuncionesGenericas.LeeRegistroSQLMySQL(CType(bdConexion, MySqlConnection), sSqlCabecera & " where " & clFuncionesGenericas.Ttag(cControlActivo.TAG, "NBD") & "='" & MySqlHelper.EscapeString(CStr(cControlActivo.text)) & "'", True)
+						drFila = clFuncionesGenericas.LeeRegistroSQLMySQL(CType(bdConexion, MySqlConnection), sSqlCabecera & " where " & clFuncionesGenericas.Ttag(cControlActivo.TAG, "NBD") & "='" & MySqlHelper.EscapeString(CStr(cControlActivo.text)) & "'", True)
 
-					Loop Until iRow Is Nothing
+					Loop Until drFila Is Nothing
 				End If
 			End If
 		Catch ex As Exception

@@ -150,15 +150,15 @@ Partial Public Class clCyveZo
     Private Sub miMoverArriba_Click(ByVal sender As Object, ByVal e As System.EventArgs)
 
         If Ttag(cControlActivo.tag, "LIN") <> "" Then
-            Dim Rejilla As clLineas = CType(colLineas.Item(Ttag(cControlActivo.TAG, "LIN")), clLineas)
-            MoverA(Rejilla.tdRejilla.Row - 1)
+            Dim Linea As clLineas = CType(colLineas.Item(Ttag(cControlActivo.TAG, "LIN")), clLineas)
+            MoverA(Linea.tdRejilla.Row - 1)
         End If
     End Sub
 
     Private Sub miMoverAbajo_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         If Ttag(cControlActivo.tag, "LIN") <> "" Then
-            Dim Rejilla As clLineas = CType(colLineas.Item(Ttag(cControlActivo.TAG, "LIN")), clLineas)
-            MoverA(Rejilla.tdRejilla.Row + 1)
+            Dim Linea As clLineas = CType(colLineas.Item(Ttag(cControlActivo.TAG, "LIN")), clLineas)
+            MoverA(Linea.tdRejilla.Row + 1)
         End If
     End Sub
 
@@ -166,11 +166,11 @@ Partial Public Class clCyveZo
         'Permitiremos mover una línea arbitrariamente en el grid a cualquier parte
         'mediante el siguiente script
 
-        Dim Rejilla As clLineas
+        Dim Linea As clLineas
         If Ttag(cControlActivo.tag, "LIN") <> "" Then
-            Rejilla = CType(colLineas.Item(Ttag(cControlActivo.TAG, "LIN")), clLineas)
+            Linea = CType(colLineas.Item(Ttag(cControlActivo.TAG, "LIN")), clLineas)
             Dim fr As New frmIrAFila
-            fr.Maximo = dsDatos.Tables(Rejilla.NombreTablaLineas).Select("", "", DataViewRowState.CurrentRows).Length
+            fr.Maximo = dsDatos.Tables(Linea.NombreTablaLineas).Select("", "", DataViewRowState.CurrentRows).Length
             If fr.ShowDialog <> Windows.Forms.DialogResult.Cancel Then
                 MoverA(CInt(fr.Fila.Value - 1))
             End If
@@ -180,38 +180,38 @@ Partial Public Class clCyveZo
     Private Sub MoverA(ByVal Fila As Integer)
         'Situa una fila activa donde se pide
         Try
-            Dim Rejilla As clLineas
+            Dim Linea As clLineas
             Dim filaMover, filaNueva As DataRow
             Dim iEliminadasFin, iEliminadasInicio As Integer
             Dim estadoFilaMover As DataRowState
             Dim filaDataGrid As Integer
             If Ttag(cControlActivo.tag, "LIN") <> "" Then
-                Rejilla = CType(colLineas.Item(Ttag(cControlActivo.TAG, "LIN")), clLineas)
+                Linea = CType(colLineas.Item(Ttag(cControlActivo.TAG, "LIN")), clLineas)
                 If Fila < 0 Then
                     Exit Sub
                 End If
 
                 'Ahora calculamos la fila absoluta desde la visible 
-                filaDataGrid = Rejilla.tdRejilla.Row
+                filaDataGrid = Linea.tdRejilla.Row
                 'Vemos cuántas líneas eliminadas ya tenemos y no las vemos
-                iEliminadasInicio = CalculaFilasEliminadas(dsDatos.Tables(Rejilla.NombreTablaLineas), filaDataGrid, True)
+                iEliminadasInicio = CalculaFilasEliminadas(dsDatos.Tables(Linea.NombreTablaLineas), filaDataGrid, True)
                 filaDataGrid += iEliminadasInicio
 
-                If filaDataGrid < 0 Or filaDataGrid > dsDatos.Tables(Rejilla.NombreTablaLineas).Rows.Count - 1 Then
+                If filaDataGrid < 0 Or filaDataGrid > dsDatos.Tables(Linea.NombreTablaLineas).Rows.Count - 1 Then
                     Exit Sub
                 End If
 
 
                 'Movemos la línea que corresponde a la acción
-                filaMover = dsDatos.Tables(Rejilla.NombreTablaLineas).Rows(filaDataGrid)
+                filaMover = dsDatos.Tables(Linea.NombreTablaLineas).Rows(filaDataGrid)
                 estadoFilaMover = filaMover.RowState
-                filaNueva = dsDatos.Tables(Rejilla.NombreTablaLineas).NewRow
-                CopiaRegistro(dsDatos.Tables(Rejilla.NombreTablaLineas).Rows(filaDataGrid), filaNueva)
+                filaNueva = dsDatos.Tables(Linea.NombreTablaLineas).NewRow
+                CopiaRegistro(dsDatos.Tables(Linea.NombreTablaLineas).Rows(filaDataGrid), filaNueva)
                 filaMover.Delete()
                 'Calculamos la fila "definitiva" y la nueva
-                iEliminadasFin = CalculaFilasEliminadas(dsDatos.Tables(Rejilla.NombreTablaLineas), Fila, True)
-                dsDatos.Tables(Rejilla.NombreTablaLineas).Rows.InsertAt(filaNueva, Fila + iEliminadasFin)
-                Rejilla.tdRejilla.Row = Fila
+                iEliminadasFin = CalculaFilasEliminadas(dsDatos.Tables(Linea.NombreTablaLineas), Fila, True)
+                dsDatos.Tables(Linea.NombreTablaLineas).Rows.InsertAt(filaNueva, Fila + iEliminadasFin)
+                Linea.tdRejilla.Row = Fila
 
             End If
         Catch ex As Exception

@@ -125,8 +125,8 @@ Partial Public Class clCyveZo
             IniciaVentana(sender)
 
             ' A non-empty "LIN" entry in the Tag marks the control as a detail grid.
-            Dim bckBklin As Boolean = clFuncionesGenericas.Ttag(sender.TAG, "LIN") <> ""
-            If bckBklin And Not bFPulsada Then
+            Dim bEsRejillaLineas As Boolean = clFuncionesGenericas.Ttag(sender.TAG, "LIN") <> ""
+            If bEsRejillaLineas And Not bFPulsada Then
                 ' Leave the grid alone while a cell is being edited or a new row is pending.
                 If Not (sender.EditActive Or sender.AddNewMode = AddNewModeEnum.AddNewPending) Then
                     sender.ROW = 0

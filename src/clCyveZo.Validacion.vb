@@ -13,7 +13,7 @@ Partial Public Class clCyveZo
     ''' </summary>
     Private Sub Controles_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
 		Dim Cancel As Boolean
-		Dim FilaLineaActual As clLineas
+		Dim LineaActual As clLineas
 		Dim iContador As Integer
 		Dim sNombreCampoReal As String
 		Dim sValorSel As String
@@ -84,40 +84,40 @@ Partial Public Class clCyveZo
                         End If
 
                         For iContador = 1 To colLineas.Count
-                            FilaLineaActual = colLineas.Item(iContador)
+                            LineaActual = colLineas.Item(iContador)
                             ' With no header row, the link value starts empty, and the grid's
                             ' handler may supply it.
                             If dsDatos.Tables(sNombreTablaCabecera).Rows.Count > 0 Then
-                                sValorEnlaceCabecera = dsDatos.Tables(sNombreTablaCabecera).Rows(0).Item(clFuncionesGenericas.Ttag(CType(FilaLineaActual.tdRejilla, Control).Tag, "CREC"))
+                                sValorEnlaceCabecera = dsDatos.Tables(sNombreTablaCabecera).Rows(0).Item(clFuncionesGenericas.Ttag(LineaActual.tdRejilla.Tag, "CREC"))
                             Else
                                 sValorEnlaceCabecera = ""
-                                FilaLineaActual.tdRejilla.LanzaObtieneValorEnlace(sValorEnlaceCabecera)
+                                LineaActual.tdRejilla.LanzaObtieneValorEnlace(sValorEnlaceCabecera)
                             End If
-                            If FilaLineaActual.tdRejilla.CadenaSQL = "" Then
-                                FilaLineaActual.adLineas.SelectCommand.CommandText = "SELECT * FROM " & FilaLineaActual.NombreTablaLineasBD & " WHERE " & clFuncionesGenericas.Ttag(CType(FilaLineaActual.tdRejilla, Control).Tag, "CREL") & "=@pEnlaceCabecera " & FilaLineaActual.tdRejilla.CadenaOrder & ";"
+                            If LineaActual.tdRejilla.CadenaSQL = "" Then
+                                LineaActual.adLineas.SelectCommand.CommandText = "SELECT * FROM " & LineaActual.NombreTablaLineasBD & " WHERE " & clFuncionesGenericas.Ttag(LineaActual.tdRejilla.Tag, "CREL") & "=@pEnlaceCabecera " & LineaActual.tdRejilla.CadenaOrder & ";"
                             Else
                                 ' If the grid's own SQL already has " WHERE ", the link condition
                                 ' is joined with AND. CadenaOrder goes after the condition, so it
                                 ' must be an ORDER BY clause or empty.
-                                If InStr(FilaLineaActual.tdRejilla.CadenaSQL.ToUpper, " WHERE ") > 0 Then
-                                    FilaLineaActual.adLineas.SelectCommand.CommandText = FilaLineaActual.tdRejilla.CadenaSQL & " AND " & clFuncionesGenericas.Ttag(CType(FilaLineaActual.tdRejilla, Control).Tag, "CREL") & "=@pEnlaceCabecera " & FilaLineaActual.tdRejilla.CadenaOrder & ";"
+                                If InStr(LineaActual.tdRejilla.CadenaSQL.ToUpper, " WHERE ") > 0 Then
+                                    LineaActual.adLineas.SelectCommand.CommandText = LineaActual.tdRejilla.CadenaSQL & " AND " & clFuncionesGenericas.Ttag(LineaActual.tdRejilla.Tag, "CREL") & "=@pEnlaceCabecera " & LineaActual.tdRejilla.CadenaOrder & ";"
                                 Else
-                                    FilaLineaActual.adLineas.SelectCommand.CommandText = FilaLineaActual.tdRejilla.CadenaSQL & " WHERE " & clFuncionesGenericas.Ttag(CType(FilaLineaActual.tdRejilla, Control).Tag, "CREL") & "=@pEnlaceCabecera " & FilaLineaActual.tdRejilla.CadenaOrder & ";"
+                                    LineaActual.adLineas.SelectCommand.CommandText = LineaActual.tdRejilla.CadenaSQL & " WHERE " & clFuncionesGenericas.Ttag(LineaActual.tdRejilla.Tag, "CREL") & "=@pEnlaceCabecera " & LineaActual.tdRejilla.CadenaOrder & ";"
                                 End If
                             End If
-                            EstableceParametro(FilaLineaActual.adLineas.SelectCommand, "@pEnlaceCabecera", sValorEnlaceCabecera)
-                            FilaLineaActual.tdRejilla.LanzaAntesFill(FilaLineaActual.adLineas, dsDatos)
-                            clFuncionesGenericas.TSFill(FilaLineaActual.adLineas, dsDatos, FilaLineaActual.NombreTablaLineas, 20000)
-                            FilaLineaActual.tdRejilla.LanzaDespuesFill(FilaLineaActual.adLineas, dsDatos)
+                            EstableceParametro(LineaActual.adLineas.SelectCommand, "@pEnlaceCabecera", sValorEnlaceCabecera)
+                            LineaActual.tdRejilla.LanzaAntesFill(LineaActual.adLineas, dsDatos)
+                            clFuncionesGenericas.TSFill(LineaActual.adLineas, dsDatos, LineaActual.NombreTablaLineas, 20000)
+                            LineaActual.tdRejilla.LanzaDespuesFill(LineaActual.adLineas, dsDatos)
                             ' A command builder is made only for grids that have no update command
                             ' of their own.
-                            If IsNothing(FilaLineaActual.tdRejilla.ComandoActualizar) Then
-                                FilaLineaActual.coComandoLinea = clFuncionesGenericas.NuevoCommandBuilder(FilaLineaActual.adLineas, "")
+                            If IsNothing(LineaActual.tdRejilla.ComandoActualizar) Then
+                                LineaActual.coComandoLinea = clFuncionesGenericas.NuevoCommandBuilder(LineaActual.adLineas, "")
                             End If
                             ' The relation must exist under the name header_detail. Tables "CAB"
                             ' and "LIN" bind to "CAB.CAB_LIN".
-                            FilaLineaActual.tdRejilla.SetDataBinding(dsDatos, sNombreTablaCabecera & "." & sNombreTablaCabecera & "_" & FilaLineaActual.NombreTablaLineas, True)
-                            EstableceCamposUnicos(dsDatos, FilaLineaActual.NombreTablaLineas, FilaLineaActual.tdRejilla.CamposUnicos)
+                            LineaActual.tdRejilla.SetDataBinding(dsDatos, sNombreTablaCabecera & "." & sNombreTablaCabecera & "_" & LineaActual.NombreTablaLineas, True)
+                            EstableceCamposUnicos(dsDatos, LineaActual.NombreTablaLineas, LineaActual.tdRejilla.CamposUnicos)
                         Next iContador
                         If dsDatos.Tables(sNombreTablaCabecera).Rows.Count > 0 Then
                             For Each ctlControles In colControles
