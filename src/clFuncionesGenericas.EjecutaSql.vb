@@ -120,9 +120,9 @@ Partial Public Class clFuncionesGenericas
         Dim I As Integer
         Dim NIF As Integer
         Dim Cadena As String
-        Dim Carateres As String
+        Dim Caracteres As String
 
-        Carateres = "TRWAGMYFPDXBNJZSQVHLCKE"
+        Caracteres = "TRWAGMYFPDXBNJZSQVHLCKE"
 
         NIF = Len(DNI)
 
@@ -164,10 +164,10 @@ Partial Public Class clFuncionesGenericas
         ' An input made only of zeros leaves nothing here, and an empty string is returned.
         If Trim(NumerosDNI) = "" Then Return NumerosDNI
 
-        ' The letter is taken from Carateres at position (number Mod 23) + 1, because Mid is
+        ' The letter is taken from Caracteres at position (number Mod 23) + 1, because Mid is
         ' 1-based. For example, 12345678 Mod 23 = 14, so the 15th letter "Z" is used and
         ' "12345678Z" is returned.
-        Cadena = Mid(Carateres, Val(NumerosDNI) Mod 23 + 1, 1)
+        Cadena = Mid(Caracteres, Val(NumerosDNI) Mod 23 + 1, 1)
         Return NumerosDNI & Cadena
 
     End Function

@@ -342,14 +342,14 @@ ndx:
     ' Esta función devuelve todos los ficheros incluidos todos los subdirectorios
     Public Shared Sub ObtieneFicherosRecursivo(ByVal Ruta As String, ByRef Ficheros() As String)
         Dim Directorio As String
-        Dim D As Integer
-        Dim DI() As String = System.IO.Directory.GetFiles(Ruta)
+        Dim Inicio As Integer
+        Dim FicherosRuta() As String = System.IO.Directory.GetFiles(Ruta)
         If Not IsNothing(Ficheros) Then
-            D = Ficheros.Length
+            Inicio = Ficheros.Length
         End If
 
-        ReDim Preserve Ficheros(DI.Length - 1 + D)
-        DI.CopyTo(Ficheros, D)
+        ReDim Preserve Ficheros(FicherosRuta.Length - 1 + Inicio)
+        FicherosRuta.CopyTo(Ficheros, Inicio)
 
         For Each Directorio In System.IO.Directory.GetDirectories(Ruta)
             ObtieneFicherosRecursivo(Directorio, Ficheros)

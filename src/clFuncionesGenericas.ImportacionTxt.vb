@@ -28,15 +28,15 @@ Partial Public Class clFuncionesGenericas
 		Dim auxRowExiste() As DataRow
 		Dim auxDia, auxMes, auxAnio, auxHora, auxMinuto, auxSegundos As Integer
 		Dim auxPosicion As Integer
-		Dim huecosTAG, celda, olecontent, fechaTexto As String
+		Dim huecosTAG, linea, tipoCampo, fechaTexto As String
 		Dim auxCampos, vectorAux() As String
-		Dim fichero As DataTable
-		Dim KeyExterno As String
+		Dim tablaNueva As DataTable
+		Dim nombreCampo As String
 
 		Try
 
 			numFichero = FreeFile()
-			olecontent = ""
+			tipoCampo = ""
 
 			If Roman8 Then
 				CharConverter("ROMAN8", "WINDOWS", RutaFichero, "")
@@ -47,24 +47,24 @@ Partial Public Class clFuncionesGenericas
 			FileOpen(numFichero, RutaFichero, OpenMode.Input, OpenAccess.Read, OpenShare.LockReadWrite)
 
 			'Leemos la cabecera del fichero
-			celda = LineInput(numFichero)
-			auxCampos = Ttag(celda, "CAMPOS").ToString
+			linea = LineInput(numFichero)
+			auxCampos = Ttag(linea, "CAMPOS").ToString
 			vectorAux = auxCampos.Split(",")
 
 			auxPosicion = 0
 			auxRowNueva = Nothing
 			auxRowExiste = Nothing
-			fichero = New DataTable()
+			tablaNueva = New DataTable()
 			Dim columnaNueva As DataColumn = Nothing
 
 			'Identificamos los campos del registro
 			For k As Integer = 0 To vectorAux.Length - 1
-				KeyExterno = vectorAux(k).Split(":")(0)
+				nombreCampo = vectorAux(k).Split(":")(0)
 				' Entries with an empty name, such as after a trailing comma, are skipped; any
 				' other entry must have the form NAME:TYPE(width), or the Split indexing throws.
-				If KeyExterno.Trim() <> "" Then
+				If nombreCampo.Trim() <> "" Then
 
-					olecontent = vectorAux(k).Split(":")(1).Split("(")(0)
+					tipoCampo = vectorAux(k).Split(":")(1).Split("(")(0)
 
 					' Width is the text between "(" and ")"; in the form "(a;b)" only b is used.
 					' Val gives 0 for non-numeric text, so a bad width yields empty strings.
@@ -75,10 +75,10 @@ Partial Public Class clFuncionesGenericas
 					End If
 					auxLong = Val(huecosTAG)
 
-					columnaNueva = New DataColumn(KeyExterno)
+					columnaNueva = New DataColumn(nombreCampo)
 
 					'Extraemos el tipo de dato gracias al campo Typo
-					Select Case olecontent
+					Select Case tipoCampo
 						Case "SYSTEM.STRING"
 							columnaNueva.DataType = GetType(String)
 							columnaNueva.MaxLength = auxLong
@@ -115,11 +115,11 @@ Partial Public Class clFuncionesGenericas
 						Case "SYSTEM.BYTE[]"
 
 						Case Else
-							Throw New Exception("Tipo " + olecontent + " no soportado")
+							Throw New Exception("Tipo " + tipoCampo + " no soportado")
 					End Select
 
 					' A repeated field name makes Columns.Add throw.
-					fichero.Columns.Add(columnaNueva)
+					tablaNueva.Columns.Add(columnaNueva)
 				End If
 			Next
 
@@ -130,17 +130,17 @@ Partial Public Class clFuncionesGenericas
 				auxPosicion = 0
 
 				'Cogemos el Filename y lo vamos recortando de tamaño
-				celda = LineInput(numFichero)
+				linea = LineInput(numFichero)
 
-				auxRowNueva = fichero.NewRow()
+				auxRowNueva = tablaNueva.NewRow()
 
 				'Recorremos todas las columnas contenidas con el tag
 				For i As Integer = 0 To vectorAux.Length - 1
 
 					If vectorAux(i).Trim() <> "" Then
 						'Cargamos el OLEType si el tipo es int o string
-						KeyExterno = vectorAux(i).Split(":")(0)
-						olecontent = vectorAux(i).Split(":")(1).Split("(")(0)
+						nombreCampo = vectorAux(i).Split(":")(0)
+						tipoCampo = vectorAux(i).Split(":")(1).Split("(")(0)
 
 						huecosTAG = vectorAux(i).Split(":")(1).Split("(")(1)
 						huecosTAG = huecosTAG.Split(")")(0)
@@ -148,29 +148,29 @@ Partial Public Class clFuncionesGenericas
 							huecosTAG = huecosTAG.Split(";")(1)
 						End If
 						auxLong = Val(huecosTAG)
-						Select Case olecontent
+						Select Case tipoCampo
 							Case "SYSTEM.STRING"
-								If fichero.Columns.Contains(KeyExterno) Then
+								If tablaNueva.Columns.Contains(nombreCampo) Then
 									' Substring throws if the line is shorter than the declared
 									' layout, so every data line must be padded to full width.
-									auxRowNueva.Item(KeyExterno) = celda.Substring(auxPosicion, auxLong).Trim
+									auxRowNueva.Item(nombreCampo) = linea.Substring(auxPosicion, auxLong).Trim
 								End If
 								auxPosicion += auxLong
 
 							Case "SYSTEM.DOUBLE", "SYSTEM.DECIMAL", "SYSTEM.INT32", "SYSTEM.INT16", "SYSTEM.SINGLE"
-								If fichero.Columns.Contains(KeyExterno) Then
+								If tablaNueva.Columns.Contains(nombreCampo) Then
 									' Val reads "." as the decimal point in any culture and stops
 									' at the first invalid character; a blank field stores 0, not
 									' DBNull.
-									auxRowNueva.Item(KeyExterno) = Val(celda.Substring(auxPosicion, 25).Trim())
+									auxRowNueva.Item(nombreCampo) = Val(linea.Substring(auxPosicion, 25).Trim())
 								End If
 								auxPosicion += 25
 
 							Case "SYSTEM.DATETIME"
-								If fichero.Columns.Contains(KeyExterno) Then
-									fechaTexto = celda.Substring(auxPosicion, 19).Trim()
+								If tablaNueva.Columns.Contains(nombreCampo) Then
+									fechaTexto = linea.Substring(auxPosicion, 19).Trim()
 									If fechaTexto = "" Then
-										auxRowNueva.Item(KeyExterno) = DBNull.Value
+										auxRowNueva.Item(nombreCampo) = DBNull.Value
 									Else
 										' Fixed positions: day 0-1, month 3-4, year 6-9, hour
 										' 11-12, minute 14-15, second 17-18; separator characters
@@ -183,35 +183,35 @@ Partial Public Class clFuncionesGenericas
 										auxMinuto = fechaTexto.Substring(14, 2)
 										auxSegundos = fechaTexto.Substring(17, 2)
 										auxFecha = New Date(auxAnio, auxMes, auxDia, auxHora, auxMinuto, auxSegundos)
-										auxRowNueva.Item(KeyExterno) = auxFecha
+										auxRowNueva.Item(nombreCampo) = auxFecha
 									End If
 								End If
 								auxPosicion += 19
 
 							Case "SYSTEM.BOOLEAN"
-								If fichero.Columns.Contains(KeyExterno) Then
+								If tablaNueva.Columns.Contains(nombreCampo) Then
 									' Only an uppercase "V" is True; any other character is False.
-									auxRowNueva.Item(KeyExterno) = (celda.Substring(auxPosicion, 1) = "V")
+									auxRowNueva.Item(nombreCampo) = (linea.Substring(auxPosicion, 1) = "V")
 								End If
 								auxPosicion += 1
 
 							Case "SYSTEM.BYTE[]"
 
 							Case Else
-								Throw New Exception("Tipo " + olecontent + " no soportado")
+								Throw New Exception("Tipo " + tipoCampo + " no soportado")
 						End Select
 
 					End If
 				Next i
 
 				'Almacenamos el registro leido
-				fichero.Rows.Add(auxRowNueva)
+				tablaNueva.Rows.Add(auxRowNueva)
 
 			Loop
 
 			FileClose(numFichero)
 
-			Return fichero
+			Return tablaNueva
 		Catch ex As Exception
 			' The original exception survives only as InnerException; callers see a plain
 			' Exception with the same message. The file is closed first.
@@ -236,19 +236,19 @@ Partial Public Class clFuncionesGenericas
 		Dim auxRowExiste() As DataRow
 		Dim auxDia, auxMes, auxAnio, auxHora, auxMinuto, auxSegundos As Integer
 		Dim auxPosicion As Integer
-		Dim huecosTAG, celda, olecontent, fechaTexto As String
+		Dim huecosTAG, linea, tipoCampo, fechaTexto As String
 		Dim select_contador As Integer
 		Dim auxCampos, vectorAux() As String
 		Dim fichero As Integer
-		Dim KeyExterno, Where As String
-		Dim vectorOleContent() As String
+		Dim nombreCampo, Where As String
+		Dim vectorTiposCampo() As String
 		Dim vectorHuecos(), vectorPosicionInicial() As Integer
 
 		Try
 
 			fichero = FreeFile()
 
-			olecontent = ""
+			tipoCampo = ""
 
 			If Roman8 Then
 				CharConverter("ROMAN8", "WINDOWS", RutaFichero, "")
@@ -257,8 +257,8 @@ Partial Public Class clFuncionesGenericas
 			FileOpen(fichero, RutaFichero, OpenMode.Input, OpenAccess.Read, OpenShare.LockReadWrite)
 
 			'Leemos la cabecera del fichero
-			celda = LineInput(fichero)
-			auxCampos = Ttag(celda, "CAMPOS").ToString
+			linea = LineInput(fichero)
+			auxCampos = Ttag(linea, "CAMPOS").ToString
 			vectorAux = auxCampos.Split(",")
 
 			auxPosicion = 0
@@ -267,7 +267,7 @@ Partial Public Class clFuncionesGenericas
 
 			vectorPosicionInicial = Nothing
 			vectorHuecos = Nothing
-			vectorOleContent = Nothing
+			vectorTiposCampo = Nothing
 
 			'Vamos a realizar un select de las posiciones where del propio tag
 			Where = ""
@@ -278,13 +278,13 @@ Partial Public Class clFuncionesGenericas
 
 				ReDim vectorPosicionInicial(CamposIndice.Length - 1)
 				ReDim vectorHuecos(CamposIndice.Length - 1)
-				ReDim vectorOleContent(CamposIndice.Length - 1)
+				ReDim vectorTiposCampo(CamposIndice.Length - 1)
 
 				'Identificamos los campos del registro
 				For k As Integer = 0 To vectorAux.Length - 1
-					KeyExterno = vectorAux(k).Split(":")(0)
-					If KeyExterno.Trim() <> "" Then
-						olecontent = vectorAux(k).Split(":")(1).Split("(")(0)
+					nombreCampo = vectorAux(k).Split(":")(0)
+					If nombreCampo.Trim() <> "" Then
+						tipoCampo = vectorAux(k).Split(":")(1).Split("(")(0)
 
 						huecosTAG = vectorAux(k).Split(":")(1).Split("(")(1)
 						huecosTAG = huecosTAG.Split(")")(0)
@@ -294,12 +294,12 @@ Partial Public Class clFuncionesGenericas
 						auxLong = Val(huecosTAG)
 
 						'Extraemos el tipo de dato gracias al campo Typo
-						Select Case olecontent
+						Select Case tipoCampo
 							Case "SYSTEM.STRING"
 								For i As Integer = 0 To CamposIndice.Length - 1
-									If KeyExterno.ToUpper = CamposIndice(i).ToUpper Then
+									If nombreCampo.ToUpper = CamposIndice(i).ToUpper Then
 										contador += 1
-										vectorOleContent(contador - 1) = olecontent
+										vectorTiposCampo(contador - 1) = tipoCampo
 										vectorPosicionInicial(contador - 1) = auxPosicion
 										vectorHuecos(contador - 1) = auxLong
 										Exit For
@@ -309,9 +309,9 @@ Partial Public Class clFuncionesGenericas
 
 							Case "SYSTEM.DOUBLE", "SYSTEM.DECIMAL", "SYSTEM.INT32", "SYSTEM.INT16", "SYSTEM.SINGLE"
 								For i As Integer = 0 To CamposIndice.Length - 1
-									If KeyExterno.ToUpper = CamposIndice(i).ToUpper Then
+									If nombreCampo.ToUpper = CamposIndice(i).ToUpper Then
 										contador += 1
-										vectorOleContent(contador - 1) = olecontent
+										vectorTiposCampo(contador - 1) = tipoCampo
 										vectorPosicionInicial(contador - 1) = auxPosicion
 										vectorHuecos(contador - 1) = 25
 										Exit For
@@ -328,7 +328,7 @@ Partial Public Class clFuncionesGenericas
 							Case "SYSTEM.BYTE[]"
 
 							Case Else
-								Throw New Exception("Tipo " + olecontent + " no soportado")
+								Throw New Exception("Tipo " + tipoCampo + " no soportado")
 						End Select
 						' Stops reading the header once every key is found; fields after the last
 						' key do not affect key positions.
@@ -345,7 +345,7 @@ Partial Public Class clFuncionesGenericas
 				auxPosicion = 0
 
 				'Cogemos el Filename y lo vamos recortando de tamaño
-				celda = LineInput(fichero)
+				linea = LineInput(fichero)
 
 				If Not IsNothing(CamposIndice) Then
 
@@ -356,25 +356,25 @@ Partial Public Class clFuncionesGenericas
 					' the order they appear in the header. A key not found in the header, or a
 					' date or boolean key, leaves its slot empty and Case Else throws.
 					For select_contador = 0 To CamposIndice.Length - 1
-						Select Case vectorOleContent(select_contador)
+						Select Case vectorTiposCampo(select_contador)
 							Case "SYSTEM.STRING"
 								If Where.Trim = "" Then
 									' Single quotes are doubled so the value stays a valid literal
 									' in the Select filter.
-									Where = CamposIndice(select_contador) + "='" + celda.Substring(vectorPosicionInicial(select_contador), vectorHuecos(select_contador)).Trim.Replace("'", "''") + "'"
+									Where = CamposIndice(select_contador) + "='" + linea.Substring(vectorPosicionInicial(select_contador), vectorHuecos(select_contador)).Trim.Replace("'", "''") + "'"
 								Else
-									Where += " AND " + CamposIndice(select_contador) + "='" + celda.Substring(vectorPosicionInicial(select_contador), vectorHuecos(select_contador)).Trim.Replace("'", "''") + "'"
+									Where += " AND " + CamposIndice(select_contador) + "='" + linea.Substring(vectorPosicionInicial(select_contador), vectorHuecos(select_contador)).Trim.Replace("'", "''") + "'"
 								End If
 							Case "SYSTEM.DOUBLE", "SYSTEM.DECIMAL", "SYSTEM.INT32", "SYSTEM.INT16", "SYSTEM.SINGLE"
 								If Where.Trim = "" Then
 									' Numeric keys go into the filter as raw text, so a blank key
 									' field gives an incomplete expression and Select throws.
-									Where = CamposIndice(select_contador) + "=" + celda.Substring(vectorPosicionInicial(select_contador), vectorHuecos(select_contador)).Trim
+									Where = CamposIndice(select_contador) + "=" + linea.Substring(vectorPosicionInicial(select_contador), vectorHuecos(select_contador)).Trim
 								Else
-									Where += " AND " + CamposIndice(select_contador) + "=" + celda.Substring(vectorPosicionInicial(select_contador), vectorHuecos(select_contador)).Trim
+									Where += " AND " + CamposIndice(select_contador) + "=" + linea.Substring(vectorPosicionInicial(select_contador), vectorHuecos(select_contador)).Trim
 								End If
 							Case Else
-								Throw New Exception("Tipo del índice " + vectorOleContent(select_contador) + " no soportado")
+								Throw New Exception("Tipo del índice " + vectorTiposCampo(select_contador) + " no soportado")
 						End Select
 
 						' The select runs again after each key, so only the one after the last
@@ -401,8 +401,8 @@ Partial Public Class clFuncionesGenericas
 
 					If vectorAux(i).Trim() <> "" Then
 						'Cargamos el OLEType si el tipo es int o string
-						KeyExterno = vectorAux(i).Split(":")(0)
-						olecontent = vectorAux(i).Split(":")(1).Split("(")(0)
+						nombreCampo = vectorAux(i).Split(":")(0)
+						tipoCampo = vectorAux(i).Split(":")(1).Split("(")(0)
 
 						huecosTAG = vectorAux(i).Split(":")(1).Split("(")(1)
 						huecosTAG = huecosTAG.Split(")")(0)
@@ -410,24 +410,24 @@ Partial Public Class clFuncionesGenericas
 							huecosTAG = huecosTAG.Split(";")(1)
 						End If
 						auxLong = Val(huecosTAG)
-						Select Case olecontent
+						Select Case tipoCampo
 							Case "SYSTEM.STRING"
-								If Tabla.Columns.Contains(KeyExterno) Then
-									auxRowNueva.Item(KeyExterno) = celda.Substring(auxPosicion, auxLong).Trim
+								If Tabla.Columns.Contains(nombreCampo) Then
+									auxRowNueva.Item(nombreCampo) = linea.Substring(auxPosicion, auxLong).Trim
 								End If
 								auxPosicion += auxLong
 
 							Case "SYSTEM.DOUBLE", "SYSTEM.DECIMAL", "SYSTEM.INT32", "SYSTEM.INT16", "SYSTEM.SINGLE"
-								If Tabla.Columns.Contains(KeyExterno) Then
-									auxRowNueva.Item(KeyExterno) = Val(celda.Substring(auxPosicion, 25).Trim())
+								If Tabla.Columns.Contains(nombreCampo) Then
+									auxRowNueva.Item(nombreCampo) = Val(linea.Substring(auxPosicion, 25).Trim())
 								End If
 								auxPosicion += 25
 
 							Case "SYSTEM.DATETIME"
-								If Tabla.Columns.Contains(KeyExterno) Then
-									fechaTexto = celda.Substring(auxPosicion, 19).Trim().Replace("-", "/")
+								If Tabla.Columns.Contains(nombreCampo) Then
+									fechaTexto = linea.Substring(auxPosicion, 19).Trim().Replace("-", "/")
 									If fechaTexto = "" Then
-										auxRowNueva.Item(KeyExterno) = DBNull.Value
+										auxRowNueva.Item(nombreCampo) = DBNull.Value
 									Else
 										auxDia = fechaTexto.Substring(0, 2)
 										auxMes = fechaTexto.Substring(3, 2)
@@ -436,21 +436,21 @@ Partial Public Class clFuncionesGenericas
 										auxMinuto = fechaTexto.Substring(14, 2)
 										auxSegundos = fechaTexto.Substring(17, 2)
 										auxFecha = New Date(auxAnio, auxMes, auxDia, auxHora, auxMinuto, auxSegundos)
-										auxRowNueva.Item(KeyExterno) = auxFecha
+										auxRowNueva.Item(nombreCampo) = auxFecha
 									End If
 								End If
 								auxPosicion += 19
 
 							Case "SYSTEM.BOOLEAN"
-								If Tabla.Columns.Contains(KeyExterno) Then
-									auxRowNueva.Item(KeyExterno) = (celda.Substring(auxPosicion, 1) = "V")
+								If Tabla.Columns.Contains(nombreCampo) Then
+									auxRowNueva.Item(nombreCampo) = (linea.Substring(auxPosicion, 1) = "V")
 								End If
 								auxPosicion += 1
 
 							Case "SYSTEM.BYTE[]"
 
 							Case Else
-								Throw New Exception("Tipo " + olecontent + " no soportado")
+								Throw New Exception("Tipo " + tipoCampo + " no soportado")
 						End Select
 
 					End If
@@ -602,7 +602,7 @@ Partial Public Class clFuncionesGenericas
 		Optional ByVal MiliSegundosReintentos As Int32 = 20000 _
 	)
 		Dim auxAdaptadorOleDb As OleDbDataAdapter
-		Dim auxAdaptadorSQL As MySql.Data.MySqlClient.MySqlDataAdapter
+		Dim auxAdaptadorMySQL As MySql.Data.MySqlClient.MySqlDataAdapter
 
 		' Compares the exact runtime type, so a class derived from either adapter falls to the
 		' Else and throws.
@@ -621,10 +621,10 @@ Partial Public Class clFuncionesGenericas
 
 		ElseIf Adaptador.GetType Is GetType(MySql.Data.MySqlClient.MySqlDataAdapter) Then
 
-			auxAdaptadorSQL = CType(Adaptador, MySql.Data.MySqlClient.MySqlDataAdapter)
+			auxAdaptadorMySQL = CType(Adaptador, MySql.Data.MySqlClient.MySqlDataAdapter)
 
 			Call TSFillSchemaMySQL( _
-					auxAdaptadorSQL, _
+					auxAdaptadorMySQL, _
 					Datos, _
 					TipoEsquema, _
 					NombreTabla, _

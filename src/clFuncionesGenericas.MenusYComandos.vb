@@ -228,18 +228,18 @@ Partial Public Class clFuncionesGenericas
 
     Public Shared Sub ConstruyeComando(ByRef adAdaptador As DbDataAdapter, ByVal dtTabla As DataTable, ByVal TablaAActualizar As String, ByVal CampoSIndice() As String, ByVal CamposRelacionados As String, ByVal Conexion As DbConnection, ByVal CampoAutonumericoTraspasado As String)
 
-        Dim Aqui As Boolean
+        Dim ClaveEnTabla As Boolean
 
         Try
             Dim dsTablaAActualizar As New DataSet
             Dim adEstructura As DbDataAdapter
             Dim dcColumna As DataColumn
             Dim comandoDelete As MySql.Data.MySqlClient.MySqlCommand
-            Dim odbcComandoDelete As OleDb.OleDbCommand
+            Dim oleDbComandoDelete As OleDb.OleDbCommand
             Dim comandoInsert As MySql.Data.MySqlClient.MySqlCommand
-            Dim odbcComandoInsert As OleDb.OleDbCommand
+            Dim oleDbComandoInsert As OleDb.OleDbCommand
             Dim comandoUpdate As MySql.Data.MySqlClient.MySqlCommand
-            Dim odbcComandoUpdate As OleDb.OleDbCommand
+            Dim oleDbComandoUpdate As OleDb.OleDbCommand
             Dim CampoSinTabla() As String
             Dim sqlDELETE, sqlINSERT, sqlINSERT_values, sqlUPDATE, CampoConocido, ComandoAmpliado As String
 
@@ -248,9 +248,9 @@ Partial Public Class clFuncionesGenericas
             sqlINSERT_values = ") VALUES ("
             sqlDELETE = ""
             If Conexion.GetType Is GetType(OleDb.OleDbConnection) Then
-                odbcComandoDelete = New OleDb.OleDbCommand
-                odbcComandoInsert = New OleDb.OleDbCommand
-                odbcComandoUpdate = New OleDb.OleDbCommand
+                oleDbComandoDelete = New OleDb.OleDbCommand
+                oleDbComandoInsert = New OleDb.OleDbCommand
+                oleDbComandoUpdate = New OleDb.OleDbCommand
             ElseIf Conexion.GetType Is GetType(MySql.Data.MySqlClient.MySqlConnection) Then
                 comandoDelete = New MySql.Data.MySqlClient.MySqlCommand
                 comandoInsert = New MySql.Data.MySqlClient.MySqlCommand
@@ -299,11 +299,11 @@ Partial Public Class clFuncionesGenericas
                     CampoConocido = CampoSIndice(i)
 
 
-                    odbcComandoDelete.Parameters.Add("@" & CampoConocido, GetOleDbType(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType))
-                    odbcComandoDelete.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
-                    odbcComandoDelete.Parameters("@" & CampoConocido).Value = GetOleDbTypeDefaultValue(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType)
+                    oleDbComandoDelete.Parameters.Add("@" & CampoConocido, GetOleDbType(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType))
+                    oleDbComandoDelete.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
+                    oleDbComandoDelete.Parameters("@" & CampoConocido).Value = GetOleDbTypeDefaultValue(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType)
 
-                    adAdaptador.DeleteCommand = odbcComandoDelete
+                    adAdaptador.DeleteCommand = oleDbComandoDelete
 
                 Next i
             ElseIf Conexion.GetType Is GetType(MySql.Data.MySqlClient.MySqlConnection) Then
@@ -323,7 +323,7 @@ Partial Public Class clFuncionesGenericas
             For Each dcColumna In dsTablaAActualizar.Tables(TablaAActualizar).Columns
                 For i As Integer = 0 To CampoSIndice.Length - 1
                     If CampoSinTabla(i).ToUpper = dcColumna.ColumnName.ToUpper Then
-                        Aqui = True
+                        ClaveEnTabla = True
                     End If
                 Next i
                 If Not dcColumna.AutoIncrement Then
@@ -337,13 +337,13 @@ Partial Public Class clFuncionesGenericas
                     If CampoConocido <> "" Then
                         If Conexion.GetType Is GetType(OleDb.OleDbConnection) Then
                             'OK El indice es un campo
-                            odbcComandoInsert.Parameters.Add("@" & CampoConocido, GetOleDbType(dcColumna.DataType))
-                            odbcComandoInsert.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
-                            odbcComandoInsert.Parameters("@" & CampoConocido).Value = GetOleDbTypeDefaultValue(dcColumna.DataType)
+                            oleDbComandoInsert.Parameters.Add("@" & CampoConocido, GetOleDbType(dcColumna.DataType))
+                            oleDbComandoInsert.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
+                            oleDbComandoInsert.Parameters("@" & CampoConocido).Value = GetOleDbTypeDefaultValue(dcColumna.DataType)
 
-                            odbcComandoUpdate.Parameters.Add("@" & CampoConocido, GetOleDbType(dcColumna.DataType))
-                            odbcComandoUpdate.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
-                            odbcComandoUpdate.Parameters("@" & CampoConocido).Value = GetOleDbTypeDefaultValue(dcColumna.DataType)
+                            oleDbComandoUpdate.Parameters.Add("@" & CampoConocido, GetOleDbType(dcColumna.DataType))
+                            oleDbComandoUpdate.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
+                            oleDbComandoUpdate.Parameters("@" & CampoConocido).Value = GetOleDbTypeDefaultValue(dcColumna.DataType)
                         ElseIf Conexion.GetType Is GetType(MySql.Data.MySqlClient.MySqlConnection) Then
                             comandoInsert.Parameters.Add("@" & CampoConocido, GetMySQLType(dcColumna.DataType))
                             comandoInsert.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
@@ -368,12 +368,12 @@ Partial Public Class clFuncionesGenericas
                 Else
                     sqlUPDATE = sqlUPDATE & " AND " & CampoConocido & "=@" & CampoConocido
                 End If
-                If Aqui Then
+                If ClaveEnTabla Then
                     CampoConocido = CampoSIndice(i)
                     If Conexion.GetType Is GetType(OleDb.OleDbConnection) Then
-                        odbcComandoUpdate.Parameters.Add("@" & CampoConocido, GetOleDbType(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType))
-                        odbcComandoUpdate.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
-                        odbcComandoUpdate.Parameters("@" & CampoConocido).Value = GetOleDbTypeDefaultValue(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType)
+                        oleDbComandoUpdate.Parameters.Add("@" & CampoConocido, GetOleDbType(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType))
+                        oleDbComandoUpdate.Parameters("@" & CampoConocido).SourceColumn = CampoConocido
+                        oleDbComandoUpdate.Parameters("@" & CampoConocido).Value = GetOleDbTypeDefaultValue(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType)
                     ElseIf Conexion.GetType Is GetType(MySql.Data.MySqlClient.MySqlConnection) AndAlso Not comandoUpdate.Parameters.Contains("@" & CampoConocido) Then
                         ' A key that is not auto-increment is already a parameter of the SET list.
                         comandoUpdate.Parameters.Add("@" & CampoConocido, GetMySQLType(dsTablaAActualizar.Tables(TablaAActualizar).Columns(CampoSinTabla(i)).DataType))
@@ -388,8 +388,8 @@ Partial Public Class clFuncionesGenericas
 
             If Conexion.GetType Is GetType(OleDb.OleDbConnection) Then
                 'OK Reconstruimos los comandos asociados al DeleteCommand, InsertCommand y UpdateCommand
-                adAdaptador.InsertCommand = odbcComandoInsert
-                adAdaptador.UpdateCommand = odbcComandoUpdate
+                adAdaptador.InsertCommand = oleDbComandoInsert
+                adAdaptador.UpdateCommand = oleDbComandoUpdate
 
             ElseIf Conexion.GetType Is GetType(MySql.Data.MySqlClient.MySqlConnection) Then
                 adAdaptador.InsertCommand = comandoInsert

@@ -201,9 +201,9 @@ Partial Public Class clFuncionesGenericas
         Catch ex As Exception
             ' Reading the command text fails if the adapter or its SelectCommand is Nothing. The
             ' report then carries an empty query.
-            Dim Slq As String = ""
+            Dim Sql As String = ""
             Try
-                Slq = Adaptador.SelectCommand.CommandText
+                Sql = Adaptador.SelectCommand.CommandText
             Catch ex2 As Exception
 
             End Try
@@ -212,7 +212,7 @@ Partial Public Class clFuncionesGenericas
             ' with the original message and adds the SQL text, which arguments were Nothing and
             ' the table name. The original exception is not attached as InnerException, so the
             ' caller loses its type and stack trace.
-            Throw New Exception(ex.Message + vbCrLf + "Adaptador.Selectcommand.Commandtext= " + Slq + " Adaptador Nothing=" + (Adaptador Is Nothing).ToString + " Datos Nothing=" + (Datos Is Nothing).ToString + " NombreTabla = " + NombreTabla)
+            Throw New Exception(ex.Message + vbCrLf + "Adaptador.Selectcommand.Commandtext= " + Sql + " Adaptador Nothing=" + (Adaptador Is Nothing).ToString + " Datos Nothing=" + (Datos Is Nothing).ToString + " NombreTabla = " + NombreTabla)
         Finally
             Try
                 Cronometro.Stop()
@@ -248,14 +248,14 @@ Partial Public Class clFuncionesGenericas
                 End Try
             Loop
         Catch ex As Exception
-            Dim Slq As String = ""
+            Dim Sql As String = ""
             Try
-                Slq = Adaptador.SelectCommand.CommandText
+                Sql = Adaptador.SelectCommand.CommandText
             Catch ex2 As Exception
 
             End Try
 
-            Throw New Exception(ex.Message + vbCrLf + "Adaptador.Selectcommand.Commandtext= " + Slq + " Adaptador Nothing=" + (Adaptador Is Nothing).ToString + " Datos Nothing=" + (Datos Is Nothing).ToString + " NombreTabla = " + NombreTabla)
+            Throw New Exception(ex.Message + vbCrLf + "Adaptador.Selectcommand.Commandtext= " + Sql + " Adaptador Nothing=" + (Adaptador Is Nothing).ToString + " Datos Nothing=" + (Datos Is Nothing).ToString + " NombreTabla = " + NombreTabla)
         Finally
             Try
                 Cronometro.Stop()
@@ -297,14 +297,14 @@ Partial Public Class clFuncionesGenericas
                 End Try
             Loop
         Catch ex As Exception
-            Dim Slq As String = ""
+            Dim Sql As String = ""
             Try
-                Slq = Adaptador.SelectCommand.CommandText
+                Sql = Adaptador.SelectCommand.CommandText
             Catch ex2 As Exception
 
             End Try
 
-            Throw New Exception(ex.Message + vbCrLf + "Adaptador.Selectcommand.Commandtext= " + Slq + " Adaptador Nothing=" + (Adaptador Is Nothing).ToString + " Datos Nothing=" + (Datos Is Nothing).ToString + " NombreTabla = " + NombreTabla)
+            Throw New Exception(ex.Message + vbCrLf + "Adaptador.Selectcommand.Commandtext= " + Sql + " Adaptador Nothing=" + (Adaptador Is Nothing).ToString + " Datos Nothing=" + (Datos Is Nothing).ToString + " NombreTabla = " + NombreTabla)
         Finally
             Try
                 Cronometro.Stop()
@@ -321,7 +321,7 @@ Partial Public Class clFuncionesGenericas
     ''' be Nothing, because the transaction is assigned to it without a check.
     ''' </summary>
     Public Shared Sub TSUpdateConTransaccion(Conexion As OleDb.OleDbConnection, Adaptador As OleDb.OleDbDataAdapter, Datos As DataSet, NombreTabla As String, Optional MiliSegundosReintentos As Integer = 20000)
-        Dim Estado = False
+        Dim AbrirConexion = False
         Dim Cronometro As New Stopwatch
         Dim Transaction As System.Data.OleDb.OleDbTransaction = Nothing
         Dim Rollback As Boolean
@@ -349,11 +349,11 @@ Partial Public Class clFuncionesGenericas
                     End If
 
 
-                    ' Estado records that this method opened the connection. The connection then
-                    ' stays open across retries and is closed in Finally.
+                    ' AbrirConexion records that this method opened the connection. The connection
+                    ' then stays open across retries and is closed in Finally.
                     If Conexion.State = ConnectionState.Closed Then
                         Conexion.Open()
-                        Estado = True
+                        AbrirConexion = True
                     End If
 
                     Transaction = Conexion.BeginTransaction()
@@ -413,7 +413,7 @@ Partial Public Class clFuncionesGenericas
         Finally
             Adaptador.AcceptChangesDuringUpdate = True
             ' A connection that arrived open is left open for the caller.
-            If Estado Then
+            If AbrirConexion Then
                 Try
                     Conexion.Close()
                 Catch ex As Exception
@@ -435,7 +435,7 @@ Partial Public Class clFuncionesGenericas
     ''' only a lock error, until MiliSegundosReintentos has passed.
     ''' </summary>
     Public Shared Sub TSUpdateConTransaccion(Conexion As SqlClient.SqlConnection, Adaptador As SqlClient.SqlDataAdapter, Datos As DataSet, NombreTabla As String, Optional MiliSegundosReintentos As Integer = 20000)
-        Dim Estado = False
+        Dim AbrirConexion = False
         Dim Cronometro As New Stopwatch
         Dim Transaction As SqlClient.SqlTransaction = Nothing
         Dim Rollback As Boolean
@@ -461,7 +461,7 @@ Partial Public Class clFuncionesGenericas
                 Try
                     If Conexion.State = ConnectionState.Closed Then
                         Conexion.Open()
-                        Estado = True
+                        AbrirConexion = True
                     End If
 
                     Transaction = Conexion.BeginTransaction()
@@ -504,7 +504,7 @@ Partial Public Class clFuncionesGenericas
 
         Finally
             Adaptador.AcceptChangesDuringUpdate = True
-            If Estado Then
+            If AbrirConexion Then
                 Try
                     Conexion.Close()
                 Catch ex As Exception
@@ -526,7 +526,7 @@ Partial Public Class clFuncionesGenericas
     ''' 2500 ms default limit.
     ''' </summary>
     Public Shared Sub TSUpdateConTransaccionMySQL(Conexion As MySqlConnection, Adaptador As MySqlDataAdapter, Datos As DataSet, NombreTabla As String, Optional MiliSegundosReintentos As Integer = 2500)
-        Dim Estado = False
+        Dim AbrirConexion = False
         Dim Cronometro As New Stopwatch
         Dim Transaction As MySqlTransaction = Nothing
         Dim Rollback As Boolean
@@ -552,7 +552,7 @@ Partial Public Class clFuncionesGenericas
                 Try
                     If Conexion.State = ConnectionState.Closed Then
                         Conexion.Open()
-                        Estado = True
+                        AbrirConexion = True
                     End If
 
                     Transaction = Conexion.BeginTransaction()
@@ -595,7 +595,7 @@ Partial Public Class clFuncionesGenericas
 
         Finally
             Adaptador.AcceptChangesDuringUpdate = True
-            If Estado Then
+            If AbrirConexion Then
                 Try
                     Conexion.Close()
                 Catch ex As Exception

@@ -50,16 +50,16 @@ Partial Public Class clFuncionesGenericas
     End Function
 
     Public Shared Function Numero_Caracteres(ByVal Cadena_Origen As String, ByVal caracter As String) As Integer
-        Dim Ser_long As Integer
+        Dim Ocurrencias As Integer
         Dim cont As Integer
         Try
-            Ser_long = 0
+            Ocurrencias = 0
             For cont = 1 To Len(Trim(Cadena_Origen))
                 If Mid(Trim(Cadena_Origen), cont, 1) = caracter Then
-                    Ser_long = Ser_long + 1
+                    Ocurrencias = Ocurrencias + 1
                 End If
             Next cont
-            Numero_Caracteres = Ser_long
+            Numero_Caracteres = Ocurrencias
         Catch ex As Exception
             Numero_Caracteres = 0
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Numero_Caracteres")
@@ -373,7 +373,7 @@ Partial Public Class clFuncionesGenericas
                     ad = New MySqlDataAdapter("SELECT * FROM " & Clausula_FROM & " WHERE " & Clausula_WHERE & " ORDER BY " & Clausula_ORDER & ";", Conexion)
                 End If
             End If
-            TSFillSchema(CType(ad, System.Data.Common.DbDataAdapter), Ds, SchemaType.Mapped, "TABLA", 20000)
+            TSFillSchema(ad, Ds, SchemaType.Mapped, "TABLA", 20000)
             TSFillMySQL(ad, Ds, "TABLA", 2500)
             LeeRegistrosMYSQL = Ds.Tables(0)
 
