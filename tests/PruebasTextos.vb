@@ -1,7 +1,7 @@
 Imports cyvezo.clFuncionesGenericas
 
-''' <summary>U8 to U15: fixed-width export and import, character sets, text, numbers, dates, tax ids and FEncS.</summary>
-Public Class U08U15Textos
+''' <summary>Fixed-width export and import, character sets, text, numbers, dates, tax ids and FEncS.</summary>
+Public Class PruebasTextos
 
     Private Function Tabla() As DataTable
         Dim t As New DataTable("ARTICULOS")
@@ -17,7 +17,7 @@ Public Class U08U15Textos
     End Function
 
     <Fact>
-    Public Sub U8_U9_ExportaYLeeAnchoFijo()
+    Public Sub ExportaYLeeAnchoFijo()
         Dim d As String = CarpetaTemporal()
         Dim f As String = Path.Combine(d, "t.txt")
         TablaATxt(Tabla(), f, False, "3")
@@ -96,7 +96,7 @@ Public Class U08U15Textos
     End Sub
 
     <Fact>
-    Public Sub U10_CharConverter()
+    Public Sub CharConverterEntreWindowsYRoman8()
         Dim d As String = CarpetaTemporal()
         Dim f As String = Path.Combine(d, "c.txt")
         File.WriteAllText(f, "Año ñú Ç")
@@ -116,7 +116,7 @@ Public Class U08U15Textos
     End Sub
 
     <Fact>
-    Public Sub U11_Textos()
+    Public Sub Textos()
         Assert.Equal(3, Numero_Caracteres(" a*b**", "*"))
         Assert.Equal("00042", rellena("I", "42", 5, "0"))
         Assert.Equal("42   ", rellena("D", " 42", 5, " "))
@@ -140,7 +140,7 @@ Public Class U08U15Textos
     End Sub
 
     <Fact>
-    Public Sub U12_Numeros()
+    Public Sub Numeros()
         Assert.Equal(1.23, RED(1.2345, -2))
         Assert.Equal(1200.0, RED(1234.5, 2))
         Assert.Equal(3.0, ValorN("3"))
@@ -154,7 +154,7 @@ Public Class U08U15Textos
     End Sub
 
     <Fact>
-    Public Sub U13_Fechas()
+    Public Sub Fechas()
         Dim f As New Date(2009, 1, 5, 7, 8, 9)
         Assert.Equal("20090105", DateToString(f))
         Assert.Equal("20090105070809", DateTimeToString(f))
@@ -175,7 +175,7 @@ Public Class U08U15Textos
     End Sub
 
     <Fact>
-    Public Sub U14_LetraDelNifYJalberen()
+    Public Sub LetraDelNifYJalberen()
         Assert.Equal("12345678Z", CalculoLetraCif("12.345.678"))
         Assert.Equal("12345678Z", CalculoLetraCif("0012345678"))
         Assert.Equal("X1234", CalculoLetraCif("x-1234"))
@@ -185,7 +185,7 @@ Public Class U08U15Textos
     End Sub
 
     <Fact>
-    Public Sub U15_FEncSCifraYDescifra()
+    Public Sub FEncSCifraYDescifra()
         For Each texto As String In {"Hola123", "zZ09"}
             Dim cifrado As String = FEncS(texto, "[AN]", "[AN]", 197312220)
             Assert.NotEqual(texto, cifrado)

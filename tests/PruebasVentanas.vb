@@ -1,4 +1,4 @@
-Public Class F08Ventanas
+Public Class PruebasVentanas
 
     ''' <summary>The order form with P1 loaded; the lookup window is registered before it is shown, as a host does.</summary>
     Private Function Abre(ByVal Registra As Func(Of FormularioPedido, clVentana), ByRef Ventana As clVentana) As FormularioPedido
@@ -19,7 +19,7 @@ Public Class F08Ventanas
     End Function
 
     <Fact>
-    Public Sub F8_F4AbreLaVentanaYDevuelveElValor()
+    Public Sub F4AbreLaVentanaYDevuelveElValor()
         EnUi(Sub()
                  Dim v As New VentanaBusqueda
                  Dim cv As clVentana = Nothing
@@ -75,7 +75,7 @@ Public Class F08Ventanas
     End Sub
 
     <Fact>
-    Public Sub F8_PatronesYFiltros()
+    Public Sub PatronesYFiltros()
         EnUi(Sub()
                  Dim v As New VentanaBusqueda
                  Dim cv As clVentana = Nothing
@@ -125,7 +125,7 @@ Public Class F08Ventanas
     End Sub
 
     <Fact>
-    Public Sub F8_F4EnUnaColumnaDeLaRejilla()
+    Public Sub F4EnUnaColumnaDeLaRejilla()
         EnUi(Sub()
                  Dim v As New VentanaBusqueda
                  Dim cv As clVentana = Nothing
@@ -147,7 +147,7 @@ Public Class F08Ventanas
     End Sub
 
     <Fact>
-    Public Sub F8_VentanaDesplegableDevuelveAlDropDown()
+    Public Sub VentanaDesplegableDevuelveAlDropDown()
         EnUi(Sub()
                  Sql("DELETE FROM Clientes", "INSERT INTO Clientes VALUES ('C1','Ana'),('C2','Juan')")
                  Dialogos.Limpia()

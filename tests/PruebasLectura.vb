@@ -1,8 +1,8 @@
-''' <summary>U1 (Ttag) and U2 (reading records from MariaDB).</summary>
-Public Class U01U02Lectura
+''' <summary>Ttag and reading records from MariaDB.</summary>
+Public Class PruebasLectura
 
     <Fact>
-    Public Sub U1_Ttag_LeeElValorDeUnaClave()
+    Public Sub Ttag_LeeElValorDeUnaClave()
         Dim tag As String = "NBD:Codigo|IND:3|CIN:S"
         Assert.Equal("Codigo", clFuncionesGenericas.Ttag(tag, "NBD"))
         Assert.Equal("3", clFuncionesGenericas.Ttag(tag, "IND"))
@@ -25,7 +25,7 @@ Public Class U01U02Lectura
     End Sub
 
     <Fact>
-    Public Sub U2_LeeRegistro_LeeIncrementaYGuarda()
+    Public Sub LeeRegistro_LeeIncrementaYGuarda()
         Articulos("'A1','Uno',5", "'A2','Dos',NULL")
         Using c As MySqlConnection = Conexion()
             Dim r As DataRow = clFuncionesGenericas.Lee_Registro(c, "Articulos", "Codigo='A1'")
@@ -43,7 +43,7 @@ Public Class U01U02Lectura
     End Sub
 
     <Fact>
-    Public Sub U2_LeeRegistrosYSQL_FiltranYOrdenan()
+    Public Sub LeeRegistrosYSQL_FiltranYOrdenan()
         Articulos("'B','Beta',2", "'A','Alfa',1", "'C','Gamma',3")
         Using c As MySqlConnection = Conexion()
             Dim t As DataTable = clFuncionesGenericas.LeeRegistrosMYSQL(c, "Articulos", "Contador>1", "Codigo DESC")
@@ -59,7 +59,7 @@ Public Class U01U02Lectura
     End Sub
 
     <Fact>
-    Public Sub U2_ConsultaErronea_LanzaConSuSQL()
+    Public Sub ConsultaErronea_LanzaConSuSQL()
         Assert.True(clFuncionesGenericas.EsServicio)
         Using c As MySqlConnection = Conexion()
             Dim ex = Assert.ThrowsAny(Of Exception)(Function() clFuncionesGenericas.LeeRegistroSQLMySQL(c, "SELECT * FROM NoExiste"))

@@ -1,4 +1,4 @@
-Public Class F14F15Campos
+Public Class PruebasCampos
 
     ''' <summary>A host form with one control of each kind AsignaValorAFila writes.</summary>
     Private Class Formulario
@@ -26,7 +26,7 @@ Public Class F14F15Campos
     End Class
 
     <Fact>
-    Public Sub F14_AsignaValorAFilaEscribeFilaYControl()
+    Public Sub AsignaValorAFilaEscribeFilaYControl()
         EnUi(Sub()
                  Dialogos.Limpia()
                  Dim f As New Formulario
@@ -81,7 +81,7 @@ Public Class F14F15Campos
     End Sub
 
     <Fact>
-    Public Sub F14_EditorDeFechasCargaAsignaYAlmacena()
+    Public Sub EditorDeFechasCargaAsignaYAlmacena()
         Sql("DELETE FROM Pedidos", "DELETE FROM PedidoLineas", "INSERT INTO Pedidos (Numero, Cliente, Fecha) VALUES ('P1','C1','2024-03-09 08:07:06')")
         EnUi(Sub()
                  Dialogos.Limpia()
@@ -107,7 +107,7 @@ Public Class F14F15Campos
     End Sub
 
     <Fact>
-    Public Sub F15_DesplegableDesdeElTeclado()
+    Public Sub DesplegableDesdeElTeclado()
         EnUi(Sub()
                  Dialogos.Limpia()
                  Dim f As New Formulario

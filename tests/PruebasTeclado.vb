@@ -1,4 +1,4 @@
-Public Class F12F13Teclado
+Public Class PruebasTeclado
 
     Private Function Abre(Optional ByVal Permiso As String = "", Optional ByVal Usuario As Long = 0, Optional ByVal Extra As Control = Nothing) As FormularioPedido
         Sql("DELETE FROM Pedidos", "DELETE FROM PedidoLineas")
@@ -17,7 +17,7 @@ Public Class F12F13Teclado
     End Sub
 
     <Fact>
-    Public Sub F12_EnterRecorreLosCamposPorIND()
+    Public Sub EnterRecorreLosCamposPorIND()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
                  Carga(f)
@@ -46,7 +46,7 @@ Public Class F12F13Teclado
     End Sub
 
     <Fact>
-    Public Sub F12_EnterEnLaRejillaYBotones()
+    Public Sub EnterEnLaRejillaYBotones()
         EnUi(Sub()
                  Dim barra As New ToolBar With {.Tag = "FUN:BARRA"}
                  Dim borra As New ToolBarButton With {.Tag = "FUN:9|ACC:BORRA"}
@@ -91,7 +91,7 @@ Public Class F12F13Teclado
     End Sub
 
     <Fact>
-    Public Sub F12_LineasTecleadasConEnter()
+    Public Sub LineasTecleadasConEnter()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
                  f.Escribe(f.txtNumero, "P5")
@@ -124,7 +124,7 @@ Public Class F12F13Teclado
     End Sub
 
     <Fact>
-    Public Sub F13_PermisosDelGrupoYDelUsuario()
+    Public Sub PermisosDelGrupoYDelUsuario()
         ' The group may consult and modify, not add nor delete.
         Permisos("'PED','GRUPO',2,1,0,1,0,0")
         EnUi(Sub()

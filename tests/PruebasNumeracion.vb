@@ -1,6 +1,6 @@
-''' <summary>The other ways of numbering (F4) and storing (F5): series, special numbers and prefixes,
-''' a simulated store, a store that keeps the record, and a special select (F2).</summary>
-Public Class F04F05Numeracion
+''' <summary>The other ways of numbering and storing: series, special numbers and prefixes,
+''' a simulated store, a store that keeps the record, and a special select.</summary>
+Public Class PruebasNumeracion
 
     Private Function Abre(ByVal TagNumero As String, Optional ByVal Antes As Action(Of FormularioPedido) = Nothing) As FormularioPedido
         Sql("DELETE FROM Pedidos", "DELETE FROM PedidoLineas", "DELETE FROM Constantesl", "DELETE FROM Series")
@@ -15,7 +15,7 @@ Public Class F04F05Numeracion
     End Function
 
     <Fact>
-    Public Sub F4_NumeroPorSerie()
+    Public Sub NumeroPorSerie()
         EnUi(Sub()
                  Dim v As New VentanaBusqueda
                  Dim serie As String = ""
@@ -60,7 +60,7 @@ Public Class F04F05Numeracion
     End Sub
 
     <Fact>
-    Public Sub F4_NumeroEspecialYPrefijoEspecial()
+    Public Sub NumeroEspecialYPrefijoEspecial()
         EnUi(Sub()
                  ' SIGE: the host gives the number.
                  Dim antes As Integer
@@ -94,7 +94,7 @@ Public Class F04F05Numeracion
     End Sub
 
     <Fact>
-    Public Sub F5_SimulacionYAlmacenarSinLimpiar()
+    Public Sub SimulacionYAlmacenarSinLimpiar()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre("NBD:Numero|IND:1|CIN:S")
                  Dim simulaciones As New List(Of Boolean)
@@ -133,7 +133,7 @@ Public Class F04F05Numeracion
     End Sub
 
     <Fact>
-    Public Sub F2_SeleccionEspecial()
+    Public Sub SeleccionEspecial()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre("NBD:Numero|IND:1|CIN:S|SES:S",
                                                   Sub(x) AddHandler x.Cabecera.SeleccionEspecial,

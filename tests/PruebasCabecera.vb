@@ -1,4 +1,4 @@
-Public Class F01F07Cabecera
+Public Class PruebasCabecera
 
     Private Sub Datos()
         Sql("DELETE FROM Pedidos", "DELETE FROM PedidoLineas", "DELETE FROM Constantesl")
@@ -15,13 +15,13 @@ Public Class F01F07Cabecera
     End Function
 
     <Fact>
-    Public Sub F1_F2_AdjuntaYCargaUnRegistro()
+    Public Sub AdjuntaYCargaUnRegistro()
         Datos()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
-                 ' F17: the base form knows its clCyveZo.
+                 ' The base form knows its clCyveZo.
                  Assert.Same(f.Cabecera, f.clCabecera)
-                 ' F1: S/I clears and locks all but the key, TabIndex follows IND, MaxLength the schema.
+                 ' S/I clears and locks all but the key, TabIndex follows IND, MaxLength the schema.
                  Assert.Equal("Estado: Sin Información", f.Estado.Text)
                  Assert.False(f.txtNumero.ReadOnly)
                  Assert.True(f.txtCliente.ReadOnly)
@@ -32,7 +32,7 @@ Public Class F01F07Cabecera
                  Assert.False(f.Teclas(1).Enabled)
                  Assert.False(f.Teclas(7).Enabled)
                  Assert.Equal("Elimina Línea", f.Rejilla.ContextMenu.MenuItems(0).Text)
-                 ' F2: the key typed and left loads header and lines.
+                 ' The key typed and left loads header and lines.
                  f.Escribe(f.txtNumero, "P1")
                  f.Enfoca(f.txtNotas)
                  Assert.Empty(Dialogos.Inesperados)
@@ -49,7 +49,7 @@ Public Class F01F07Cabecera
     End Sub
 
     <Fact>
-    Public Sub F1_PantallasSinBusquedaDeUsuarioYConUnaLimpiezaFallida()
+    Public Sub PantallasSinBusquedaDeUsuarioYConUnaLimpiezaFallida()
         Datos()
         EnUi(Sub()
                  Dialogos.Limpia()
@@ -99,7 +99,7 @@ Public Class F01F07Cabecera
     End Class
 
     <Fact>
-    Public Sub F3_ClaveDesconocidaEmpiezaUnRegistroNuevo()
+    Public Sub ClaveDesconocidaEmpiezaUnRegistroNuevo()
         Datos()
         EnUi(Sub()
                  ' An N-E field (not in the row) takes its VIN default on the screen only.
@@ -121,7 +121,7 @@ Public Class F01F07Cabecera
     End Sub
 
     <Fact>
-    Public Sub F3_ConSIGLaClaveDesconocidaSeRechaza()
+    Public Sub ConSIGLaClaveDesconocidaSeRechaza()
         Datos()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre("NBD:Numero|IND:1|CIN:S|SIG:PED")
@@ -135,7 +135,7 @@ Public Class F01F07Cabecera
     End Sub
 
     <Fact>
-    Public Sub F4_F5_NumeroAutomaticoYAlmacenaConLineas()
+    Public Sub NumeroAutomaticoYAlmacenaConLineas()
         Datos()
         Sql("INSERT INTO Constantesl VALUES ('PED',41,''),('PREF',0,'AB')", "INSERT INTO Pedidos (Numero) VALUES ('AB-00042')")
         EnUi(Sub()
@@ -146,7 +146,7 @@ Public Class F01F07Cabecera
                  Assert.Equal("AB-00043", f.txtNumero.Text)
                  Assert.Equal("Estado: Nuevo", f.Estado.Text)
                  Assert.Equal(43, CInt(Valor("SELECT VAN FROM Constantesl WHERE COD='PED'")))
-                 ' F5: the required field first.
+                 ' The required field first.
                  Dialogos.Pulsa(DialogResult.OK)
                  Tecla(Keys.F1)
                  Assert.Equal("El campo Cliente es obligatorio", Dialogos.Mensajes.Last)
@@ -176,7 +176,7 @@ Public Class F01F07Cabecera
     End Sub
 
     <Fact>
-    Public Sub F6_EliminaCabeceraYLineas()
+    Public Sub EliminaCabeceraYLineas()
         Datos()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
@@ -208,7 +208,7 @@ Public Class F01F07Cabecera
     End Sub
 
     <Fact>
-    Public Sub F7_LimpiaYSale()
+    Public Sub LimpiaYSale()
         Datos()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()

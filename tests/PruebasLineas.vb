@@ -1,6 +1,6 @@
 Imports C1.Win.C1TrueDBGrid
 
-Public Class F09F11Lineas
+Public Class PruebasLineas
 
     ''' <summary>P1 with lines A, B, C loaded into the order form.</summary>
     Private Function Abre() As FormularioPedido
@@ -21,7 +21,7 @@ Public Class F09F11Lineas
     End Function
 
     <Fact>
-    Public Sub F9_ReglasDeLaRejilla()
+    Public Sub ReglasDeLaRejilla()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
                  Dim g As TSRejilla = f.Rejilla
@@ -79,7 +79,7 @@ Public Class F09F11Lineas
     End Sub
 
     <Fact>
-    Public Sub F9_SalirDeUnaFilaConUnClicOUnaFlechaPasaPorSusReglas()
+    Public Sub SalirDeUnaFilaConUnClicOUnaFlechaPasaPorSusReglas()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
                  Dim g As TSRejilla = f.Rejilla
@@ -120,7 +120,7 @@ Public Class F09F11Lineas
     End Sub
 
     <Fact>
-    Public Sub F9_RejillaBloqueadaFiltroYAspecto()
+    Public Sub RejillaBloqueadaFiltroYAspecto()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
                  Dim g As TSRejilla = f.Rejilla
@@ -161,7 +161,7 @@ Public Class F09F11Lineas
     End Sub
 
     <Fact>
-    Public Sub F10_EliminaLineaConF3YConElMenu()
+    Public Sub EliminaLineaConF3YConElMenu()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
                  Dim vetar As Boolean = True
@@ -190,7 +190,7 @@ Public Class F09F11Lineas
     End Sub
 
     <Fact>
-    Public Sub F11_MueveLineasYGuardaElOrden()
+    Public Sub MueveLineasYGuardaElOrden()
         EnUi(Sub()
                  Dim f As FormularioPedido = Abre()
                  Dim menu As Menu.MenuItemCollection = f.Rejilla.ContextMenu.MenuItems
@@ -237,7 +237,7 @@ Public Class F09F11Lineas
     End Sub
 
     <Fact>
-    Public Sub F16_CalculaFilasEliminadas()
+    Public Sub CalculaFilasEliminadas()
         Dim t As New DataTable
         t.Columns.Add("x")
         For i As Integer = 0 To 5

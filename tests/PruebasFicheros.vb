@@ -1,7 +1,7 @@
 Imports cyvezo.clFuncionesGenericas
 
-''' <summary>U16 to U20: files, folder copy, data tables, PDF viewing, process and form helpers.</summary>
-Public Class U16U20Ficheros
+''' <summary>Files, folder copy, data tables, PDF viewing, process and form helpers.</summary>
+Public Class PruebasFicheros
 
     Private Function Escribe(ByVal Ruta As String, ByVal Texto As String) As String
         Directory.CreateDirectory(Path.GetDirectoryName(Ruta))
@@ -10,7 +10,7 @@ Public Class U16U20Ficheros
     End Function
 
     <Fact>
-    Public Sub U16_Ficheros()
+    Public Sub Ficheros()
         Dim d As String = CarpetaTemporal()
         Dim a As String = Escribe(Path.Combine(d, "a.txt"), "uno" & vbLf & "dos")
         Dim b As String = Escribe(Path.Combine(d, "sub", "b.txt"), "abc")
@@ -32,7 +32,7 @@ Public Class U16U20Ficheros
     End Sub
 
     <Fact>
-    Public Sub U17_CopiaDirectorio()
+    Public Sub CopiaDirectorioConProgresoYCancelacion()
         Dim origen As String = CarpetaTemporal()
         Escribe(Path.Combine(origen, "1.txt"), "uno")
         Escribe(Path.Combine(origen, "2.txt"), "dos")
@@ -67,7 +67,7 @@ Public Class U16U20Ficheros
     End Sub
 
     <Fact>
-    Public Sub U18_TablasDeDatos()
+    Public Sub TablasDeDatos()
         Dim t As New DataTable
         t.Columns.Add("Codigo")
         t.Columns.Add("N", GetType(Integer))
@@ -92,7 +92,7 @@ Public Class U16U20Ficheros
     End Sub
 
     <Fact>
-    Public Sub U19_VisualizarPdfCopiaAlTemporal()
+    Public Sub VisualizarPdfCopiaAlTemporal()
         Dim d As String = CarpetaTemporal()
         Dim pdf As String = Escribe(Path.Combine(d, "factura.pdf"), "%PDF-1.4")
         Dim temporal As String = Path.Combine(d, "tmp")
@@ -112,7 +112,7 @@ Public Class U16U20Ficheros
     End Sub
 
     <Fact>
-    Public Sub U20_ProcesoSistemaYFormulario()
+    Public Sub ProcesoSistemaYFormulario()
         ' This test run is the only process of its name here.
         Assert.Equal(Process.GetProcessesByName(Process.GetCurrentProcess().ProcessName).Length > 1, PrevInstance())
         Assert.Equal(If(Environment.OSVersion.Platform = PlatformID.Unix, "S.O desconocido", GetWinVersion()), GetWinVersion())

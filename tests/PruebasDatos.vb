@@ -1,7 +1,7 @@
 Imports cyvezo.clFuncionesGenericas
 
-''' <summary>U3 to U7: running SQL, updating records, fills and updates, built commands, menu permissions.</summary>
-Public Class U03U07Datos
+''' <summary>Running SQL, updating records, fills and updates, built commands, menu permissions.</summary>
+Public Class PruebasDatos
 
     Private Sub Articulos(ByVal ParamArray Filas() As String)
         Sql("DELETE FROM Articulos")
@@ -15,7 +15,7 @@ Public Class U03U07Datos
     End Function
 
     <Fact>
-    Public Sub U3_EjecutaSqlMySQL()
+    Public Sub EjecutaSqlMySQLConTextoYConComando()
         Articulos("'A','Uno',1")
         Using c As New MySqlConnection(CadenaConexion)
             ' A closed connection is opened and closed again; double quotes become single ones.
@@ -35,7 +35,7 @@ Public Class U03U07Datos
     End Sub
 
     <Fact>
-    Public Sub U3_EjecutaSqlConTransaccionMySQL()
+    Public Sub EjecutaSqlConTransaccionMySQLDelLlamanteYPropia()
         Articulos("'A','Uno',1")
         Using c As MySqlConnection = Conexion()
             ' The caller's transaction: nothing stays if the caller rolls back.
@@ -54,7 +54,7 @@ Public Class U03U07Datos
     End Sub
 
     <Fact>
-    Public Sub U4_ActualizaRegistro()
+    Public Sub ActualizaRegistroYRegistroInexistente()
         Articulos("'A','Uno',1")
         Using c As MySqlConnection = Conexion()
             ActualizaRegistro(c, "Articulos", "Codigo='A'", {"Nombre", "Contador"}, {"Nuevo", 7})
@@ -66,7 +66,7 @@ Public Class U03U07Datos
     End Sub
 
     <Fact>
-    Public Sub U5_RellenaActualizaYAbre()
+    Public Sub RellenaActualizaYAbre()
         Articulos("'A','Uno',1", "'B','Dos',2")
         Sql("DELETE FROM PedidoLineas")
         Dim c As New MySqlConnection(CadenaConexion)
@@ -132,7 +132,7 @@ Public Class U03U07Datos
     End Sub
 
     <Fact>
-    Public Sub U6_ConstruyeComando()
+    Public Sub ConstruyeComandoInsertaActualizaYElimina()
         Sql("DELETE FROM PedidoLineas", "DELETE FROM Articulos")
         Using c As MySqlConnection = Conexion()
             ' An auto-increment key that comes back into the row.
@@ -172,7 +172,7 @@ Public Class U03U07Datos
     End Sub
 
     <Fact>
-    Public Sub U7_InicializaMenusDeniegaPorUsuarioYGrupo()
+    Public Sub InicializaMenusDeniegaPorUsuarioYGrupo()
         Sql("DELETE FROM ExcUsu", "DELETE FROM ExcGru",
             "INSERT INTO ExcUsu VALUES ('ana','mnuBorrar',1,0),('luis','mnuVer',0,1)",
             "INSERT INTO ExcGru VALUES ('ventas','mnuVer',0,1),('admin','mnuBorrar',1,1)")
