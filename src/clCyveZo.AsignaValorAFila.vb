@@ -108,8 +108,7 @@ Partial Public Class clCyveZo
                         Select Case TipoVariable
                             ' Types not listed here, such as Boolean, leave the control unchanged.
                             Case "C1.WIN.C1INPUT.C1DATEEDIT", "C1.WIN.C1INPUT.C1NUMERICEDIT", "SYSTEM.DOUBLE", "SYSTEM.DECIMAL", "SYSTEM.INT32", "SYSTEM.INT16", "SYSTEM.SINGLE", "SYSTEM.DBNULL"
-                                Dim TipoDato As String = Valor.GetType.ToString.ToUpper
-                                Select Case TipoDato
+                                Select Case TipoVariable
                                     Case "SYSTEM.DOUBLE", "SYSTEM.DECIMAL", "SYSTEM.INT32", "SYSTEM.INT16", "SYSTEM.SINGLE", "SYSTEM.DBNULL"
                                         colControles(Campo).value = Valor
                                     Case Else

@@ -49,9 +49,7 @@ Partial Public Class clCyveZo
 
             RaiseEvent AntesFPulsado(Tecla)
 
-            Dim sTipoTecla As String = sAccionTecla
-
-            Select Case sTipoTecla
+            Select Case sAccionTecla
                 Case "1", "ALMACENA"
                     ' Pass True unless the form tag has ALMSL=S. A True result ends here, without
                     ' DespuesFPulsado.

@@ -565,19 +565,19 @@ Partial Public Class clFuncionesGenericas
 	''''' <returns>La cadena codificada con el algoritmo Jalberen</returns>
 	Public Shared Function CodJalberen(ByVal CadenaACod As String) As String
 
-		Dim SC As Long
-		Dim XX As Integer
+		Dim SumaCodigos As Long
+		Dim Posicion As Integer
 		Dim StrCod As String
 
-		For XX = 1 To Len(CadenaACod)
-			SC = SC + Asc(Mid(CadenaACod, XX, 1))
+		For Posicion = 1 To Len(CadenaACod)
+			SumaCodigos = SumaCodigos + Asc(Mid(CadenaACod, Posicion, 1))
 		Next
 
 		' Sums the character codes (Asc uses the ANSI code page), then keeps six decimals of the
 		' fraction of Sqrt(sum/13)*100. For "AB": 65+66=131, Sqrt(131/13)*100 = 317.4416966...,
 		' giving "441696". The result has up to six digits with no leading zeros; an empty string
 		' gives "0".
-		StrCod = Math.Sqrt((SC / 13)) * 100
+		StrCod = Math.Sqrt((SumaCodigos / 13)) * 100
 
 		StrCod = Int((StrCod - Int(StrCod)) * 1000000.0)
 
